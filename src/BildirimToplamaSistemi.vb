@@ -4,6 +4,27 @@ Friend NotInheritable Class BildirimToplamSonucu
     Public Property SenderCode As String
     Public Property Preview As String
     Public Property ConversationKey As String
+
+    ''' <summary>
+    ''' One message is titled with its sender; a batch with its message count.
+    ''' </summary>
+    Public ReadOnly Property Baslik As String
+        Get
+            If MessageCount > 1 Then Return MessageCount.ToString() & " yeni mesaj"
+            Return If(String.IsNullOrWhiteSpace(SenderCode), "Yeni mesaj", SenderCode)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The last preview, prefixed with its sender in a batch; a batch over several conversations
+    ''' gives only the conversation count.
+    ''' </summary>
+    Public ReadOnly Property Icerik As String
+        Get
+            If ConversationCount > 1 Then Return ConversationCount.ToString() & " sohbette yeni mesaj var"
+            Return If(MessageCount > 1 AndAlso Not String.IsNullOrWhiteSpace(SenderCode), SenderCode & ": " & Preview, Preview)
+        End Get
+    End Property
 End Class
 
 ''' <summary>

@@ -197,7 +197,7 @@ Partial Public Class FrmChat
             historyPage.RenderSkip = 0
         End If
 
-        Dim bellekteAilesiBulunanMesajlar = tumMesajgecmisi.Where(Function(m) SecilenSohbetMesajiMu(adi, m)).ToList()
+        Dim bellekteAilesiBulunanMesajlar = tumMesajgecmisi.Where(Function(m) IsMessageInConversation(m, adi)).ToList()
         Dim bellekteAilesiBulunanMesajSayisi = bellekteAilesiBulunanMesajlar.Count
         ' If nothing is initialized yet, a history request goes out. The loading state replaces
         ' the view only when no message for this conversation is already in memory; otherwise
@@ -229,7 +229,7 @@ Partial Public Class FrmChat
 
         Dim gosterilecekMesajlar = bellekteAilesiBulunanMesajlar
         If Not String.IsNullOrWhiteSpace(aramaMetni) Then
-            gosterilecekMesajlar = gosterilecekMesajlar.Where(Function(m) SecilenSohbetMesajiMu(adi, m) _
+            gosterilecekMesajlar = gosterilecekMesajlar.Where(Function(m) IsMessageInConversation(m, adi) _
         AndAlso m.mesaj.IndexOf(aramaMetni, StringComparison.OrdinalIgnoreCase) >= 0).ToList()
         End If
 
@@ -310,7 +310,7 @@ Partial Public Class FrmChat
             ' The window chosen newest-first is drawn oldest-first, so the latest message ends up
             ' at the bottom.
             For Each m As Mesaj In bellekteAilesiBulunanMesajlar _
-            .Where(Function(message) SecilenSohbetMesajiMu(adi, message) AndAlso gorunenSohbetMesajIdleri.Contains(message.mesajid)) _
+            .Where(Function(message) IsMessageInConversation(message, adi) AndAlso gorunenSohbetMesajIdleri.Contains(message.mesajid)) _
             .OrderBy(Function(message) message.tarih) _
             .ThenBy(Function(message) message.mesajid)
 

@@ -239,8 +239,8 @@ Partial Public Class FrmChat
         Dim command As String = gidenMesajKuyrugu.BuildSendCommand(item)
         QueueProtocolWrite(command,
                            False,
-                           Sub() FinishQueuedOutgoingMessage(item.Id),
-                           Sub() FailOutgoingMessage(item.Id))
+                           Sub() FailOutgoingMessage(item),
+                           Sub() FinishQueuedOutgoingMessage(item))
     End Sub
 
     Private Sub UpdateOutgoingQueueIndicator()
@@ -284,7 +284,7 @@ Partial Public Class FrmChat
         Dim kullanici As String = (If(aktifsohbetkullanicisi, String.Empty)).Trim()
         If String.IsNullOrWhiteSpace(kullanici) Then
             Dim selectedText As String = If(lstusers.SelectedItem IsNot Nothing, lstusers.SelectedItem.ToString(), String.Empty)
-            Dim conversationKey As String = GetConversationKeyFromListText(selectedText)
+            Dim conversationKey As String = KullaniciAdiAl(selectedText)
             If Not String.IsNullOrWhiteSpace(conversationKey) Then
                 kullanici = conversationKey
             Else

@@ -21,7 +21,7 @@ Partial Public Class FrmChat
 
         Dim title As String
         If isGroup Then
-            Dim conversationKey As String = GetConversationKeyFromListText(rawText)
+            Dim conversationKey As String = KullaniciAdiAl(rawText)
 
             ' This handles list text that does not resolve to a conversation key but is itself a
             ' GRP_ key. In that case the trimmed text is used as the key.
@@ -197,7 +197,7 @@ Partial Public Class FrmChat
 
         Dim replyHtml = String.Empty
         If replyMessageId > 0 Then
-            replyHtml = "<div class='reply-card'><div class='reply-accent'></div><div class='reply-copy'><div class='reply-caption'>YANITLANAN MESAJ</div><div class='reply-sender'>" &
+            replyHtml = "<div id='reply' class='reply-card'><div class='reply-accent'></div><div class='reply-copy'><div class='reply-caption'>YANITLANAN MESAJ</div><div class='reply-sender'>" &
                 replySenderHtml & "</div><div class='reply-preview'>" & replyPreviewHtml & "</div></div></div>"
         End If
         Dim linkHtml As String = String.Empty
@@ -233,6 +233,8 @@ Partial Public Class FrmChat
 
         AddHandler control.MouseUp, AddressOf MessageContext_MouseUp
         AddHandler control.Click, AddressOf MessageControl_Click
+        ' A click on the reply card jumps to the replied-to message.
+        If replyMessageId > 0 Then AddHandler control.ElementMouseClick, Sub(s As Object, e As DxHtmlElementMouseEventArgs) If e.ElementId = "reply" Then ScrollToSearchedMessage(replyMessageId)
         Return control
     End Function
 

@@ -68,6 +68,16 @@ Partial Public Class FrmChat
         Public Property SearchConversationKey As String
 
         ''' <summary>
+        ''' The conversation a row opens, parsed from RawText. Search rows and section headers
+        ''' give an empty key, so a lookup by key finds only the conversation's own row.
+        ''' </summary>
+        Public ReadOnly Property ConversationKey As String
+            Get
+                Return If(IsSearchResult, String.Empty, SohbetHedefCozumleyicisi.ListeMetnindenHedefKodu(RawText))
+            End Get
+        End Property
+
+        ''' <summary>
         ''' List controls that show items through ToString display RawText, not DisplayName.
         ''' </summary>
         Public Overrides Function ToString() As String

@@ -50,6 +50,7 @@ Partial Public Class FrmChat
         AddHandler historyWatchdogTimer.Tick, AddressOf HistoryWatchdogTimer_Tick
         historyWatchdogTimer.Start()
         AddHandler Me.FormClosing, AddressOf FrmChat_FormClosing
+        AddHandler Me.FormClosed, AddressOf FrmChat_FormClosed
         outgoingMessageTimer = New System.Windows.Forms.Timer With {.Interval = 750}
         AddHandler outgoingMessageTimer.Tick, AddressOf OutgoingMessageTimer_Tick
 
@@ -82,7 +83,7 @@ Partial Public Class FrmChat
                 ' Connecting runs on the thread pool so the UI thread stays responsive. The code
                 ' after Await resumes on the UI thread, where the WinForms timers below are
                 ' created.
-                Dim aktarimBaglantisi = Await Task.Run(Function() SohbetAktarimServisi.BaglantiOlustur())
+                Dim aktarimBaglantisi = Await Task.Run(Function() SohbetBaglantiServisi.OpenAuthenticated(kullaniciAdim, sessionToken, ProtocolVersion, clientInstanceId))
                 client = aktarimBaglantisi.Client
                 reader = aktarimBaglantisi.Reader
                 writer = aktarimBaglantisi.Writer
@@ -90,8 +91,6 @@ Partial Public Class FrmChat
                 presenceTimer.Interval = 30000
                 AddHandler presenceTimer.Tick, AddressOf PresenceTimer_Tick
                 presenceTimer.Start()
-                ' The FormClosed handler is attached only after a successful connection.
-                AddHandler Me.FormClosed, AddressOf FrmChat_FormClosed
                 Dim listenThread As New Thread(AddressOf SunucudanMesajlariDinle)
                 ' As a background thread, the listener does not keep the process alive after the
                 ' forms close.

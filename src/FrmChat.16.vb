@@ -132,7 +132,7 @@ Partial Public Class FrmChat
         Dim info As AttachmentActionInfo = If(clickedControl IsNot Nothing, TryCast(clickedControl.Tag, AttachmentActionInfo), Nothing)
         If info Is Nothing AndAlso clickedControl IsNot Nothing AndAlso clickedControl.Tag IsNot Nothing Then
             Dim tagFileName As String = clickedControl.Tag.ToString()
-            Dim matchingMessage As Mesaj = tumMesajgecmisi.LastOrDefault(Function(m) Path.GetFileName(m.dosyaIsmi) = tagFileName)
+            Dim matchingMessage As Mesaj = tumMesajgecmisi.LastOrDefault(Function(m) Path.GetFileName(m.dosyayolu) = tagFileName)
             info = New AttachmentActionInfo With {
                 .MessageId = If(matchingMessage IsNot Nothing, matchingMessage.mesajid, 0),
                 .FileName = tagFileName
@@ -150,7 +150,7 @@ Partial Public Class FrmChat
                     Me.UseWaitCursor = True
                     Dim savePath As String = sfd.FileName
                     Await Task.Run(Sub()
-                                       File.Copy(info.FileName, savePath, True)
+                                       DownloadAttachmentToFile(info, savePath)
                                    End Sub)
 
                     Dim result = XtraMessageBox.Show("Dosya başarıyla indirildi. Şimdi açmak ister misiniz?", "Obredex Tech Chat", MessageBoxButtons.YesNo, MessageBoxIcon.Asterisk)
@@ -186,7 +186,7 @@ Partial Public Class FrmChat
             ' message overwrites.
             Dim previewTempPath As String = Path.Combine(previewDirectory, (If(info.MessageId > 0, info.MessageId.ToString(), Guid.NewGuid().ToString("N")).ToString() & "_".ToString() & previewFileName))
             Await Task.Run(Sub()
-                               File.Copy(info.FileName, previewTempPath, True)
+                               DownloadAttachmentToFile(info, previewTempPath)
                            End Sub)
             Me.UseWaitCursor = False
             DosyaOnizlemeServisi.ShowPreview(Me, previewTempPath, info.FileName)

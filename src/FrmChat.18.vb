@@ -125,7 +125,7 @@ Partial Public Class FrmChat
                 ' Only the first selected user is moved to the top and opened. The others are just
                 ' added to the list.
                 Dim acilacakKullanici As String = seciliKullanicilar(0)
-                MoveConversationToTop(acilacakKullanici, DateTime.Now, 0)
+                sohbetSiralamasiServisi.EtkinlikKaydet(acilacakKullanici, DateTime.Now, 0)
                 SaveRosterState()
                 OpenNewlyAddedPersonConversation(acilacakKullanici)
             End If

@@ -113,7 +113,7 @@ Partial Public Class FrmChat
             ElseIf Equals(line, "CONVERSATION_ACTIVITY_END") Then
                 ' The order is rebuilt before saving, and saved before the list refresh, so the
                 ' saved state and the list both follow the server's order.
-                outerScope.form.RebuildConversationOrder()
+                outerScope.form.sohbetSiralamasiServisi.SiralamayiYenile()
                 outerScope.form.SaveRosterState()
                 outerScope.form.ScheduleConversationListRefresh()
             ElseIf line.StartsWith("ADMIN_ACCESS|", StringComparison.Ordinal) Then
@@ -297,7 +297,7 @@ Partial Public Class FrmChat
                         Dim wasViewed As Boolean = outerScope.form.dahaOnceGoruntulenenGruplar.Contains(groupId)
                         ' Moving the group to the top is skipped during history loading so the
                         ' server-sent order is not disturbed.
-                        If Not outerScope.form.mesajGecmisiYukleniyor Then outerScope.form.MoveConversationToTop(groupId, Nothing, 0)
+                        If Not outerScope.form.mesajGecmisiYukleniyor Then outerScope.form.sohbetSiralamasiServisi.EtkinlikKaydet(groupId, Nothing, 0)
                         outerScope.form.ScheduleConversationListRefresh()
                         If Not wasViewed AndAlso Not Equals(outerScope.form.kullaniciAdim, creator) Then outerScope.form.dahaOnceGoruntulenenGruplar.Add(groupId)
                     End If

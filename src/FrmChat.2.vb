@@ -567,7 +567,7 @@ Partial Public Class FrmChat : Inherits DevExpress.XtraEditors.XtraForm
             Dim kart As New AnketKartiKontrolu(durum, message.gonderen.Equals(kullaniciAdim, StringComparison.OrdinalIgnoreCase), GetDisplayName(message.gonderen), message.tarih, kartGenisligi)
             kart.Tag = message.mesajid
             AddHandler kart.OyIstendi, AddressOf AnketOyIstendi
-            AddHandler kart.KapatIstendi, Sub() CloseActivePoll(message.mesajid)
+            AddHandler kart.KapatIstendi, Sub() AnketKapatIstendi(message.mesajid)
             AddHandler kart.Click, AddressOf MessageControl_Click
             AddHandler kart.MouseUp, AddressOf MessageContext_MouseUp
             flowMessage.Controls.Add(kart)

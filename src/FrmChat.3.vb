@@ -472,6 +472,7 @@ Partial Public Class FrmChat
         uygulamaOmrunuYonetir = uygulamaOmrunuYonet
         grupYetkiServisi = New GrupYetkiServisi()
         okunmamisMesajServisi = New OkunmamisMesajServisi()
+        grupFotoServisi = New GrupFotoServisi(sessionToken)
         durumServisi = New SohbetDurumServisi(kullaniciAdim)
         yazmaDurumServisi = New SohbetYazmaDurumServisi()
         gecmisDurumServisi = New SohbetGecmisDurumServisi(HistoryRequestTimeoutSeconds)

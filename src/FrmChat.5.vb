@@ -249,7 +249,7 @@ Partial Public Class FrmChat
         End If
         KullaniciListesiniYenile()
 
-        Dim item = chatItems.FirstOrDefault(Function(chatItem) String.Equals(chatItem.Target, conversationKey, StringComparison.OrdinalIgnoreCase))
+        Dim item = chatItems.FirstOrDefault(Function(chatItem) String.Equals(chatItem.ConversationKey, conversationKey, StringComparison.OrdinalIgnoreCase))
         If item Is Nothing Then Return
 
         ' The flag is raised only for the programmatic selection and is cleared in Finally even if
@@ -527,7 +527,7 @@ Partial Public Class FrmChat
         ' A right-clicked conversation takes precedence over the list selection. Menu actions
         ' clear it once they have used it.
         If Not String.IsNullOrWhiteSpace(sagTikSohbetAnahtari) Then Return sagTikSohbetAnahtari
-        Return GetConversationKeyFromListText(lstusers.SelectedItem?.ToString())
+        Return KullaniciAdiAl(lstusers.SelectedItem?.ToString())
     End Function
 
     Private Sub ToggleSelectedFavorite()

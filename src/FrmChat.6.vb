@@ -14,7 +14,7 @@ Partial Public Class FrmChat
         End If
 
         Dim targetItem = chatItems _
-            .FirstOrDefault(Function(item) String.Equals(item.Code, target, StringComparison.OrdinalIgnoreCase))
+            .FirstOrDefault(Function(item) String.Equals(item.ConversationKey, target, StringComparison.OrdinalIgnoreCase))
 
         If targetItem Is Nothing Then
             Return
@@ -441,7 +441,7 @@ Partial Public Class FrmChat
         If String.IsNullOrWhiteSpace(target) Then Return
 
         Dim sharedFiles = tumMesajgecmisi _
-            .Where(Function(message) IsConversationMessage(message, target) AndAlso message.mesajtip = "dosya") _
+            .Where(Function(message) IsMessageInConversation(message, target) AndAlso message.mesajtipi = "file") _
             .OrderByDescending(Function(message) message.tarih) _
             .ToList()
 

@@ -148,7 +148,7 @@ Partial Public Class FrmChat
             Return False
         End If
 
-        Dim conversationKey = GetConversationKeyFromListText(clickedItem.RawText)
+        Dim conversationKey = KullaniciAdiAl(clickedItem.RawText)
         If String.IsNullOrWhiteSpace(conversationKey) OrElse conversationKey.StartsWith("__SECTION__", StringComparison.Ordinal) Then
             Return False
         End If
@@ -236,7 +236,7 @@ Partial Public Class FrmChat
             lstusers.SelectedIndex = rowIndex
         End If
 
-        Dim conversationKey = GetConversationKeyFromListText(clickedItem.RawText)
+        Dim conversationKey = KullaniciAdiAl(clickedItem.RawText)
         ' Search results carry their own conversation key instead of the one parsed from the list
         ' text.
         If clickedItem.IsSearchResult Then
@@ -404,7 +404,7 @@ Partial Public Class FrmChat
             Return
         End If
 
-        Dim cachedCount = tumMesajgecmisi.Count(Function(message) IsMessageInConversation(message, aktifsohbetkullanicisi))
+        Dim cachedCount = tumMesajgecmisi.Where(Function(message) IsMessageInConversation(message, aktifsohbetkullanicisi)).Count()
         Dim historyState = GetGecmisSayfaDurumu(aktifsohbetkullanicisi)
         Dim hasCompleteCachedStart = cachedCount <= 1 AndAlso
                                      (Not historyState.Initialized OrElse Not historyState.HasMore)

@@ -80,7 +80,7 @@ Partial Public Class FrmChat
             Return
         End If
 
-        Dim htmlControl = flowMessage.Controls.OfType(Of HtmlContentControl)().FirstOrDefault(Function(control) Object.Equals(control.Tag, message.id))
+        Dim htmlControl = flowMessage.Controls.OfType(Of HtmlContentControl)().FirstOrDefault(Function(control) Object.Equals(control.Tag, message.mesajid))
         If htmlControl Is Nothing Then
             Return
         End If
@@ -380,7 +380,7 @@ Partial Public Class FrmChat
             Return
         End If
 
-        Dim loadedMessageCount As Integer = tumMesajgecmisi.Count(Function(message) IsMessageInConversation(message, target))
+        Dim loadedMessageCount As Integer = tumMesajgecmisi.Where(Function(message) IsMessageInConversation(message, target)).Count()
         ' The furthest the render window can move back. For example, 300 cached messages give 300
         ' - 120 = 180, and 120 or fewer give 0.
         Dim maximumRenderSkip As Integer = Math.Max(0, loadedMessageCount - MaximumRenderedMessages)
@@ -526,7 +526,7 @@ Partial Public Class FrmChat
 
         ' Counted before CompletePage so the service can work out how far the render window
         ' shifts.
-        Dim existingMessageCount As Integer = tumMesajgecmisi.Count(Function(message) IsMessageInConversation(message, target))
+        Dim existingMessageCount As Integer = tumMesajgecmisi.Where(Function(message) IsMessageInConversation(message, target)).Count()
         Dim renderSkipAdjustment As Integer = gecmisDurumServisi.CompletePage(
             target,
             hasMore,

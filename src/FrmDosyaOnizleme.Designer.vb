@@ -90,7 +90,7 @@ Partial Class FrmDosyaOnizleme
         '
         Me.picPreview.Dock = DockStyle.Fill
         Me.picPreview.Properties.BorderStyle = BorderStyles.Simple
-        Me.picPreview.Properties.ShowCameraMenuItem = CameraMenuItemVisibility.[False]
+        Me.picPreview.Properties.ShowCameraMenuItem = CameraMenuItemVisibility.Never
         Me.picPreview.Properties.SizeMode = PictureSizeMode.Squeeze
         Me.picPreview.Properties.AllowFocused = False
         Me.picPreview.Properties.Appearance.BackColor = Color.White

@@ -147,7 +147,7 @@ Partial Public Class FrmChat
                 End Sub)
             ' If the token is already cancelled, the task is cancelled without running and
             ' OperationCanceledException reaches the caller.
-            Await Task.Run(Sub() DosyaGonderService.GonderYukleme(dosyayolu, aliciKodu, dosyaAdi, dosyaBoyutu, progressHandler, cancellationToken), cancellationToken)
+            Await Task.Run(Sub() DosyaAktarimServisi.Yukle(sessionToken, dosyayolu, aliciKodu, dosyaAdi, dosyaBoyutu, cancellationToken, progressHandler), cancellationToken)
             Return True
         Catch ex As OperationCanceledException
             ' Kullanıcı iptali çağırana iletilir
@@ -221,7 +221,7 @@ Partial Public Class FrmChat
             Dim roleName As String = roleSortOrder(i)
             ' A member whose presence role is not one of the four listed values does not appear in
             ' the list.
-            Dim roleCodes = memberCodes.Where(Function(code) Me.GetPresenceRole(code) = roleName).
+            Dim roleCodes = memberCodes.Where(Function(code) durumServisi.GetStatus(code) = roleName).
                 OrderBy(Function(code) Me.GetPresenceSortPriority(code)).
                 ThenBy(Function(code) Me.GetDisplayName(code)).
                 ToList()

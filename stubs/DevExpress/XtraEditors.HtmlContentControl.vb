@@ -1,0 +1,100 @@
+' Stand-in for DevExpress (namespace DevExpress.XtraEditors), written from EvraVik's call sites, not from DevExpress's code.
+' HtmlContentControl shows its HtmlTemplate filled from DataContext (see HtmlView in Utils.Html.vb).
+' It grows taller when the rendered content needs more room than the height it was given.
+Imports DevExpress.Utils
+Imports DevExpress.Utils.Html
+
+Namespace DevExpress.XtraEditors
+
+    Public Class HtmlContentControl
+        Inherits ScrollableControl
+
+        Private view As HtmlView
+        Private context As Object
+        Private laidOutWidth As Integer = -1
+
+        Public Sub New()
+            SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.UserPaint Or ControlStyles.ResizeRedraw, True)
+            AddHandler HtmlTemplate.Changed, Sub(s, e) Rebuild()
+        End Sub
+
+        Public ReadOnly Property HtmlTemplate As New HtmlTemplate()
+        Public Property AllowContentSelection As DefaultBoolean
+        Public Event ElementMouseClick(sender As Object, e As DxHtmlElementMouseEventArgs)
+
+        ''' <summary>Images the template's img src may name (an SvgImageCollection key).</summary>
+        Friend Property Images As Object
+
+        Public Property AllowFocus As Boolean
+            Get
+                Return GetStyle(ControlStyles.Selectable)
+            End Get
+            Set(value As Boolean)
+                SetStyle(ControlStyles.Selectable, value)
+            End Set
+        End Property
+
+        Public Property DataContext As Object
+            Get
+                Return context
+            End Get
+            Set(value As Object)
+                context = value
+                RefreshDataContext()
+            End Set
+        End Property
+
+        ''' <summary>Reads the DataContext again and redraws.</summary>
+        Public Sub RefreshDataContext()
+            laidOutWidth = -1
+            FitHeight()
+            Invalidate()
+        End Sub
+
+        Private Sub Rebuild()
+            view = New HtmlView(HtmlTemplate)
+            RefreshDataContext()
+        End Sub
+
+        ''' <summary>The height the content needs at the given width.</summary>
+        Friend Function ContentHeight(width As Integer) As Integer
+            If view Is Nothing Then Return 0
+            Using g = CreateGraphics()
+                laidOutWidth = -1
+                Return view.Layout(g, context, Images, width, Font, ForeColor)
+            End Using
+        End Function
+
+        Private Sub EnsureLayout(g As Graphics)
+            If view Is Nothing OrElse laidOutWidth = ClientSize.Width Then Return
+            view.Layout(g, context, Images, ClientSize.Width, Font, ForeColor)
+            laidOutWidth = ClientSize.Width
+        End Sub
+
+        Private Sub FitHeight()
+            If view Is Nothing OrElse Dock = DockStyle.Fill OrElse ClientSize.Width <= 0 Then Return
+            Dim needed = ContentHeight(ClientSize.Width)
+            If needed > ClientSize.Height Then Height += needed - ClientSize.Height
+        End Sub
+
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            MyBase.OnSizeChanged(e)
+            If ClientSize.Width <> laidOutWidth Then FitHeight()
+        End Sub
+
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            MyBase.OnPaint(e)
+            If view Is Nothing Then Return
+            EnsureLayout(e.Graphics)
+            view.Paint(e.Graphics, Point.Empty)
+        End Sub
+
+        Protected Overrides Sub OnMouseClick(e As MouseEventArgs)
+            MyBase.OnMouseClick(e)
+            If view Is Nothing Then Return
+            Dim id = view.HitTest(e.Location)
+            If id IsNot Nothing Then RaiseEvent ElementMouseClick(Me, New DxHtmlElementMouseEventArgs(id))
+        End Sub
+    End Class
+
+End Namespace

@@ -1,0 +1,26 @@
+Imports System.IO
+
+Public Class SunucuDinlemeTests
+
+    Private ReadOnly olaylar As New List(Of String)
+
+    <Fact>
+    Public Sub SatirlarSiraylaGelirVeBitisSonCalisir()
+        SunucuMesajDinlemeServisi.Dinle(New StringReader("A" & vbLf & "B"), Sub(s) olaylar.Add(s), Sub(e) olaylar.Add("hata"), Sub() olaylar.Add("bitti"))
+        Assert.Equal("A,B,bitti", String.Join(",", olaylar))
+    End Sub
+
+    <Fact>
+    Public Sub IsleyiciHatasiDinlemeyiBitirir()
+        SunucuMesajDinlemeServisi.Dinle(New StringReader("A" & vbLf & "B"), Sub(s) Throw New InvalidOperationException(s), Sub(e) olaylar.Add(e.Message), Sub() olaylar.Add("bitti"))
+        Assert.Equal("A,bitti", String.Join(",", olaylar))
+    End Sub
+
+    <Theory>
+    <InlineData(-1, 1000)>
+    <InlineData(2, 5000)>
+    <InlineData(9, 10000)>
+    Public Sub YenidenBaglanmaBeklemesiKademelidir(deneme As Integer, beklemeMs As Integer)
+        Assert.Equal(beklemeMs, SohbetBaglantiServisi.GetReconnectDelay(deneme))
+    End Sub
+End Class
