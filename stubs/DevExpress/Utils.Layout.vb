@@ -38,6 +38,7 @@ Namespace DevExpress.Utils.Layout
 
     Public Class TablePanel
         Inherits TableLayoutPanel
+        Implements ISupportInitialize
 
         Private border As DevExpress.XtraEditors.Controls.BorderStyles
 
@@ -61,6 +62,12 @@ Namespace DevExpress.Utils.Layout
 
         Public Sub SetCell(control As Control, row As Integer, column As Integer)
             SetCellPosition(control, New TableLayoutPanelCellPosition(column, row))
+        End Sub
+
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
 
         Protected Overrides Sub OnLayout(levent As LayoutEventArgs)

@@ -65,6 +65,7 @@ Namespace DevExpress.XtraBars
 
     Public Class BarManager
         Inherits Component
+        Implements ISupportInitialize
 
         Public Sub New(container As IContainer)
             container.Add(Me)
@@ -72,6 +73,12 @@ Namespace DevExpress.XtraBars
 
         Public Property Form As Control
         Public ReadOnly Property DockControls As New List(Of BarDockControl)
+
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
     End Class
 
     Public Class BarDockControl
@@ -82,6 +89,7 @@ Namespace DevExpress.XtraBars
 
     Public Class PopupMenu
         Inherits Component
+        Implements ISupportInitialize
 
         Private ReadOnly links As New List(Of BarItemLink)
 
@@ -99,6 +107,12 @@ Namespace DevExpress.XtraBars
 
         Public Sub ClearLinks()
             links.Clear()
+        End Sub
+
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
 
         ''' <summary>Shows the visible items at a screen point; a checked-style button shows its Down state.</summary>

@@ -8,6 +8,7 @@ Namespace DevExpress.XtraEditors
 
     Public Class HtmlContentControl
         Inherits ScrollableControl
+        Implements ISupportInitialize
 
         Private view As HtmlView
         Private context As Object
@@ -51,6 +52,12 @@ Namespace DevExpress.XtraEditors
             Invalidate()
         End Sub
 
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
+
         Private Sub Rebuild()
             view = New HtmlView(HtmlTemplate)
             RefreshDataContext()
@@ -59,8 +66,8 @@ Namespace DevExpress.XtraEditors
         ''' <summary>The height the content needs at the given width.</summary>
         Friend Function ContentHeight(width As Integer) As Integer
             If view Is Nothing Then Return 0
-            Using g = CreateGraphics()
-                laidOutWidth = -1
+            laidOutWidth = -1
+            Using bmp As New Bitmap(1, 1), g = Graphics.FromImage(bmp)
                 Return view.Layout(g, context, Images, width, Font, ForeColor)
             End Using
         End Function

@@ -22,6 +22,7 @@ Namespace DevExpress.XtraEditors
 
     Public Class ListBoxControl
         Inherits ListBox
+        Implements ISupportInitialize
 
         Friend ReadOnly Filter As ListFilter
         Private border As BorderStyles
@@ -60,6 +61,12 @@ Namespace DevExpress.XtraEditors
             Return Items(index)
         End Function
 
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
+
         Protected Overrides Sub OnDrawItem(e As DrawItemEventArgs)
             If e.Index < 0 OrElse e.Index >= Items.Count Then Return
             Dim item = Items(e.Index)
@@ -89,6 +96,7 @@ Namespace DevExpress.XtraEditors
     ''' also those hidden by a search filter; ItemCheck is raised as the check changes.</summary>
     Public Class CheckedListBoxControl
         Inherits CheckedListBox
+        Implements ISupportInitialize
 
         Friend ReadOnly Filter As ListFilter
         Private border As BorderStyles
@@ -117,6 +125,12 @@ Namespace DevExpress.XtraEditors
                 Return MyBase.CheckedItems.Cast(Of Object)().Concat(Filter.HiddenChecked()).Select(Function(o) New CheckedListBoxItem(o)).ToList()
             End Get
         End Property
+
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
 
         Protected Overrides Sub OnItemCheck(ice As System.Windows.Forms.ItemCheckEventArgs)
             MyBase.OnItemCheck(ice)

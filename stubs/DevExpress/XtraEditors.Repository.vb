@@ -1,6 +1,7 @@
 ' Stand-in for DevExpress (namespace DevExpress.XtraEditors.Repository), written from EvraVik's call sites, not from DevExpress's code.
 ' The Properties objects of the editors: they keep the settings and raise Changed so that the editor
 ' passes them on to its Windows Forms base (see XtraEditors.vb).
+Imports System.ComponentModel
 Imports DevExpress.Utils
 Imports DevExpress.XtraEditors.Controls
 
@@ -19,6 +20,8 @@ Namespace DevExpress.XtraEditors.Repository
     End Class
 
     Public Class RepositoryItem
+        Implements ISupportInitialize
+
         Friend Event Changed As EventHandler
         Private border As BorderStyles
         Private autoH As Boolean = True
@@ -29,6 +32,12 @@ Namespace DevExpress.XtraEditors.Repository
 
         Friend Sub Notify()
             RaiseEvent Changed(Me, EventArgs.Empty)
+        End Sub
+
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
 
         Public ReadOnly Property Appearance As New AppearanceObject()

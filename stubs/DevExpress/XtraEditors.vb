@@ -186,26 +186,13 @@ Namespace DevExpress.XtraEditors
         End Sub
     End Class
 
-    ''' <summary>A LabelControl that looks like a link; its Click is the link.</summary>
+    ''' <summary>A LabelControl that looks like a link (blue, hand cursor); its Click is the link.</summary>
     Public Class HyperlinkLabelControl
         Inherits LabelControl
 
         Public Sub New()
             ForeColor = Color.FromArgb(37, 99, 235)
             Cursor = Cursors.Hand
-        End Sub
-
-        Protected Overrides Sub OnFontChanged(e As EventArgs)
-            If Not Font.Underline Then
-                Font = New Font(Font, Font.Style Or FontStyle.Underline)
-                Return
-            End If
-            MyBase.OnFontChanged(e)
-        End Sub
-
-        Protected Overrides Sub OnCreateControl()
-            MyBase.OnCreateControl()
-            OnFontChanged(EventArgs.Empty)
         End Sub
     End Class
 
@@ -420,6 +407,7 @@ Namespace DevExpress.XtraEditors
     ''' <summary>A panel with a 1 px border (Appearance.BorderColor) unless BorderStyle is NoBorder.</summary>
     Public Class PanelControl
         Inherits XtraScrollableControl
+        Implements ISupportInitialize
 
         Private border As BorderStyles
 
@@ -437,6 +425,12 @@ Namespace DevExpress.XtraEditors
             End Set
         End Property
 
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
+
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             MyBase.OnPaint(e)
             If border = BorderStyles.NoBorder Then Return
@@ -445,18 +439,49 @@ Namespace DevExpress.XtraEditors
         End Sub
     End Class
 
-    ''' <summary>A GroupBox; the caption appearance is the box's own font and colour.</summary>
+    ''' <summary>A GroupBox drawn here: a 1 px frame (none with BorderStyle NoBorder) and the caption in
+    ''' AppearanceCaption's font and colour, so the children keep the box's own font.</summary>
     Public Class GroupControl
         Inherits GroupBox
+        Implements ISupportInitialize
+
+        Private border As BorderStyles
 
         Public Sub New()
+            ResizeRedraw = True
             AddHandler Appearance.Changed, Sub(s, e) Appearance.ApplyTo(Me)
-            AddHandler AppearanceCaption.Changed, Sub(s, e) AppearanceCaption.ApplyTo(Me)
+            AddHandler AppearanceCaption.Changed, Sub(s, e) Invalidate()
         End Sub
 
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public ReadOnly Property AppearanceCaption As New AppearanceObject()
+
         Public Property BorderStyle As BorderStyles
+            Get
+                Return border
+            End Get
+            Set(value As BorderStyles)
+                border = value
+                Invalidate()
+            End Set
+        End Property
+
+        Private Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Private Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
+
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            Dim captionFont = If(AppearanceCaption.Font, Font)
+            Dim captionSize = TextRenderer.MeasureText(e.Graphics, Text, captionFont)
+            Dim top = captionSize.Height \ 2
+            If border <> BorderStyles.NoBorder Then ControlPaint.DrawBorder(e.Graphics, New Rectangle(0, top, Width, Height - top), System.Drawing.Color.FromArgb(214, 220, 230), ButtonBorderStyle.Solid)
+            Using back As New SolidBrush(BackColor)
+                e.Graphics.FillRectangle(back, 6, 0, captionSize.Width + 4, captionSize.Height)
+            End Using
+            TextRenderer.DrawText(e.Graphics, Text, captionFont, New Point(8, 0), If(AppearanceCaption.ForeColor.IsEmpty, ForeColor, AppearanceCaption.ForeColor))
+        End Sub
     End Class
 
 End Namespace
