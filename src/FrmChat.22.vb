@@ -103,12 +103,12 @@ Partial Public Class FrmChat
             chatItems.RaiseListChangedEvents = False
             chatItems.Clear()
             If activeConversationFilter = ConversationListFilter.All AndAlso arama.Length = 0 Then AddTechnicalSupportFrontItem()
-            If aramaSonuclari.Count > 0 Then chatItems.Add(bolumOlustur("Sohbetler", gorunenler.Count.ToString() & " sohbet", "💬"))
+            If aramaSonuclari.Count > 0 AndAlso gorunenler.Count > 0 Then chatItems.Add(bolumOlustur("Sohbetler", gorunenler.Count.ToString() & " sohbet", "☰"))
             For Each kod In gorunenler
                 chatItems.Add(satirOlustur(kod))
             Next
             If aramaSonuclari.Count > 0 Then
-                chatItems.Add(bolumOlustur("Mesajlar", aramaSonuclari.Count.ToString() & " mesaj", "🔎"))
+                chatItems.Add(bolumOlustur("Mesajlar", aramaSonuclari.Count.ToString() & " mesaj", "✉"))
                 For Each sonuc In aramaSonuclari
                     Dim kod = SohbetHedefCozumleyicisi.MesajSohbetAnahtari(kullaniciAdim, sonuc.gonderen, sonuc.alici)
                     Dim satir = satirOlustur(kod)

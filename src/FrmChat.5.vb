@@ -338,13 +338,13 @@ Partial Public Class FrmChat
     End Sub
 
     ''' <summary>
-    ''' CreateControl gives the form a handle without showing it, which BeginInvoke needs. Load is
+    ''' CreateHandle gives the form a handle without showing it, which BeginInvoke needs. Load is
     ''' raised only when the form is shown, so its handler is called directly here.
     ''' </summary>
     Public Sub ArkaPlandaBaslat()
 
         If Not IsHandleCreated Then
-            CreateControl()
+            CreateHandle()
         End If
 
         FrmChat_Load(Me, EventArgs.Empty)

@@ -3,7 +3,8 @@
 ' width/height/margin/padding/border/border-radius/background, justify-content and align-items, text
 ' with font-size/weight/style/colour, text-align, line-height, white-space (pre-wrap, nowrap + ellipsis),
 ' and img boxes. Class selectors (also compound and descendant ones) are matched; :hover and other CSS is
-' ignored. ${Name} is filled from the data object's property of that name (an Image property fills an img src).
+' ignored. ${Name} is filled from the data object's property of that name (an Image property fills an img src;
+' other img sources, such as SVG images, are not drawn).
 Imports System.Drawing.Drawing2D
 Imports System.Net
 Imports System.Text.RegularExpressions
@@ -57,6 +58,12 @@ Namespace DevExpress.Utils.Html
             Return If(Style.TryGetValue(name, value), value, Nothing)
         End Function
 
+        Friend ReadOnly Property IsAbsolute As Boolean
+            Get
+                Return Css("position") = "absolute"
+            End Get
+        End Property
+
         Friend Sub Offset(dx As Integer, dy As Integer)
             Bounds.Offset(dx, dy)
             For Each f In Fragments
@@ -81,22 +88,35 @@ Namespace DevExpress.Utils.Html
             Me.template = template
         End Sub
 
-        ''' <summary>Lays the template out for the data object at the given width; returns the height it needs.</summary>
-        Friend Function Layout(graphics As Graphics, context As Object, images As Object, width As Integer, baseFont As Font, baseColor As Color) As Integer
+        ''' <summary>Lays the template out for the data object at the given width (and height, which percent heights
+        ''' refer to); returns the height the content reaches.</summary>
+        Friend Function Layout(graphics As Graphics, context As Object, width As Integer, height As Integer?, baseFont As Font, baseColor As Color) As Integer
             Parse()
             g = graphics
             Dim baseStyle As New Dictionary(Of String, String) From {
                 {"font-size", (baseFont.SizeInPoints).ToString(Globalization.CultureInfo.InvariantCulture) & "pt"},
                 {"font-family", baseFont.FontFamily.Name}, {"color", ColorTranslator.ToHtml(baseColor)}}
+            If height.HasValue Then baseStyle("height") = height.Value & "px"
             top = New HtmlBox With {.Tag = "#root", .Style = baseStyle, .Classes = {}}
             For Each child In root.Children
                 Dim box = Build(child, New List(Of HtmlBox) From {top}, context)
                 If box IsNot Nothing Then top.Children.Add(box)
             Next
             GroupInline(top)
-            LayoutBox(top, 0, 0, width, True)
+            LayoutBox(top, 0, 0, width, True, Nothing)
             g = Nothing
-            Return top.Bounds.Height
+            Return Extent(top)
+        End Function
+
+        Private Shared Function Extent(box As HtmlBox) As Integer
+            Dim bottom = box.Bounds.Bottom + box.Margin.Bottom
+            For Each f In box.Fragments
+                bottom = Math.Max(bottom, f.Bounds.Bottom)
+            Next
+            For Each c In box.Children
+                bottom = Math.Max(bottom, Extent(c))
+            Next
+            Return bottom
         End Function
 
         Friend Sub Paint(graphics As Graphics, origin As Point)
@@ -326,7 +346,7 @@ Namespace DevExpress.Utils.Html
             Return New Padding(BorderWidth(box, "left"), BorderWidth(box, "top"), BorderWidth(box, "right"), BorderWidth(box, "bottom"))
         End Function
 
-        Friend Shared Function ParseColor(value As String) As Color
+        Private Shared Function ParseColor(value As String) As Color
             If String.IsNullOrEmpty(value) Then Return Color.Empty
             value = value.Trim()
             Dim m = Regex.Match(value, "^rgba?\(([^)]*)\)$")
@@ -386,9 +406,9 @@ Namespace DevExpress.Utils.Html
                 Dim words = InlineTokens(box)
                 content = words.Sum(Function(t) t.Bounds.Width)
             ElseIf box.Css("display") = "flex" AndAlso box.Css("flex-direction") <> "column" Then
-                content = box.Children.Sum(Function(c) Intrinsic(c))
-            ElseIf box.Children.Count > 0 Then
-                content = box.Children.Max(Function(c) Intrinsic(c))
+                content = box.Children.Where(Function(c) Not c.IsAbsolute).Sum(Function(c) Intrinsic(c))
+            ElseIf box.Children.Any(Function(c) Not c.IsAbsolute) Then
+                content = box.Children.Where(Function(c) Not c.IsAbsolute).Max(Function(c) Intrinsic(c))
             End If
             Dim maxW = Px(box.Css("max-width"), 0)
             If maxW.HasValue Then content = Math.Min(content, maxW.Value)
@@ -398,8 +418,9 @@ Namespace DevExpress.Utils.Html
         End Function
 
         ''' <summary>Lays the box out with its margin box at (x, y). outerWidth is the room it has; with exact
-        ''' the box takes all of it, else its own width (if any) applies.</summary>
-        Private Sub LayoutBox(box As HtmlBox, x As Integer, y As Integer, outerWidth As Integer, exact As Boolean)
+        ''' the box takes all of it, else its own width (if any) applies. availHeight is the containing box's
+        ''' height when it has one: a percent height is that share of it (padding included).</summary>
+        Private Sub LayoutBox(box As HtmlBox, x As Integer, y As Integer, outerWidth As Integer, exact As Boolean, availHeight As Integer?)
             Dim m = Edges(box, "margin"), p = Edges(box, "padding"), b = BorderBox(box)
             box.Margin = m
             Dim room = Math.Max(0, outerWidth - m.Horizontal)
@@ -412,7 +433,10 @@ Namespace DevExpress.Utils.Html
             If minW.HasValue Then width = Math.Max(width, minW.Value + p.Horizontal + b.Horizontal)
             Dim cx = x + m.Left + b.Left + p.Left, cy = y + m.Top + b.Top + p.Top
             Dim cw = Math.Max(0, width - p.Horizontal - b.Horizontal)
-            Dim cssHeight = If(box.Css("height") IsNot Nothing AndAlso box.Css("height").EndsWith("%"), Nothing, Px(box.Css("height"), 0))
+            Dim cssHeight = Px(box.Css("height"), 0)
+            If box.Css("height") IsNot Nothing AndAlso box.Css("height").EndsWith("%") Then
+                cssHeight = If(availHeight.HasValue, Px(box.Css("height"), availHeight.Value - m.Vertical) - p.Vertical - b.Vertical, Nothing)
+            End If
             Dim ch As Integer
             If box.Tag = "img" Then
                 ch = If(box.Image IsNot Nothing AndAlso Not cssWidth.HasValue, box.Image.Height, 0)
@@ -426,6 +450,14 @@ Namespace DevExpress.Utils.Html
             If cssHeight.HasValue Then ch = cssHeight.Value
             Dim minH = Px(box.Css("min-height"), 0)
             If minH.HasValue Then ch = Math.Max(ch, minH.Value - p.Vertical - b.Vertical)
+            ' position:absolute children sit by top/left/right/bottom in this box's content box.
+            For Each child In box.Children.Where(Function(c) c.IsAbsolute)
+                LayoutBox(child, 0, 0, Intrinsic(child), False, ch)
+                Dim left = Px(child.Css("left"), cw), right = Px(child.Css("right"), cw), top = Px(child.Css("top"), ch), bottom = Px(child.Css("bottom"), ch)
+                Dim ax = If(left.HasValue, cx + left.Value, If(right.HasValue, cx + cw - right.Value - child.Bounds.Width, cx))
+                Dim ay = If(top.HasValue, cy + top.Value, If(bottom.HasValue, cy + ch - bottom.Value - child.Bounds.Height, cy))
+                child.Offset(ax - child.Bounds.X, ay - child.Bounds.Y)
+            Next
             box.Bounds = New Rectangle(x + m.Left, y + m.Top, width, ch + p.Vertical + b.Vertical)
         End Sub
 
@@ -433,12 +465,12 @@ Namespace DevExpress.Utils.Html
             Dim isFlex = box.Css("display") = "flex"
             Dim align = If(isFlex, If(box.Css("align-items"), "stretch"), "stretch")
             Dim y = cy
-            For Each child In box.Children
+            For Each child In box.Children.Where(Function(c) Not c.IsAbsolute)
                 Dim hasWidth = child.Css("width") IsNot Nothing
                 If align = "stretch" OrElse hasWidth Then
-                    LayoutBox(child, cx, y, cw, False)
+                    LayoutBox(child, cx, y, cw, False, cssHeight)
                 Else
-                    LayoutBox(child, cx, y, Math.Min(cw, Intrinsic(child)), True)
+                    LayoutBox(child, cx, y, Math.Min(cw, Intrinsic(child)), True, cssHeight)
                 End If
                 Dim free = cw - child.Bounds.Width - child.Margin.Horizontal
                 If align = "center" OrElse (Not isFlex AndAlso box.Css("text-align") = "center") Then child.Offset(free \ 2, 0)
@@ -447,7 +479,7 @@ Namespace DevExpress.Utils.Html
             Next
             Dim used = y - cy
             If isFlex AndAlso cssHeight.HasValue AndAlso box.Css("justify-content") = "center" Then
-                For Each child In box.Children
+                For Each child In box.Children.Where(Function(c) Not c.IsAbsolute)
                     child.Offset(0, (cssHeight.Value - used) \ 2)
                 Next
             End If
@@ -455,7 +487,7 @@ Namespace DevExpress.Utils.Html
         End Function
 
         Private Function LayoutRow(box As HtmlBox, cx As Integer, cy As Integer, cw As Integer, cssHeight As Integer?) As Integer
-            Dim items = box.Children
+            Dim items = box.Children.Where(Function(c) Not c.IsAbsolute).ToList()
             If items.Count = 0 Then Return 0
             Dim sizes = items.Select(Function(c) Math.Min(cw, Intrinsic(c))).ToArray()
             Dim grows = items.Select(Function(c) If(Px(c.Css("flex-grow"), 0), 0)).ToArray()
@@ -478,7 +510,7 @@ Namespace DevExpress.Utils.Html
             End If
             Dim x = 0
             For i = 0 To items.Count - 1
-                LayoutBox(items(i), cx + x, cy, sizes(i), True)
+                LayoutBox(items(i), cx + x, cy, sizes(i), True, cssHeight)
                 x += sizes(i)
             Next
             Dim lineHeight = items.Max(Function(c) c.Bounds.Height + c.Margin.Vertical)

@@ -6,7 +6,7 @@ Namespace DevExpress.Utils.Html
         Friend Template As String = String.Empty
         Friend Styles As String = String.Empty
 
-        Public Sub New()
+        Friend Sub New()
         End Sub
 
         Public Sub New(template As String, styles As String)

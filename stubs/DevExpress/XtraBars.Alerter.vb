@@ -65,12 +65,11 @@ Namespace DevExpress.XtraBars.Alerter
             TopMost = True
             StartPosition = FormStartPosition.Manual
             BackColor = Color.White
-            content.Images = owner.HtmlImages
             content.HtmlTemplate.Set(owner.HtmlTemplate.Template, owner.HtmlTemplate.Styles)
             content.DataContext = info
             content.Dock = DockStyle.Fill
             Controls.Add(content)
-            ClientSize = New Size(width, Math.Max(60, content.ContentHeight(width)))
+            ClientSize = New Size(width, Math.Max(60, content.ContentHeight(width, Nothing)))
             AddHandler content.ElementMouseClick, AddressOf ContentClicked
             closeTimer.Interval = Math.Max(1000, owner.AutoFormDelay)
             AddHandler closeTimer.Tick, Sub(s, e) Close()
@@ -143,6 +142,7 @@ Namespace DevExpress.XtraBars.Alerter
         Public Sub Show(owner As Form, info As AlertInfo)
             Dim widthArgs As New AlertFormWidthEventArgs With {.Width = 350}
             RaiseEvent GetDesiredAlertFormWidth(Me, widthArgs)
+            openForms.RemoveAll(Function(f) f.IsDisposed)
             If FormMaxCount > 0 AndAlso openForms.Count >= FormMaxCount Then openForms(0).Close()
             Dim popup As New AlertHtmlPopupForm(Me, info, widthArgs.Width)
             Dim area = If(owner IsNot Nothing, Screen.FromControl(owner), Screen.PrimaryScreen).WorkingArea

@@ -266,7 +266,8 @@ Namespace DevExpress.XtraEditors
         End Property
     End Class
 
-    ''' <summary>A PictureBox. SizeMode Zoom fits the image; Squeeze fits it only when it is larger than the box.</summary>
+    ''' <summary>A PictureBox (framed only with BorderStyle Simple). SizeMode Zoom fits the image; Squeeze fits
+    ''' it only when it is larger than the box.</summary>
     Public Class PictureEdit
         Inherits PictureBox
         Implements BaseEdit
@@ -307,7 +308,7 @@ Namespace DevExpress.XtraEditors
 
         Private Sub ApplyProperties()
             Properties.Appearance.ApplyTo(Me)
-            MyBase.BorderStyle = ToWinForms(Properties.BorderStyle)
+            MyBase.BorderStyle = If(Properties.BorderStyle = BorderStyles.Simple, System.Windows.Forms.BorderStyle.FixedSingle, System.Windows.Forms.BorderStyle.None)
             Dim img = MyBase.Image
             Dim fits = img IsNot Nothing AndAlso img.Width <= ClientSize.Width AndAlso img.Height <= ClientSize.Height
             SizeMode = If(Properties.SizeMode = PictureSizeMode.Squeeze AndAlso fits, PictureBoxSizeMode.CenterImage, PictureBoxSizeMode.Zoom)

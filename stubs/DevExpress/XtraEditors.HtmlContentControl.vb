@@ -1,5 +1,6 @@
 ' Stand-in for DevExpress (namespace DevExpress.XtraEditors), written from EvraVik's call sites, not from DevExpress's code.
-' HtmlContentControl shows its HtmlTemplate filled from DataContext (see HtmlView in Utils.Html.vb).
+' HtmlContentControl shows its HtmlTemplate filled from DataContext (see HtmlView in Utils.Html.Renderer.vb);
+' clicking raises ElementMouseClick with the id of the element under the mouse ("" for one without an id).
 ' It grows taller when the rendered content needs more room than the height it was given.
 Imports DevExpress.Utils
 Imports DevExpress.Utils.Html
@@ -12,7 +13,8 @@ Namespace DevExpress.XtraEditors
 
         Private view As HtmlView
         Private context As Object
-        Private laidOutWidth As Integer = -1
+        Private laidOut As Size
+        Private fittedWidth As Integer = -1
 
         Public Sub New()
             SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.UserPaint Or ControlStyles.ResizeRedraw, True)
@@ -22,9 +24,6 @@ Namespace DevExpress.XtraEditors
         Public ReadOnly Property HtmlTemplate As New HtmlTemplate()
         Public Property AllowContentSelection As DefaultBoolean
         Public Event ElementMouseClick(sender As Object, e As DxHtmlElementMouseEventArgs)
-
-        ''' <summary>Images the template's img src may name (an SvgImageCollection key).</summary>
-        Friend Property Images As Object
 
         Public Property AllowFocus As Boolean
             Get
@@ -47,7 +46,7 @@ Namespace DevExpress.XtraEditors
 
         ''' <summary>Reads the DataContext again and redraws.</summary>
         Public Sub RefreshDataContext()
-            laidOutWidth = -1
+            laidOut = Size.Empty
             FitHeight()
             Invalidate()
         End Sub
@@ -63,30 +62,31 @@ Namespace DevExpress.XtraEditors
             RefreshDataContext()
         End Sub
 
-        ''' <summary>The height the content needs at the given width.</summary>
-        Friend Function ContentHeight(width As Integer) As Integer
+        ''' <summary>The height the content reaches at the given width (and height, for percent heights).</summary>
+        Friend Function ContentHeight(width As Integer, height As Integer?) As Integer
             If view Is Nothing Then Return 0
-            laidOutWidth = -1
+            laidOut = Size.Empty
             Using bmp As New Bitmap(1, 1), g = Graphics.FromImage(bmp)
-                Return view.Layout(g, context, Images, width, Font, ForeColor)
+                Return view.Layout(g, context, width, height, Font, ForeColor)
             End Using
         End Function
 
         Private Sub EnsureLayout(g As Graphics)
-            If view Is Nothing OrElse laidOutWidth = ClientSize.Width Then Return
-            view.Layout(g, context, Images, ClientSize.Width, Font, ForeColor)
-            laidOutWidth = ClientSize.Width
+            If view Is Nothing OrElse laidOut = ClientSize Then Return
+            view.Layout(g, context, ClientSize.Width, ClientSize.Height, Font, ForeColor)
+            laidOut = ClientSize
         End Sub
 
         Private Sub FitHeight()
             If view Is Nothing OrElse Dock = DockStyle.Fill OrElse ClientSize.Width <= 0 Then Return
-            Dim needed = ContentHeight(ClientSize.Width)
+            fittedWidth = ClientSize.Width
+            Dim needed = ContentHeight(ClientSize.Width, ClientSize.Height)
             If needed > ClientSize.Height Then Height += needed - ClientSize.Height
         End Sub
 
         Protected Overrides Sub OnSizeChanged(e As EventArgs)
             MyBase.OnSizeChanged(e)
-            If ClientSize.Width <> laidOutWidth Then FitHeight()
+            If ClientSize.Width <> fittedWidth Then FitHeight()
         End Sub
 
         Protected Overrides Sub OnPaint(e As PaintEventArgs)

@@ -83,7 +83,7 @@ Namespace DevExpress.XtraEditors
                     view = New HtmlView(HtmlTemplates(0))
                     views(HtmlTemplates(0)) = view
                 End If
-                view.Layout(e.Graphics, item, Nothing, e.Bounds.Width, Font, ForeColor)
+                view.Layout(e.Graphics, item, e.Bounds.Width, e.Bounds.Height, Font, ForeColor)
                 view.Paint(e.Graphics, e.Bounds.Location)
             Else
                 Dim fore = If(args.Appearance.ForeColor.IsEmpty, ForeColor, args.Appearance.ForeColor)

@@ -341,6 +341,16 @@ Namespace DevExpress.XtraEditors
         Public ReadOnly Property Appearance As New AppearanceObject()
         Public Shadows Event Scroll(sender As Object, e As XtraScrollEventArgs)
 
+        ''' <summary>As in Windows Forms: minus the scroll offsets (Mono's own getter adds the Padding).</summary>
+        Public Shadows Property AutoScrollPosition As Point
+            Get
+                Return New Point(-HorizontalScroll.Value, -VerticalScroll.Value)
+            End Get
+            Set(value As Point)
+                MyBase.AutoScrollPosition = value
+            End Set
+        End Property
+
         Private Sub RaiseScroll(type As ScrollEventType, oldValue As Integer, newValue As Integer)
             lastValue = newValue
             RaiseEvent Scroll(Me, New XtraScrollEventArgs(type, oldValue, newValue))
