@@ -149,9 +149,9 @@ Private Sub ListBoxUyeler_CustomDrawItem(sender As Object, e As DevExpress.XtraE
         Me.Text = "Grup Detayları"
 
         ' --- Header info labels ---
-        Me.labelgrupadi.AutoSizeMode = DevExpress.XtraEditors.LabelAutoSizeMode.None
+        Me.labelgrupadi.AutoSizeMode = DevExpress.XtraEditors.LabelAutoSizeMode.Vertical
         ' A fixed width of 330 with no wrapping ends at x=334 and keeps the name clear of the
-        ' photo at x=380.
+        ' photo at x=380; the height follows the text, so the name line under the heading shows.
         Me.labelgrupadi.Width = 330
         Me.labelgrupadi.Appearance.Font = New Drawing.Font("Segoe UI Semibold", 10.5!, FontStyle.Bold)
         Me.labelgrupadi.Appearance.TextOptions.WordWrap = DevExpress.Utils.WordWrap.NoWrap

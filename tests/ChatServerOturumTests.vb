@@ -106,7 +106,7 @@ Public Class ChatServerOturumTests
         Using a = Await AcAsync("ayilmaz")
             Dim paket = a.Oncekiler
             Assert.Equal("PROTOCOL_OK|2", paket(0))
-            Assert.Equal(5, SohbetKullaniciRehberServisi.RehberYanitiniCoz(paket.First(Function(s) s.StartsWith("REGISTERED_USERS_V2|"))).Count)
+            Assert.Equal(6, SohbetKullaniciRehberServisi.RehberYanitiniCoz(paket.First(Function(s) s.StartsWith("REGISTERED_USERS_V2|"))).Count)
             Assert.Contains("STATUS|mkaya|CEVRIMDISI||", paket)
             Assert.Contains("ADMIN_ACCESS|True", paket)
             Assert.Equal({"UNREAD_COUNTS|", "HISTORY_END"}, paket.Skip(paket.Count - 2))

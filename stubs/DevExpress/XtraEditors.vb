@@ -166,9 +166,12 @@ Namespace DevExpress.XtraEditors
 
         Private Sub FitHeight()
             If sizeMode <> LabelAutoSizeMode.Vertical OrElse Width <= 0 Then Return
-            Dim textHeight = TextRenderer.MeasureText(If(Text.Length = 0, " ", Text), Font, New Size(Math.Max(1, Width - Padding.Horizontal), Integer.MaxValue), TextFormatFlags.WordBreak).Height
-            Height = textHeight + Padding.Vertical
+            Height = TextHeight(Width)
         End Sub
+
+        Private Function TextHeight(w As Integer) As Integer
+            Return TextRenderer.MeasureText(If(Text.Length = 0, " ", Text), Font, New Size(Math.Max(1, w - Padding.Horizontal), Integer.MaxValue), TextFormatFlags.WordBreak).Height + Padding.Vertical
+        End Function
 
         Protected Overrides Sub OnTextChanged(e As EventArgs)
             MyBase.OnTextChanged(e)
@@ -180,9 +183,11 @@ Namespace DevExpress.XtraEditors
             FitHeight()
         End Sub
 
-        Protected Overrides Sub OnSizeChanged(e As EventArgs)
-            MyBase.OnSizeChanged(e)
-            FitHeight()
+        ' The height is fitted as the bounds are set, not from OnSizeChanged: under Mono a resize made
+        ' inside OnSizeChanged is lost once the window exists, and later heights are then ignored.
+        Protected Overrides Sub SetBoundsCore(x As Integer, y As Integer, width As Integer, height As Integer, specified As BoundsSpecified)
+            If sizeMode = LabelAutoSizeMode.Vertical AndAlso width > 0 Then height = TextHeight(width)
+            MyBase.SetBoundsCore(x, y, width, height, specified)
         End Sub
     End Class
 
