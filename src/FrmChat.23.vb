@@ -166,7 +166,7 @@ Partial Public Class FrmChat
 
     ''' <summary>
     ''' Stacks, top to bottom, the reply bar (while a reply is set), the pending-file bar (while a
-    ''' file waits and no upload runs) and the text box, whose height follows its line count up to
+    ''' file waits or uploads) and the text box, whose height follows its line count up to
     ''' five lines. The buttons line up right of the text box from the right edge, the poll button
     ''' only in groups. panel1 is then resized to fit, and the guard stops that resize from
     ''' re-entering.
@@ -184,7 +184,7 @@ Partial Public Class FrmChat
                 replyComposerClose.Location = New Point(replyComposerBar.Width - 42, 8)
                 top += replyComposerBar.Height + 6
             End If
-            If Not String.IsNullOrWhiteSpace(pendingAttachmentPath) AndAlso Not sendingAttachment Then
+            If Not String.IsNullOrWhiteSpace(pendingAttachmentPath) Then
                 pendingAttachmentBar.SetBounds(18, top, width - 36, pendingAttachmentBar.Height)
                 pendingAttachmentName.Width = pendingAttachmentBar.Width - 98
                 pendingAttachmentMeta.Width = pendingAttachmentName.Width

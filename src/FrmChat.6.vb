@@ -484,9 +484,10 @@ Partial Public Class FrmChat
 
 
     Private Sub TxtMessage_KeyDown(sender As Object, e As KeyEventArgs)
-        ' A plain Enter while the mention popup is open is left unhandled, so it does not send the
-        ' message. Ctrl+Enter still inserts a newline.
-        If e.KeyCode = Keys.Enter AndAlso Not e.Control AndAlso mentionPopup IsNot Nothing AndAlso mentionPopup.Visible Then
+        ' A plain Enter while the mention popup is open, or already taken by it (its handler runs
+        ' first and closes it), is left unhandled, so it does not send the message. Ctrl+Enter
+        ' still inserts a newline.
+        If e.KeyCode = Keys.Enter AndAlso Not e.Control AndAlso (e.Handled OrElse mentionPopup IsNot Nothing AndAlso mentionPopup.Visible) Then
             Return
         End If
         If e.KeyCode = Keys.Enter Then

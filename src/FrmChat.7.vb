@@ -195,10 +195,10 @@ Partial Public Class FrmChat
                                                 ' drops below 180. For example, an 800-pixel bar
                                                 ' gives 800 - 452 = 348.
                                                 pinnedPreviewLabel.Size = New Size(Math.Max(180, pinnedMessageBar.Width - 452), 18)
-                                                previousPinnedButton.Location = New Point(pinnedMessageBar.Width - 168, 16)
-                                                nextPinnedButton.Location = New Point(pinnedMessageBar.Width - 128, 16)
-                                                goToPinnedButton.Location = New Point(pinnedMessageBar.Width - 84, 16)
-                                                pinnedCounterLabel.Location = New Point(pinnedMessageBar.Width - 70, 41)
+                                                previousPinnedButton.Location = New Point(pinnedMessageBar.Width - 184, 16)
+                                                nextPinnedButton.Location = New Point(pinnedMessageBar.Width - 144, 16)
+                                                goToPinnedButton.Location = New Point(pinnedMessageBar.Width - 100, 16)
+                                                pinnedCounterLabel.Location = New Point(pinnedMessageBar.Width - 236, 21)
                                             End Sub
 
         conversation.Controls.Add(pinnedMessageBar)

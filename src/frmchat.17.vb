@@ -72,7 +72,6 @@ Partial Public Class FrmChat
         pendingAttachmentProgress.Position = 0
         pendingAttachmentProgress.Visible = True
         buttonsend.Enabled = False
-        pendingAttachmentBar.Visible = False
         UpdateComposerLayout()
 
         Try
@@ -81,6 +80,7 @@ Partial Public Class FrmChat
                 ' The pending path is cleared only on success. After a cancel, a failure or a
                 ' rejected file it stays set, so pressing send retries the same file.
                 pendingAttachmentPath = Nothing
+                pendingAttachmentBar.Visible = False
             End If
         Catch ex As OperationCanceledException
             pendingAttachmentMeta.Text = "Gönderim iptal edildi · Tekrar göndermek için gönder düğmesine basın"

@@ -202,6 +202,19 @@ Public Class ChatServerOturumTests
     End Function
 
     <Fact>
+    Public Async Function GecmisSayfasindanSonraSabitlerGelir() As Task
+        Using a = Await AcAsync("ayilmaz")
+            a.MesajYaz("mkaya", "Gündem")
+            a.Bekle("1|")
+            a.Yaz("PIN_MESSAGE|1|True")
+            a.Bekle("PIN_CHANGED|")
+            a.Yaz(SohbetSecimServisi.GecmisKomutuOlustur("mkaya", 0, 20))
+            a.Bekle("HISTORY_PAGE_END|")
+            Assert.Equal("PIN_CHANGED|1|True", a.Bekle("PIN_CHANGED|"))
+        End Using
+    End Function
+
+    <Fact>
     Public Async Function TemizlenenSohbetYalnizcaTemizleyenIcinGizlenir() As Task
         Using a = Await AcAsync("ayilmaz"), m = Await AcAsync("mkaya")
             a.MesajYaz("mkaya", "Fatura hazır")

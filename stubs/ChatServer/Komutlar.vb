@@ -320,6 +320,10 @@ Partial Public NotInheritable Class Sunucu
         For Each m In sayfa.Where(Function(x) Ayni(x.Gonderen, o.Kod) AndAlso x.Teslim.Count > 0 AndAlso x.Okuma.Count = 0)
             Gonder(o, "DELIVERY_RECEIPT|" & m.Id.ToString())
         Next
+        ' The client takes pins only from PIN_CHANGED, not from the line's PIN field.
+        For Each m In sayfa.Where(Function(x) x.Sabit)
+            Gonder(o, "PIN_CHANGED|" & m.Id.ToString() & "|True")
+        Next
     End Sub
 
     ''' <summary>SEARCH|b64(q) and CHAT_SEARCH|target|b64(q) → _BEGIN, _RESULT|b64(message line)*, _END.</summary>

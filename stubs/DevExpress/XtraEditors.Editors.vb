@@ -326,9 +326,20 @@ Namespace DevExpress.XtraEditors
 
         Public Sub New()
             AddHandler Properties.Changed, Sub(s, e) ApplyProperties()
+            SetStyle(ControlStyles.UserPaint Or ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, True)
         End Sub
 
         Public ReadOnly Property Properties As New RepositoryItemProgressBar()
+
+        ''' <summary>A flat fill, as DevExpress draws it: Mono's sunken border and blocks leave nothing of
+        ''' the 4-pixel bars the program uses.</summary>
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            e.Graphics.Clear(Color.FromArgb(226, 232, 240))
+            Dim filled = CInt(Width * CDbl(Value - Minimum) / Math.Max(1, Maximum - Minimum))
+            Using brush As New SolidBrush(Color.FromArgb(37, 99, 235))
+                e.Graphics.FillRectangle(brush, 0, 0, filled, Height)
+            End Using
+        End Sub
 
         Private ReadOnly Property BaseProperties As RepositoryItem Implements BaseEdit.Properties
             Get

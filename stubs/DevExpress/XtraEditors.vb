@@ -446,6 +446,14 @@ Namespace DevExpress.XtraEditors
         Private Sub EndInit() Implements ISupportInitialize.EndInit
         End Sub
 
+        ''' <summary>Windows moves the focus on when a panel holding it is hidden; Mono leaves it on the
+        ''' hidden child, where the form's keys (Escape in selection mode) no longer arrive.</summary>
+        Protected Overrides Sub SetVisibleCore(value As Boolean)
+            Dim hadFocus = Not value AndAlso ContainsFocus
+            MyBase.SetVisibleCore(value)
+            If hadFocus AndAlso Parent IsNot Nothing Then Parent.SelectNextControl(Me, True, True, True, True)
+        End Sub
+
         Protected Overrides Sub OnPaint(e As PaintEventArgs)
             MyBase.OnPaint(e)
             If border = BorderStyles.NoBorder Then Return
