@@ -21,6 +21,13 @@ Imports DevExpress.XtraPdfViewer
 Partial Public Class FrmChat
     Inherits DevExpress.XtraEditors.XtraForm
 
+    ''' <summary>
+    ''' The unread count at the user's pick and the message the new-messages separator found, kept
+    ''' for the refreshes that follow (the server zeroes the count once the conversation is read).
+    ''' </summary>
+    Private secimdekiOkunmamisSayisi As Integer
+    Private yeniMesajlarAyiriciId As Integer
+
     Private Sub lstusers_SelectedIndexChanged(sender As Object, e As EventArgs)
         If sohbetSecimOlayiniBastir Then Return
         Dim oncekiAktifSohbet = aktifsohbetkullanicisi
@@ -182,7 +189,11 @@ Partial Public Class FrmChat
         UpdatePinnedMessageBar()
         ' The unread count is read here, before ClearUnreadBadge further down, so the new-messages
         ' separator is placed using the count from before this selection cleared it.
-        Dim okunmamisSayisi = okunmamisMesajServisi.SayiyiGetir(adi)
+        If sender IsNot Nothing Then
+            secimdekiOkunmamisSayisi = okunmamisMesajServisi.SayiyiGetir(adi)
+            yeniMesajlarAyiriciId = 0
+        End If
+        Dim okunmamisSayisi = secimdekiOkunmamisSayisi
 
         If Not writer Is Nothing Then
             Dim read As String = "READ_CONVERSATION|" & adi
@@ -241,8 +252,8 @@ Partial Public Class FrmChat
             .ThenByDescending(Function(m) m.mesajid) _
             .ToList()
 
-        Dim okunmamisMesajId As Integer = 0
-        If okunmamisSayisi > 0 AndAlso String.IsNullOrWhiteSpace(aramaMetni) Then
+        Dim okunmamisMesajId As Integer = If(String.IsNullOrWhiteSpace(aramaMetni), yeniMesajlarAyiriciId, 0)
+        If okunmamisMesajId = 0 AndAlso okunmamisSayisi > 0 AndAlso String.IsNullOrWhiteSpace(aramaMetni) Then
             ' Messages are newest first, so Take keeps the newest N incoming messages; re-sorting
             ' them ascending makes the first one the oldest unread. For example, a count of 3 with
             ' incoming ids 10, 11, 12 and 13 takes 13, 12 and 11, and the separator goes above 11.
@@ -255,6 +266,8 @@ Partial Public Class FrmChat
 
             If okunmamisKarsiMesajlar.Count > 0 Then
                 okunmamisMesajId = okunmamisKarsiMesajlar(0).mesajid
+                ' Found once the first page is in, it stays put while new messages arrive.
+                If historyPage.Initialized Then yeniMesajlarAyiriciId = okunmamisMesajId
             End If
         End If
 

@@ -62,6 +62,7 @@ Partial Public Class FrmChat
         ' ShowEmptyConversationState sizes this card to the message area and adds it there.
         emptyConversationContent = New HtmlContentControl With {
             .BackColor = ArayuzTemasi.Canvas,
+            .Margin = New Padding(0),
             .AllowFocus = False,
             .TabStop = False,
             .Tag = "EMPTY_CONVERSATION"

@@ -301,6 +301,8 @@ Partial Public Class FrmChat
 
                           ' Restores the same 7 s delay that the configuration sets.
                           alertControl1.AutoFormDelay = 7000
+                          ' The alert names the sender as the list does, by display name.
+                          result.SenderCode = GetDisplayName(result.SenderCode)
                           ShowBrandedAlert(result.Baslik, result.Icerik, "Bilgilendirme", result.ConversationKey)
                           BildirimSesiCal()
                       End Sub, Action))

@@ -75,7 +75,7 @@ Partial Public Class FrmChat
         ' and 121 stays.
         Dim removedMessageIds = tumMesajgecmisi _
             .Where(Function(message) message IsNot Nothing _
-                AndAlso String.Equals(message.alici, target, StringComparison.OrdinalIgnoreCase) _
+                AndAlso IsMessageInConversation(message, target) _
                 AndAlso (clearUntilMessageId <= 0 OrElse message.mesajid <= clearUntilMessageId)) _
             .Select(Function(message) message.mesajid) _
             .ToList()
@@ -91,10 +91,8 @@ Partial Public Class FrmChat
 
             ' Search lists are pruned only when something was removed from history, and then for
             ' the whole target conversation.
-            serverSearchResults.RemoveAll(Function(message) message IsNot Nothing _
-                AndAlso String.Equals(message.alici, target, StringComparison.OrdinalIgnoreCase))
-            conversationSearchResults.RemoveAll(Function(message) message IsNot Nothing _
-                AndAlso String.Equals(message.alici, target, StringComparison.OrdinalIgnoreCase))
+            serverSearchResults.RemoveAll(Function(message) IsMessageInConversation(message, target))
+            conversationSearchResults.RemoveAll(Function(message) IsMessageInConversation(message, target))
         End If
 
         okunmamisMesajServisi.Temizle(target)

@@ -204,11 +204,13 @@ Partial Public Class FrmChat
         conversation.Controls.Add(pinnedMessageBar)
         conversation.Controls.Add(selectionActionBar)
         ' These calls set the bars' child order relative to the header. Docked controls are laid
-        ' out by child index, so this order decides how the header, the selection bar and the
-        ' pinned bar stack.
+        ' out from the last child index to the first, so the header stacks on top, then the
+        ' selection bar and the pinned bar, and the message flow, brought to the front last,
+        ' fills what is left.
         conversation.Controls.SetChildIndex(panelChatHeader, 0)
-        conversation.Controls.SetChildIndex(selectionActionBar, 1)
-        conversation.Controls.SetChildIndex(pinnedMessageBar, 2)
+        conversation.Controls.SetChildIndex(selectionActionBar, 0)
+        conversation.Controls.SetChildIndex(pinnedMessageBar, 0)
+        conversation.Controls.SetChildIndex(flowMessage, 0)
     End Sub
 
     Private Sub EnterSelectionMode(initialMessageId As Integer)

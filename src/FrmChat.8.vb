@@ -9,18 +9,20 @@ Partial Public Class FrmChat
 
 #Region "Yaşam Döngüsü"
     ''' <summary>
-    ''' Shutdown order matters. The closing flag goes first, the typing stop and queue save run
-    ''' while the connection fields are still set, timers stop next, and the connection closes last.
+    ''' Shutdown order matters. The typing stop goes first, then the closing flag, the queue save
+    ''' runs while the connection fields are still set, timers stop next, and the connection closes
+    ''' last.
     ''' </summary>
     Private Sub ShutdownClientSession()
+        If yazmaDurumServisi IsNot Nothing Then
+            ' Runs before client, reader and writer are cleared below, and before the closing flag,
+            ' which makes QueueProtocolWrite drop every command.
+            SendTypingSignal("STOP_TYPING", yazmaDurumServisi.EndLocalTyping())
+        End If
+
         ' Set before anything is closed. ScheduleReconnect and its queued callback both check this
         ' flag, so a receive loop that ends because of the Close below does not start a reconnect.
         applicationClosing = True
-
-        If yazmaDurumServisi IsNot Nothing Then
-            ' Runs before client, reader and writer are cleared below.
-            SendTypingSignal("STOP_TYPING", yazmaDurumServisi.EndLocalTyping())
-        End If
 
         ' Pending outgoing messages are saved before the connection is torn down.
         gidenMesajKuyrugu.Save()
@@ -36,6 +38,9 @@ Partial Public Class FrmChat
         If aktifSohbetCanliYenilemeZamanlayicisi IsNot Nothing Then aktifSohbetCanliYenilemeZamanlayicisi.Stop()
         If initialRosterFallbackTimer IsNot Nothing Then initialRosterFallbackTimer.Stop()
         If bildirimToplamaServisi IsNot Nothing Then bildirimToplamaServisi.Dispose()
+
+        ' Commands already queued, the typing stop among them, are written before the close.
+        protocolWriteTail.Wait(1000)
 
         ' The fields are copied to locals and set to Nothing before closing. Code that checks them
         ' for Nothing, such as the history watchdog's writer check, stops using the connection

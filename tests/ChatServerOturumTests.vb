@@ -123,11 +123,25 @@ Public Class ChatServerOturumTests
     End Function
 
     <Fact>
+    Public Async Function OturumSunucuYenidenBaslayincaGecerliKalir() As Task
+        Dim giris = Await SohbetKimlikDogrulamaServisi.KimlikDogrulaAsync("mkaya", "Mehmet.2024")
+        Dispose()
+        Dim yeni As New ChatServer.Sunucu()
+        yeni.Start(SohbetSunucuBaglantisi.Port, Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "kullanicilar.txt"))
+        Try
+            Assert.Equal("PROTOCOL_OK|2", SohbetBaglantiServisi.OpenAuthenticated("mkaya", giris.OturumAnahtari, 2, "x").Reader.ReadLine())
+        Finally
+            yeni.Stop()
+        End Try
+    End Function
+
+    <Fact>
     Public Async Function MesajOnayTeslimVeAyniIstegeTekMesaj() As Task
         Using a = Await AcAsync("ayilmaz"), m = Await AcAsync("mkaya")
             Dim komut = a.MesajYaz("mkaya", "Toplantı saat 14:00")
             Assert.Equal("SEND_ACK|" & komut.Split("|"c)(1), a.Bekle("SEND_ACK|"))
             Assert.StartsWith("1|ayilmaz|mkaya|Toplantı saat 14:00|", m.Bekle("1|"))
+            Assert.Equal("UNREAD_COUNTS|" & B64("ayilmaz") & ",1", m.Bekle("UNREAD_COUNTS|"))
             a.Bekle("1|ayilmaz|mkaya|")
             a.Bekle("DELIVERY_RECEIPT|1")
             a.Yaz(komut)

@@ -139,6 +139,13 @@ Public Class FrmChatDispatchTests
     End Sub
 
     <Fact>
+    Public Sub ConversationCleared_KisiSohbetindeGelenMesajlariDaSiler()
+        Satir(MesajSatiri(12, "veli", kod, "gelen"))
+        Satir("CONVERSATION_CLEARED|" & B64("veli") & "|12")
+        Assert.Null(Mesaj(12))
+    End Sub
+
+    <Fact>
     Public Sub GroupCreated_RolleriYetkiyeYazar_RemovedGroupGondermeyiKapatir()
         Satir("GROUP_CREATED|GRP_7|Satış|veli|2026-01-02T10:00:00|veli," & kod & ",ayse|True|" & kod & ":YONETICI")
         Dim yetki = CType(Alan("grupYetkiServisi"), GrupYetkiServisi)

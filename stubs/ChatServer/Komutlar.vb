@@ -76,13 +76,14 @@ Partial Public NotInheritable Class Sunucu
     End Function
 
     Private Function YeniMesaj(gonderen As String, alici As String, metin As String, tip As String, yanitId As Integer) As Mesaj
-        Dim m As New Mesaj With {.Id = mesajlar.Count + 1, .Gonderen = gonderen, .Alici = alici, .Metin = metin, .Tip = tip, .YanitId = yanitId, .Tarih = DateTime.Now}
+        Dim m As New Mesaj With {.Id = IlkMesajId + mesajlar.Count + 1, .Gonderen = gonderen, .Alici = alici, .Metin = metin, .Tip = tip, .YanitId = yanitId, .Tarih = DateTime.Now}
         mesajlar.Add(m)
         Return m
     End Function
 
     Private Function MesajBul(id As Integer) As Mesaj
-        Return If(id >= 1 AndAlso id <= mesajlar.Count, mesajlar(id - 1), Nothing)
+        Dim sira = id - IlkMesajId
+        Return If(sira >= 1 AndAlso sira <= mesajlar.Count, mesajlar(sira - 1), Nothing)
     End Function
 
     Private Function Katilimcilar(m As Mesaj) As List(Of String)
@@ -115,11 +116,12 @@ Partial Public NotInheritable Class Sunucu
         Return cikarilanlar(kod)
     End Function
 
-    ''' <summary>Each participant gets the line in their own view; online recipients count as delivered.</summary>
+    ''' <summary>Each participant gets the line in their own view, recipients their new UNREAD_COUNTS; online recipients count as delivered.</summary>
     Private Sub MesajiDagit(m As Mesaj)
         Dim teslimEdildi = False
         For Each kod In Katilimcilar(m)
             KullaniciyaGonder(kod, m.Satir(kod))
+            If Not Ayni(kod, m.Gonderen) Then KullaniciyaGonder(kod, OkunmamisSatiri(kod))
             If Not Ayni(kod, m.Gonderen) AndAlso CevrimiciMi(kod) AndAlso Not m.Teslim.ContainsKey(kod) Then
                 m.Teslim(kod) = DateTime.Now
                 teslimEdildi = True

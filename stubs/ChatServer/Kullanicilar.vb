@@ -39,6 +39,11 @@ Public NotInheritable Class Kullanici
         Return String.Join(",", B64(Kod), B64(Ad), B64(Departman), B64(Unvan), Convert.ToBase64String(Fotograf))
     End Function
 
+    ''' <summary>The session token: fixed per user, so the client's reconnect (SESSION) still succeeds after a server restart.</summary>
+    Public Function Anahtar() As String
+        Return Ozet(Encoding.UTF8.GetBytes(Kod & "|" & Sifre))
+    End Function
+
     Public Function ProfilSatiri() As String
         Return String.Join("|", "USER_PROFILE", B64(Kod), B64(Ad), B64(Departman), B64(Eposta), B64(Unvan), B64(Aciklama), Convert.ToBase64String(Fotograf))
     End Function

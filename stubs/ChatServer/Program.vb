@@ -9,7 +9,7 @@ Module Program
         Dim port As Integer
         If args.Length = 0 OrElse Not Integer.TryParse(args(0), port) Then port = Integer.Parse(If(ConfigurationManager.AppSettings("Port"), "3080"))
         Dim dosya = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, If(ConfigurationManager.AppSettings("UsersFile"), "kullanicilar.txt"))
-        Dim sunucu As New Sunucu()
+        Dim sunucu As New Sunucu() With {.IlkMesajId = CInt((DateTime.UtcNow - New DateTime(2024, 1, 1)).TotalSeconds)}
         sunucu.Start(port, dosya)
         Console.WriteLine("Sohbet sunucusu 127.0.0.1:" & port.ToString() & " adresinde dinliyor. Kullanıcılar: " & dosya)
         Thread.Sleep(Timeout.Infinite)

@@ -26,7 +26,7 @@ Public NotInheritable Class Sunucu
     Private ReadOnly durumlar As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly ozelDurumlar As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly sonGorulme As New Dictionary(Of String, DateTime)(StringComparer.OrdinalIgnoreCase)
-    ''' <summary>Message id n is at index n - 1; messages are never removed.</summary>
+    ''' <summary>Message id IlkMesajId + n is at index n - 1; messages are never removed.</summary>
     Private ReadOnly mesajlar As New List(Of Mesaj)
     ''' <summary>"user|requestId" of SEND_B64 and SCHEDULE_B64 lines already taken.</summary>
     Private ReadOnly istekler As New HashSet(Of String)(StringComparer.Ordinal)
@@ -42,6 +42,9 @@ Public NotInheritable Class Sunucu
     Private ReadOnly hataZamanlari As New List(Of DateTime)
     Private sonGrupId As Integer
     Private sonAnketId As Integer
+    ''' <summary>Message ids go on after this one (0: from 1). The program sets it from the clock, so a
+    ''' restarted server hands out no id a still running client already holds.</summary>
+    Public IlkMesajId As Integer
 
     Private NotInheritable Class Oturum
         Public ReadOnly Kod As String
@@ -69,6 +72,7 @@ Public NotInheritable Class Sunucu
     Public Sub Start(port As Integer, kullaniciDosyasi As String)
         For Each k In Kullanici.DosyadanYukle(kullaniciDosyasi)
             kullanicilar(k.Kod) = k
+            anahtarlar(k.Anahtar()) = k.Kod
         Next
         dinleyici = New TcpListener(IPAddress.Loopback, port)
         ' A restart (or the next test) can bind the port while old connections linger.
@@ -192,7 +196,7 @@ Public NotInheritable Class Sunucu
         Return "REGISTERED_USERS_V2|" & String.Join(";", kullanicilar.Values.Select(Function(k) k.RehberSatiri()))
     End Function
 
-    ''' <summary>AUTH_OK with a new token, then the directory and the user's profile.</summary>
+    ''' <summary>AUTH_OK with the user's token, then the directory and the user's profile.</summary>
     Private Sub Giris(ag As Stream, kod As String, sifre As String)
         Dim kullanici As Kullanici = Nothing
         SyncLock kilit
@@ -200,8 +204,7 @@ Public NotInheritable Class Sunucu
                 Yaz(ag, "AUTH_FAIL|Kullanıcı kodu veya şifre hatalı.")
                 Return
             End If
-            Dim anahtar = Guid.NewGuid().ToString("N")
-            anahtarlar(anahtar) = kullanici.Kod
+            Dim anahtar = kullanici.Anahtar()
             Yaz(ag, "AUTH_OK|" & anahtar & "|" & kullanici.Kod & "|" & Alan(kullanici.Ad))
             Yaz(ag, RehberSatiri())
             Yaz(ag, kullanici.ProfilSatiri())

@@ -27,6 +27,7 @@ Namespace DevExpress.XtraEditors
         Friend ReadOnly Filter As ListFilter
         Private border As BorderStyles
         Private ReadOnly views As New Dictionary(Of HtmlTemplate, HtmlView)
+        Private mouseUpIndex As Integer = -2
 
         Public Sub New()
             DrawMode = DrawMode.OwnerDrawFixed
@@ -65,6 +66,21 @@ Namespace DevExpress.XtraEditors
         End Sub
 
         Private Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
+
+        ''' <summary>Mono's list box raises SelectedIndexChanged again on the mouse-up of a click on the
+        ''' row already selected; like DevExpress, the event is raised only when the selection changes.</summary>
+        Protected Overrides Sub OnMouseUp(e As MouseEventArgs)
+            mouseUpIndex = SelectedIndex
+            Try
+                MyBase.OnMouseUp(e)
+            Finally
+                mouseUpIndex = -2
+            End Try
+        End Sub
+
+        Protected Overrides Sub OnSelectedIndexChanged(e As EventArgs)
+            If SelectedIndex <> mouseUpIndex Then MyBase.OnSelectedIndexChanged(e)
         End Sub
 
         Protected Overrides Sub OnDrawItem(e As DrawItemEventArgs)
