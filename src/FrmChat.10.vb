@@ -373,8 +373,6 @@ Partial Public Class FrmChat
                         Dim icerik As String = m.mesaj
 
 
-                        If m.silindi Then icerik = "Bu mesaj silindi"
-
                         If Not String.IsNullOrEmpty(m.duzenlenmismesaj) Then
                             icerik = m.duzenlenmismesaj
                         End If
@@ -382,6 +380,8 @@ Partial Public Class FrmChat
                         If m.duzenlendi Then
                             icerik &= " (düzenlendi)"
                         End If
+
+                        If m.silindi Then icerik = "Bu mesaj silindi"
 
                         ' Grup sohbetlerinde mesajın başına gönderenin adı eklenir; başka bir üyenin
                         ' ardışık mesaj dizisinin ilk mesajı ayrıca işaretlenir.

@@ -19,14 +19,14 @@ Partial Public Class FrmChat
     ''' </summary>
     Private Sub KullaniciListesiniFiltrele(searchText As String)
         Dim arama = If(searchText, String.Empty).Trim()
+        Dim destekSatiriGorunur = TECHNICAL_SUPPORT_VISIBLE AndAlso activeConversationFilter = ConversationListFilter.All AndAlso arama.Length = 0
         Dim sira = sohbetSiralamasiServisi.OncelikHaritasiOlustur()
         Dim anahtarlar = gruplistesi.Select(Function(etiket) KullaniciAdiAl(etiket)).
             Concat(eklenenKullanicilar).
             Concat(sonKonusmaZamanlari.Keys.Where(Function(kod) Not SohbetHedefCozumleyicisi.GrupKoduMu(kod))).
             Where(Function(kod) Not String.IsNullOrWhiteSpace(kod) AndAlso
                                 Not kod.Equals(kullaniciAdim, StringComparison.OrdinalIgnoreCase) AndAlso
-                                Not gizlenenSohbetler.Contains(kod) AndAlso
-                                Not (TECHNICAL_SUPPORT_VISIBLE AndAlso IsTechnicalSupportUser(kod))).
+                                Not gizlenenSohbetler.Contains(kod)).
             Distinct(StringComparer.OrdinalIgnoreCase).
             OrderBy(Function(kod) If(sira.ContainsKey(kod), sira(kod), Integer.MaxValue)).
             ThenBy(Function(kod) GetConversationDisplayName(kod), StringComparer.CurrentCultureIgnoreCase).
@@ -40,6 +40,7 @@ Partial Public Class FrmChat
 
         Dim gorunenler = anahtarlar.Where(
             Function(kod)
+                If destekSatiriGorunur AndAlso IsTechnicalSupportUser(kod) Then Return False
                 Select Case activeConversationFilter
                     Case ConversationListFilter.Unread
                         If okunmamisMesajServisi.SayiyiGetir(kod) = 0 Then Return False
@@ -102,7 +103,7 @@ Partial Public Class FrmChat
         Try
             chatItems.RaiseListChangedEvents = False
             chatItems.Clear()
-            If activeConversationFilter = ConversationListFilter.All AndAlso arama.Length = 0 Then AddTechnicalSupportFrontItem()
+            If destekSatiriGorunur Then AddTechnicalSupportFrontItem()
             If aramaSonuclari.Count > 0 AndAlso gorunenler.Count > 0 Then chatItems.Add(bolumOlustur("Sohbetler", gorunenler.Count.ToString() & " sohbet", "☰"))
             For Each kod In gorunenler
                 chatItems.Add(satirOlustur(kod))

@@ -1,4 +1,4 @@
-Option Strict On
+﻿Option Strict On
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net.Mail
@@ -378,7 +378,7 @@ Partial Public Class FrmChat
         If Me.WindowState = FormWindowState.Minimized Then
 
         Else
-
+            ResizeMessageRows()
         End If
 
     End Sub

@@ -56,12 +56,12 @@ Public Class ConversationListTests
             Cagir(form, "RegisterConversationActivity", "veli", ben, False, New DateTime(2024, 1, 1, 10, 0, 0), 1)
             Cagir(form, "RegisterConversationActivity", ben, "GRP_1", False, New DateTime(2024, 1, 1, 11, 0, 0), 2)
             Cagir(form, "KullaniciListesiniFiltrele", "")
-            Assert.Equal("GRP_1,veli,ali", Liste(form))
+            Assert.Equal("destek,GRP_1,veli,ali", Liste(form))
 
             Cagir(form, "RegisterConversationActivity", "can", ben, False, New DateTime(2024, 1, 1, 12, 0, 0), 3)
             Assert.True(Uye(Of Timer)(form, "conversationListRefreshTimer").Enabled)
             Cagir(form, "KullaniciListesiniFiltrele", "")
-            Assert.Equal("can,GRP_1,veli,ali", Liste(form))
+            Assert.Equal("destek,can,GRP_1,veli,ali", Liste(form))
         End Using
     End Sub
 
@@ -72,17 +72,22 @@ Public Class ConversationListTests
             Dim sayaclar = Uye(Of OkunmamisMesajServisi)(form, "okunmamisMesajServisi").Sayaclar
             sayaclar("veli") = 2
             sayaclar("GRP_1") = 1
+            sayaclar("destek") = 1
+            Uye(Of HashSet(Of String))(form, "eklenenKullanicilar").Add("destek")
             Uye(Of HashSet(Of String))(form, "favoriSohbetler").Add("ali")
 
+            ' The support conversation is a plain row wherever its front row is not shown.
             Cagir(form, "SetConversationFilter", Filtre("Unread"))
-            Assert.Equal("GRP_1,veli", Liste(form))
-            Assert.Equal("Okunmamış 2", Uye(Of Control)(form, "btnFilterUnread").Text)
+            Assert.Equal("GRP_1,destek,veli", Liste(form))
+            Assert.Equal("Okunmamış 3", Uye(Of Control)(form, "btnFilterUnread").Text)
             Assert.Equal("Favoriler", Uye(Of Control)(form, "btnFilterFavorites").Text)
             Assert.Equal("Gruplar 1", Uye(Of Control)(form, "btnFilterGroups").Text)
             Cagir(form, "SetConversationFilter", Filtre("Favorites"))
             Assert.Equal("ali", Liste(form))
             Cagir(form, "SetConversationFilter", Filtre("Groups"))
             Assert.Equal("GRP_1", Liste(form))
+            Cagir(form, "SetConversationFilter", Filtre("All"))
+            Assert.Equal("destek,ali,GRP_1,veli", Liste(form))
         End Using
     End Sub
 

@@ -127,6 +127,24 @@ Public Class FrmChatGorunumTests
     End Sub
 
     <Fact>
+    Public Sub SilinenDuzenlenmisMesaj_ShowsOnlyTheDeletedNotice()
+        form.ArkaPlandaBaslat()
+        Dim kod = CStr(Alan("kullaniciAdim"))
+        For Each satir In {String.Join("|", 6, kod, "ali", "ilk", "2026-01-02T10:00:00", False, False, "", False, "", "", "text", ""),
+                           "EDITED_B64|6|" & Kodla64("ikinci")}
+            Cagir("HandleServerMessage", satir, Date.MinValue)
+        Next
+        Cagir("KullaniciListesiniFiltrele", "")
+        Dim liste = CType(Alan("lstusers"), ListBoxControl)
+        liste.SelectedIndex = CType(Alan("chatItems"), IEnumerable(Of Object)).ToList().FindIndex(Function(o) CStr(CObj(o).RawText) = "ali")
+
+        Cagir("HandleServerMessage", "DELETE|6", Date.MinValue)
+
+        Dim balon = CType(Alan("flowMessage"), Control).Controls.OfType(Of HtmlContentControl)().Single(Function(c) Equals(c.Tag, 6))
+        Assert.Equal("Bu mesaj silindi", CStr(CObj(balon.DataContext).Message))
+    End Sub
+
+    <Fact>
     Public Sub DosyaGonder_UploadsWithTheSessionTokenFirst()
         Dim yol = Path.GetTempFileName()
         File.WriteAllBytes(yol, {7, 8, 9})
