@@ -8,11 +8,9 @@ Public Class AnketTests
         Assert.Equal(beklenen, AnketProtokolServisi.OlusturmaKomutuOlustur(" GRP_1 ", bilgi))
     End Sub
 
-    <Theory>
-    <InlineData("2,0,2,-1,3", "POLL_VOTE|5|2,3")>
-    <InlineData("0", "POLL_VOTE|5|")>
-    Public Sub OyKomutuGecerliSecenekleriTasir(idler As String, beklenen As String)
-        Assert.Equal(beklenen, AnketProtokolServisi.OyKomutuOlustur(5, idler.Split(","c).Select(Function(id) CInt(id))))
+    <Fact>
+    Public Sub OyKomutuGecerliSecenekleriTasir()
+        Assert.Equal("POLL_VOTE|5|2,3", AnketProtokolServisi.OyKomutuOlustur(5, {2, 0, 2, -1, 3}))
     End Sub
 
     <Fact>

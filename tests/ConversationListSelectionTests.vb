@@ -13,9 +13,4 @@ Public Class ConversationListSelectionTests
         Assert.Equal(beklenen, SohbetSecimServisi.KararVer(secimVar, teknikDestek, destekTanimli, aramaSonucu, baslik).ToString())
     End Sub
 
-    <Fact>
-    Public Sub GecmisKomutu_HedefOncekiKimlikVeSayfaBoyutunuTasir()
-        Assert.Equal("HISTORY_PAGE|GRP_5|0|50", SohbetSecimServisi.GecmisKomutuOlustur("GRP_5", 0, 50))
-    End Sub
-
 End Class

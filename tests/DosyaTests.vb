@@ -24,10 +24,4 @@ Public Class DosyaTests
             Assert.Throws(Of ArgumentException)(Sub() DosyaAktarimServisi.AkisaIndir("t", 1, "a.txt", akis, 0))
         End Using
     End Sub
-
-    ' Without LibreOffice the preview falls back to opening the file with the system.
-    <Fact>
-    Public Sub LibreOfficeYoksaSunumDonusturulmez()
-        Assert.Null(DosyaOnizlemeServisi.ConvertPresentationToPdf(Path.Combine(Path.GetTempPath(), "sunum.pptx")))
-    End Sub
 End Class

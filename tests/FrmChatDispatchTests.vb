@@ -43,12 +43,9 @@ Public Class FrmChatDispatchTests
         Cagir("HandleServerMessage", line, Date.MinValue)
     End Sub
 
-    Private Shared Function B64(metin As String) As String
-        Return Convert.ToBase64String(Encoding.UTF8.GetBytes(metin))
-    End Function
-
-    Private Shared Function MesajSatiri(id As Integer, gonderen As String, alici As String, metin As String) As String
-        Return String.Join("|", id, gonderen, alici, metin, "2026-01-02T10:00:00", False, False, "", False, "", "", "text", "")
+    ''' <summary>A message line as the server sends it; a file line carries its name as the stored path.</summary>
+    Friend Shared Function MesajSatiri(id As Integer, gonderen As String, alici As String, metin As String, Optional tip As String = "text") As String
+        Return String.Join("|", id, gonderen, alici, metin, "2026-01-02T10:00:00", False, False, "", False, "", "", tip, If(tip = "file", metin, ""))
     End Function
 
     Private Function Mesaj(id As Integer) As FrmChat.Mesaj
@@ -75,7 +72,7 @@ Public Class FrmChatDispatchTests
 
     <Fact>
     Public Sub MessageB64_DinleyiciIsparcigindanGelenSatirArayuzdeIslenir()
-        Dim gorev = Task.Run(Sub() Satir("MESSAGE_B64|" & B64(MesajSatiri(7, "veli", kod, "Merhaba"))))
+        Dim gorev = Task.Run(Sub() Satir("MESSAGE_B64|" & Kodla64(MesajSatiri(7, "veli", kod, "Merhaba"))))
         Bekle(Function() gorev.IsCompleted)
         gorev.Wait()
         Assert.Equal("Merhaba", Mesaj(7).mesaj)
@@ -85,7 +82,7 @@ Public Class FrmChatDispatchTests
     Public Sub UnreadCounts_SayaclarinTumunuSunucununkiyleDegistirir()
         Dim servis = CType(Alan("okunmamisMesajServisi"), OkunmamisMesajServisi)
         servis.Sayaclar("eski") = 3
-        Satir("UNREAD_COUNTS|" & B64("GRP_1") & ",4;" & B64("veli") & ",x")
+        Satir("UNREAD_COUNTS|" & Kodla64("GRP_1") & ",4;" & Kodla64("veli") & ",x")
         Assert.Equal(0, servis.SayiyiGetir("eski"))
         Assert.Equal(4, servis.SayiyiGetir("GRP_1"))
         Assert.Equal(0, servis.SayiyiGetir("veli"))
@@ -93,7 +90,7 @@ Public Class FrmChatDispatchTests
 
     <Fact>
     Public Sub Status_DurumOzelMetinVeSonGorulmeIslenir()
-        Satir("STATUS|veli|mesgul|" & B64("Toplantıda") & "|2026-01-02T09:00:00")
+        Satir("STATUS|veli|mesgul|" & Kodla64("Toplantıda") & "|2026-01-02T09:00:00")
         Dim durum = CType(Alan("durumServisi"), SohbetDurumServisi)
         Assert.Equal("MESGUL", durum.GetStatus("veli"))
         Assert.Equal("Toplantıda", durum.CustomStatuses("veli"))
@@ -122,8 +119,8 @@ Public Class FrmChatDispatchTests
     Public Sub ChatSearchEnd_YalnizcaGecmisteOlmayanSonuclariEkler()
         Satir(MesajSatiri(9, "veli", kod, "rapor hazır"))
         Satir("CHAT_SEARCH_BEGIN")
-        Satir("CHAT_SEARCH_RESULT|" & B64(MesajSatiri(9, "veli", kod, "rapor hazır")))
-        Satir("CHAT_SEARCH_RESULT|" & B64(MesajSatiri(3, "veli", kod, "eski rapor")))
+        Satir("CHAT_SEARCH_RESULT|" & Kodla64(MesajSatiri(9, "veli", kod, "rapor hazır")))
+        Satir("CHAT_SEARCH_RESULT|" & Kodla64(MesajSatiri(3, "veli", kod, "eski rapor")))
         Satir("CHAT_SEARCH_END")
         Dim gecmis = CType(Alan("tumMesajgecmisi"), List(Of FrmChat.Mesaj))
         Assert.Equal({3, 9}, gecmis.Select(Function(m) m.mesajid).OrderBy(Function(id) id))
@@ -133,7 +130,7 @@ Public Class FrmChatDispatchTests
     Public Sub ConversationCleared_VerilenKimligeKadarGrupMesajlariniSiler()
         Satir(MesajSatiri(10, "veli", "GRP_1", "bir"))
         Satir(MesajSatiri(11, "veli", "GRP_1", "iki"))
-        Satir("CONVERSATION_CLEARED|" & B64("GRP_1") & "|10")
+        Satir("CONVERSATION_CLEARED|" & Kodla64("GRP_1") & "|10")
         Assert.Null(Mesaj(10))
         Assert.NotNull(Mesaj(11))
     End Sub
@@ -141,7 +138,7 @@ Public Class FrmChatDispatchTests
     <Fact>
     Public Sub ConversationCleared_KisiSohbetindeGelenMesajlariDaSiler()
         Satir(MesajSatiri(12, "veli", kod, "gelen"))
-        Satir("CONVERSATION_CLEARED|" & B64("veli") & "|12")
+        Satir("CONVERSATION_CLEARED|" & Kodla64("veli") & "|12")
         Assert.Null(Mesaj(12))
     End Sub
 
@@ -152,7 +149,7 @@ Public Class FrmChatDispatchTests
         Assert.True(yetki.KurucuMu("GRP_7", "veli"))
         Assert.True(yetki.MesajGonderebilir("GRP_7", kod))
         Assert.False(yetki.MesajGonderebilir("GRP_7", "ayse"))
-        Satir("REMOVED_GROUP|GRP_7|" & B64("Satış"))
+        Satir("REMOVED_GROUP|GRP_7|" & Kodla64("Satış"))
         Assert.False(yetki.MesajGonderebilir("GRP_7", kod))
     End Sub
 
@@ -163,7 +160,7 @@ Public Class FrmChatDispatchTests
         kuyruk.Enqueue(New BekleyenGidenMesaj With {.RequestId = "r1", .Recipient = "veli", .Text = "selam"})
         Cagir("SendNextOutgoingMessage")
         Bekle(Function() kuyruk.PendingAcknowledgementCount = 1 AndAlso Not CBool(Alan("outgoingMessageWriteInProgress")))
-        Assert.StartsWith("SEND_B64|r1|veli|0|" & B64("selam") & "|5", Encoding.UTF8.GetString(akis.ToArray()))
+        Assert.StartsWith("SEND_B64|r1|veli|0|" & Kodla64("selam") & "|5", Encoding.UTF8.GetString(akis.ToArray()))
         Satir("SEND_ACK|r1")
         Assert.Equal(0, kuyruk.TotalCount)
     End Sub
@@ -189,7 +186,7 @@ Public Class FrmChatDispatchTests
         Cagir("ConversationSearchTimer_Tick", Nothing, EventArgs.Empty)
         Dim satirlar = Function() Encoding.UTF8.GetString(akis.ToArray()).Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
         Bekle(Function() satirlar().Length = 2)
-        Assert.Equal({"SEARCH|" & B64("rapor"), "CHAT_SEARCH|GRP_1|" & B64("bütçe")}, satirlar())
+        Assert.Equal({"SEARCH|" & Kodla64("rapor"), "CHAT_SEARCH|GRP_1|" & Kodla64("bütçe")}, satirlar())
     End Sub
 
     <Fact>

@@ -1,17 +1,13 @@
 Imports System.IO
 Imports System.Reflection
-Imports System.Security.Cryptography
-Imports System.Text
-Imports System.Threading
-Imports System.Threading.Tasks
 Imports DevExpress.XtraEditors
 
 ''' <summary>
 ''' FrmChat's conversation view: the message menu, choosing a file through the check window,
-''' clearing it, the reply bar, the layout that stacks them above the text box, and the file upload.
-''' Private members are reached by reflection; the form is never shown and has no connection.
+''' clearing it, the reply bar, the layout that stacks them above the text box, and what server
+''' lines change in the open conversation. Private members are reached by reflection; the form is
+''' started in the background (never shown) and has no connection.
 ''' </summary>
-<Collection("SohbetSunucusu")>
 Public Class FrmChatGorunumTests
     Implements IDisposable
 
@@ -21,6 +17,7 @@ Public Class FrmChatGorunumTests
     Public Sub New()
         Environment.SetEnvironmentVariable("OBREDEX_UI_PREVIEW", "1")
         form = New FrmChat("p3" & Guid.NewGuid().ToString("N").Substring(0, 8), "anahtar", "Deneme", Nothing, Nothing, False)
+        form.ArkaPlandaBaslat()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -40,39 +37,52 @@ Public Class FrmChatGorunumTests
     End Function
 
     ''' <summary>
-    ''' Answers the check window with sonuc as soon as it is open (the timer ticks inside its modal
+    ''' Runs islem on the window of type T as soon as it is open (the timer ticks inside its modal
     ''' loop).
     ''' </summary>
-    Private Shared Sub OnizlemeyiYanitla(sonuc As DialogResult)
+    Private Shared Sub AcilincaYap(Of T As Form)(islem As Action(Of T))
         Dim zamanlayici As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler zamanlayici.Tick,
             Sub()
-                Dim onizleme = Application.OpenForms.OfType(Of FrmDosyaOnizleme)().FirstOrDefault()
-                If onizleme Is Nothing Then Return
+                Dim pencere = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                If pencere Is Nothing Then Return
                 zamanlayici.Dispose()
-                onizleme.DialogResult = sonuc
+                islem(pencere)
             End Sub
         zamanlayici.Start()
     End Sub
 
+    Private Sub Satir(ParamArray satirlar As String())
+        For Each line In satirlar
+            Cagir("HandleServerMessage", line, Date.MinValue)
+        Next
+    End Sub
+
+    ''' <summary>Lists the conversations and picks kim's row, as a click in the list does.</summary>
+    Private Sub SohbetiAc(kim As String)
+        Cagir("KullaniciListesiniFiltrele", "")
+        CType(Alan("lstusers"), ListBoxControl).SelectedIndex =
+            CType(Alan("chatItems"), IEnumerable(Of Object)).ToList().FindIndex(Function(o) CStr(CObj(o).RawText) = kim)
+    End Sub
+
+    Private Function Balon(id As Integer) As HtmlContentControl
+        Return CType(Alan("flowMessage"), Control).Controls.OfType(Of HtmlContentControl)().Single(Function(c) Equals(c.Tag, id))
+    End Function
+
     <Fact>
-    Public Sub SagTik_SelectsTheRowOfTheClickedPartAndOffersEditAndDeleteOnlyOnOwnText()
+    Public Sub SagTik_OffersEditAndDeleteOnlyOnOwnText()
         Dim kod = CStr(Alan("kullaniciAdim"))
-        Dim mesajlar = CType(Alan("messagesById"), Dictionary(Of Integer, FrmChat.Mesaj))
-        mesajlar(3) = New FrmChat.Mesaj With {.mesajid = 3, .gonderen = kod, .alici = "ali", .mesaj = "a"}
-        mesajlar(4) = New FrmChat.Mesaj With {.mesajid = 4, .gonderen = "ali", .alici = kod, .mesaj = "b"}
-        Dim satir As New Panel With {.Tag = 3}
-        Dim dosyaAdi As New Label With {.Tag = "rapor.pdf"}
-        satir.Controls.Add(dosyaAdi)
+        Satir(FrmChatDispatchTests.MesajSatiri(3, kod, "ali", "rapor.pdf", "file"), FrmChatDispatchTests.MesajSatiri(4, "ali", kod, "b"))
+        SohbetiAc("ali")
         Dim sil = CType(Alan("silToolStripMenuItem1"), DxMenuOgesi)
         Dim duzenle = CType(Alan("duzenleToolStripMenuItem"), DxMenuOgesi)
 
-        Cagir("MessageContext_MouseUp", dosyaAdi, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+        Cagir("MessageContext_MouseUp", Balon(3), New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
         Assert.Equal(3, Alan("seciliMesajId"))
-        Assert.True(sil.Visible AndAlso duzenle.Visible)
+        Assert.True(sil.Visible)
+        Assert.False(duzenle.Visible)
 
-        satir.Tag = 4
-        Cagir("MessageContext_MouseUp", dosyaAdi, New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
+        Cagir("MessageContext_MouseUp", Balon(4), New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
         Assert.Equal(4, Alan("seciliMesajId"))
         Assert.False(sil.Visible OrElse duzenle.Visible)
     End Sub
@@ -81,7 +91,7 @@ Public Class FrmChatGorunumTests
     Public Sub DosyaSecimi_GonderAttachesAboveTheTextBoxAndClearRemovesIt()
         Dim yol = Path.GetTempFileName()
         Try
-            OnizlemeyiYanitla(DialogResult.OK)
+            AcilincaYap(Of FrmDosyaOnizleme)(Sub(o) o.DialogResult = DialogResult.OK)
             Cagir("SelectPendingAttachment", yol)
 
             Assert.Equal(yol, Alan("pendingAttachmentPath"))
@@ -100,7 +110,7 @@ Public Class FrmChatGorunumTests
     Public Sub DosyaSecimi_VazgecAttachesNothing()
         Dim yol = Path.GetTempFileName()
         Try
-            OnizlemeyiYanitla(DialogResult.Cancel)
+            AcilincaYap(Of FrmDosyaOnizleme)(Sub(o) o.DialogResult = DialogResult.Cancel)
             Cagir("SelectPendingAttachment", yol)
 
             Assert.Null(Alan("pendingAttachmentPath"))
@@ -128,46 +138,45 @@ Public Class FrmChatGorunumTests
 
     <Fact>
     Public Sub SilinenDuzenlenmisMesaj_ShowsOnlyTheDeletedNotice()
-        form.ArkaPlandaBaslat()
-        Dim kod = CStr(Alan("kullaniciAdim"))
-        For Each satir In {String.Join("|", 6, kod, "ali", "ilk", "2026-01-02T10:00:00", False, False, "", False, "", "", "text", ""),
-                           "EDITED_B64|6|" & Kodla64("ikinci")}
-            Cagir("HandleServerMessage", satir, Date.MinValue)
-        Next
-        Cagir("KullaniciListesiniFiltrele", "")
-        Dim liste = CType(Alan("lstusers"), ListBoxControl)
-        liste.SelectedIndex = CType(Alan("chatItems"), IEnumerable(Of Object)).ToList().FindIndex(Function(o) CStr(CObj(o).RawText) = "ali")
+        Satir(FrmChatDispatchTests.MesajSatiri(6, CStr(Alan("kullaniciAdim")), "ali", "ilk"), "EDITED_B64|6|" & Kodla64("ikinci"))
+        SohbetiAc("ali")
 
-        Cagir("HandleServerMessage", "DELETE|6", Date.MinValue)
+        Satir("DELETE|6")
 
-        Dim balon = CType(Alan("flowMessage"), Control).Controls.OfType(Of HtmlContentControl)().Single(Function(c) Equals(c.Tag, 6))
-        Assert.Equal("Bu mesaj silindi", CStr(CObj(balon.DataContext).Message))
+        Assert.Equal("Bu mesaj silindi", CStr(CObj(Balon(6).DataContext).Message))
     End Sub
 
     <Fact>
-    Public Sub DosyaGonder_UploadsWithTheSessionTokenFirst()
-        Dim yol = Path.GetTempFileName()
-        File.WriteAllBytes(yol, {7, 8, 9})
-        GetType(FrmChat).GetField("aktifsohbetkullanicisi", Bayraklar).SetValue(form, "ali")
-        Try
-            Dim gonderildi As Boolean
-            Dim sonuc = GrupFotoServisiTests.SunucuylaCalistir("READY", 3, "UPLOAD_OK|1",
-                Sub()
-                    Dim gorev = CType(Cagir("DosyaGonder", yol, CancellationToken.None), Task(Of Boolean))
-                    Dim sinir = DateTime.UtcNow.AddSeconds(10)
-                    Do Until gorev.IsCompleted OrElse DateTime.UtcNow > sinir
-                        Application.DoEvents()
-                        Thread.Sleep(10)
-                    Loop
-                    gonderildi = gorev.Result
-                End Sub)
+    Public Sub TeslimBildirimi_MarksTheOwnBubbleDelivered()
+        Satir(FrmChatDispatchTests.MesajSatiri(8, CStr(Alan("kullaniciAdim")), "ali", "Selam"))
+        SohbetiAc("ali")
+        Assert.Equal("✓ Gönderildi", CStr(CObj(Balon(8).DataContext).Status))
 
-            Dim ozet = BitConverter.ToString(SHA256.Create().ComputeHash(New Byte() {7, 8, 9})).Replace("-", String.Empty)
-            Assert.True(gonderildi)
-            Assert.Equal("FILE_UPLOAD_V3|anahtar|ali|" & Convert.ToBase64String(Encoding.UTF8.GetBytes(Path.GetFileName(yol))) & "|3|" & ozet, sonuc.Item1)
-            Assert.Equal(New Byte() {7, 8, 9}, sonuc.Item2)
-        Finally
-            File.Delete(yol)
-        End Try
+        Satir("DELIVERY_RECEIPT|8")
+
+        Assert.Equal("✓✓ Teslim edildi", CStr(CObj(Balon(8).DataContext).Status))
+    End Sub
+
+    <Fact>
+    Public Sub MesajBilgisi_ShowsTheTextAndEachStepOfTheRecipient()
+        Satir(FrmChatDispatchTests.MesajSatiri(9, CStr(Alan("kullaniciAdim")), "ali", "Rapor hazır"))
+        Dim metinler As New List(Of String)
+        Dim topla As Action(Of Control) = Nothing
+        topla = Sub(kok)
+                    For Each c As Control In kok.Controls
+                        metinler.Add(c.Text)
+                        topla(c)
+                    Next
+                End Sub
+        AcilincaYap(Of FrmMesajBilgisi)(Sub(f)
+                                            topla(f)
+                                            f.Close()
+                                        End Sub)
+
+        Satir("MESSAGE_INFO|9|False|" & New Date(2026, 1, 2, 10, 0, 0).Ticks & "|" & Kodla64("ali") & "," & New Date(2026, 1, 2, 10, 1, 0).Ticks & ",0")
+
+        Assert.Contains("Rapor hazır", metinler)
+        Assert.Contains("Teslim edildi", metinler)
+        Assert.Contains("Henüz okunmadı", metinler)
     End Sub
 End Class

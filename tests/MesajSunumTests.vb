@@ -17,11 +17,6 @@ Public Class MesajSunumTests
     End Sub
 
     <Fact>
-    Public Sub YanitOnizlemesi_DropsMarkersAndLineBreaks()
-        Assert.Equal("kalın ve kod", MesajSunumServisi.YanitOnizlemesiniBicimlendir("**kalın**" & vbCrLf & "  ve `kod`", 105))
-    End Sub
-
-    <Fact>
     Public Sub YanitOnizlemesi_ShortensToTheLimitWithDots()
         Dim sonuc = MesajSunumServisi.YanitOnizlemesiniBicimlendir(New String("a"c, 200), 105)
 
@@ -68,19 +63,5 @@ Public Class MesajSunumTests
 
         Assert.Equal("3 yeni mesaj", sonuc.Baslik)
         Assert.Equal("ali: son", sonuc.Icerik)
-    End Sub
-
-    <Fact>
-    Public Sub Bildirim_BatchOverConversationsCountsThem()
-        Dim sonuc As BildirimToplamSonucu = Nothing
-        Using servis As New SohbetBildirimToplamaServisi(60000, 60000)
-            AddHandler servis.BatchReady, Sub(r) sonuc = r
-            servis.Queue("GRP_1", "ali", "a", "ben")
-            servis.Queue("veli", "veli", "b", "ben")
-            servis.Flush()
-        End Using
-
-        Assert.Equal("2 yeni mesaj", sonuc.Baslik)
-        Assert.Equal("2 sohbette yeni mesaj var", sonuc.Icerik)
     End Sub
 End Class

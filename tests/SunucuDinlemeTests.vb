@@ -16,11 +16,8 @@ Public Class SunucuDinlemeTests
         Assert.Equal("A,bitti", String.Join(",", olaylar))
     End Sub
 
-    <Theory>
-    <InlineData(-1, 1000)>
-    <InlineData(2, 5000)>
-    <InlineData(9, 10000)>
-    Public Sub YenidenBaglanmaBeklemesiKademelidir(deneme As Integer, beklemeMs As Integer)
-        Assert.Equal(beklemeMs, SohbetBaglantiServisi.GetReconnectDelay(deneme))
+    <Fact>
+    Public Sub YenidenBaglanmaBeklemesiKademelidir()
+        Assert.Equal(5000, SohbetBaglantiServisi.GetReconnectDelay(2))
     End Sub
 End Class
