@@ -29,6 +29,23 @@ Public MustInherit Class ChatServerTestTabani
         Return SohbetKimlikDogrulamaServisi.KimlikDogrulaAsync(kod, Sifre(kod))
     End Function
 
+    ''' <summary>
+    ''' Runs a chat window's code with no synchronization context: Mono posts every Windows Forms
+    ''' continuation to the thread that first made a control, which in a test run may be any
+    ''' thread, so the window's awaits finish on the thread pool instead.
+    ''' </summary>
+    Friend Shared Sub BaglamsizCalistir(islem As Action)
+        Dim onceki = SynchronizationContext.Current
+        WindowsFormsSynchronizationContext.AutoInstall = False
+        SynchronizationContext.SetSynchronizationContext(Nothing)
+        Try
+            islem()
+        Finally
+            WindowsFormsSynchronizationContext.AutoInstall = True
+            SynchronizationContext.SetSynchronizationContext(onceki)
+        End Try
+    End Sub
+
     ''' <summary>Signs in and opens a main session; the burst is read up to INITIAL_ROSTER_END.</summary>
     Friend Shared Async Function AcAsync(kod As String) As Task(Of DenemeOturumu)
         Dim giris = Await GirisYapAsync(kod)
@@ -105,16 +122,15 @@ Public Class ChatServerOturumTests
         Dim alici = GirisYapAsync("mkaya").Result
         Dim yol = Path.GetTempFileName()
         File.WriteAllText(yol, String.Concat(Enumerable.Repeat("Fatura satırı" & vbLf, 500)))
-        Using form As New FrmChat(giris.KullaniciKodu, giris.OturumAnahtari, giris.GorunenAd, Nothing, Nothing, False)
-            GetType(FrmChat).GetField("aktifsohbetkullanicisi", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(form, "mkaya")
-            Dim gorev = CType(GetType(FrmChat).GetMethod("DosyaGonder", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(form, {yol, CancellationToken.None}), Task(Of Boolean))
-            Dim sinir = DateTime.UtcNow.AddSeconds(10)
-            Do Until gorev.IsCompleted OrElse DateTime.UtcNow > sinir
-                Application.DoEvents()
-                Thread.Sleep(10)
-            Loop
-            Assert.True(gorev.Result)
-        End Using
+        BaglamsizCalistir(
+            Sub()
+                Using form As New FrmChat(giris.KullaniciKodu, giris.OturumAnahtari, giris.GorunenAd, Nothing, Nothing, False)
+                    GetType(FrmChat).GetField("aktifsohbetkullanicisi", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).SetValue(form, "mkaya")
+                    Dim gorev = CType(GetType(FrmChat).GetMethod("DosyaGonder", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(form, {yol, CancellationToken.None}), Task(Of Boolean))
+                    FrmChatDispatchTests.Bekle(Function() gorev.IsCompleted)
+                    Assert.True(gorev.Result)
+                End Using
+            End Sub)
         Using hedef As New MemoryStream()
             DosyaAktarimServisi.AkisaIndir(alici.OturumAnahtari, 1, Nothing, hedef, 0)
             Assert.Equal(File.ReadAllBytes(yol), hedef.ToArray())
@@ -145,31 +161,23 @@ Public Class ChatServerOturumTests
     <Fact>
     Public Sub HostCagrilari_PencereyiAcarVeOturumuKapatir()
         Environment.SetEnvironmentVariable("OBREDEX_UI_PREVIEW", Nothing)
-        Dim oncekiBaglam = SynchronizationContext.Current
         Using a = AcAsync("ayilmaz").Result
             Dim giris = GirisYapAsync("mkaya").Result
-            ' A host's UI thread runs a message loop, so Load's connect step comes back to it.
-            SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-            Try
-                Dim sohbet As New FrmChat(giris.KullaniciKodu, giris.OturumAnahtari, giris.GorunenAd, Nothing, Nothing, False)
-                sohbet.ArkaPlandaBaslat()
-                sohbet.SohbetEkraniniAc()
-                Assert.True(sohbet.Visible)
-                a.Bekle("STATUS|mkaya|CEVRIMICI")
-                ' The window takes its connection once Load's connect step is back on the UI thread.
-                Dim baglanti = GetType(FrmChat).GetField("writer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                Dim sinir = DateTime.UtcNow.AddSeconds(10)
-                Do While baglanti.GetValue(sohbet) Is Nothing AndAlso DateTime.UtcNow < sinir
-                    Application.DoEvents()
-                    Thread.Sleep(5)
-                Loop
+            BaglamsizCalistir(
+                Sub()
+                    Dim sohbet As New FrmChat(giris.KullaniciKodu, giris.OturumAnahtari, giris.GorunenAd, Nothing, Nothing, False)
+                    sohbet.ArkaPlandaBaslat()
+                    sohbet.SohbetEkraniniAc()
+                    Assert.True(sohbet.Visible)
+                    a.Bekle("STATUS|mkaya|CEVRIMICI")
+                    ' The window takes its connection once Load's connect step has finished.
+                    Dim baglanti = GetType(FrmChat).GetField("writer", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                    FrmChatDispatchTests.Bekle(Function() baglanti.GetValue(sohbet) IsNot Nothing)
 
-                sohbet.EntegrasyonOturumunuKapat()
-                Assert.True(sohbet.IsDisposed)
-                a.Bekle("STATUS|mkaya|CEVRIMDISI")
-            Finally
-                SynchronizationContext.SetSynchronizationContext(oncekiBaglam)
-            End Try
+                    sohbet.EntegrasyonOturumunuKapat()
+                    Assert.True(sohbet.IsDisposed)
+                    a.Bekle("STATUS|mkaya|CEVRIMDISI")
+                End Sub)
         End Using
     End Sub
 End Class

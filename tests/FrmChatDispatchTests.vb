@@ -61,7 +61,7 @@ Public Class FrmChatDispatchTests
     ''' <summary>
     ''' Pumps the UI thread (queued writes, BeginInvoke callbacks) until the condition holds.
     ''' </summary>
-    Private Shared Sub Bekle(kosul As Func(Of Boolean))
+    Friend Shared Sub Bekle(kosul As Func(Of Boolean))
         Dim bitis = DateTime.UtcNow.AddSeconds(5)
         While Not kosul() AndAlso DateTime.UtcNow < bitis
             Application.DoEvents()
