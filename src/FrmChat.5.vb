@@ -1,4 +1,4 @@
-﻿Option Strict On
+Option Strict On
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net.Mail
