@@ -75,12 +75,8 @@ Friend NotInheritable Class DenemeOturumu
     Public Function Bekle(onEk As String) As String
         Do
             Dim satir = baglanti.Reader.ReadLineAsync()
-            Dim sinir = DateTime.UtcNow.AddSeconds(10)
-            Do Until satir.IsCompleted OrElse DateTime.UtcNow > sinir
-                Application.DoEvents()
-                Thread.Sleep(5)
-            Loop
-            If Not satir.IsCompleted OrElse satir.Result Is Nothing Then Throw New TimeoutException(onEk & " gelmedi")
+            FrmChatDispatchTests.Bekle(Function() satir.IsCompleted)
+            If satir.Result Is Nothing Then Throw New IOException(onEk & " gelmedi, bağlantı kapandı")
             If satir.Result.StartsWith(onEk, StringComparison.Ordinal) Then Return satir.Result
         Loop
     End Function
