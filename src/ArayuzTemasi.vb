@@ -43,7 +43,7 @@ Friend Module ArayuzTemasi
     Private Sub ApplyControls(controls As Control.ControlCollection)
         For Each control As Control In controls
             ' Only the first branch whose type matches is applied to a control.
-            If TypeOf control Is DevExpress.XtraEditors.PanelControl Then
+            If TypeOf control Is DevExpress.XtraEditors.PanelControl AndAlso Not TypeOf control Is DevExpress.XtraEditors.GroupControl Then
                 Dim panel = DirectCast(control, DevExpress.XtraEditors.PanelControl)
                 panel.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
                 ' A panel keeps its own colour. Only a transparent panel gets Surface.

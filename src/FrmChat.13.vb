@@ -158,7 +158,10 @@ Partial Public Class FrmChat
         End If
         ' The measuring width is 44 px narrower than the bubble, and the font must match the
         ' .message style so that the height estimate holds.
-        Dim textSize = TextRenderer.MeasureText(normalizedMessage, New Font("Segoe UI", 10.0F), New Size(bubbleMaxWidth - 44, 0), TextFormatFlags.WordBreak)
+        Dim textSize As Size
+        Using measureFont As New Font("Segoe UI", 10.0F)
+            textSize = TextRenderer.MeasureText(normalizedMessage, measureFont, New Size(bubbleMaxWidth - 44, 0), TextFormatFlags.WordBreak)
+        End Using
         Dim replyHeight = If(replyMessageId > 0, 76, 0)
         Dim cachedMessage = GetCachedMessage(messageId)
         Dim statusClass = "sent"

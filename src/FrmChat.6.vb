@@ -519,7 +519,9 @@ Partial Public Class FrmChat
             ' a file. SuppressKeyPress keeps the editor from also pasting it.
             If e.Control AndAlso e.KeyCode = Keys.V AndAlso Clipboard.ContainsImage() Then
                 Dim path As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "evravik_" & Guid.NewGuid().ToString("N") & ".png")
-                Clipboard.GetImage().Save(path, System.Drawing.Imaging.ImageFormat.Png)
+                Using pastedImage = Clipboard.GetImage()
+                    pastedImage.Save(path, System.Drawing.Imaging.ImageFormat.Png)
+                End Using
                 e.SuppressKeyPress = True
                 SelectPendingAttachment(path)
             End If

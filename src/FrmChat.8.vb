@@ -590,6 +590,8 @@ Partial Public Class FrmChat
             toolTip.SetToolTip(pnlBalonContainer, tooltipText)
             toolTip.InitialDelay = 300
             toolTip.ReshowDelay = MaximumOutgoingQueueSize
+            ' The controller goes with the bubble it serves.
+            AddHandler pnlBalonContainer.Disposed, Sub() toolTip.Dispose()
         End If
 
         ' Balonu panele ekle

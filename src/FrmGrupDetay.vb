@@ -21,6 +21,8 @@ Public Class FrmGrupDetay
     Private olusturulmatarihi As Date
     Private ReadOnly grupFotografi As Image
     Private ReadOnly fotografDegistirebilir As Boolean
+    ' One font for every heading row, so repainting the list creates no fonts.
+    Private Shared ReadOnly BaslikYaziTipi As New Font("Segoe UI", 10, FontStyle.Bold)
 
     Public Sub New()
         ' Defaults are an empty member list, no photo and no permission to change it.
@@ -104,7 +106,7 @@ Private Sub ListBoxUyeler_CustomDrawItem(sender As Object, e As DevExpress.XtraE
             e.AllowDrawSkinBackground = False
             e.Appearance.BackColor = bg.Value
             e.Appearance.ForeColor = fg
-            e.Appearance.Font = New Font("Segoe UI", 10, FontStyle.Bold)
+            e.Appearance.Font = BaslikYaziTipi
             e.Appearance.Options.UseBackColor = True
             e.Appearance.Options.UseForeColor = True
             e.Appearance.Options.UseFont = True

@@ -43,14 +43,14 @@ Friend NotInheritable Class SohbetDurumServisi
     ''' <summary>
     ''' Returns the status to apply, or Nothing. CurrentStatus is not changed here. Away is returned
     ''' only from Online after 5 minutes idle. Online is returned under 45 seconds only if the away
-    ''' was automatic. Between 45 seconds and 5 minutes nothing changes.
+    ''' was automatic and the status is still Away. Between 45 seconds and 5 minutes nothing changes.
     ''' </summary>
     Public Function EvaluateIdleTransition(idleTime As TimeSpan) As String
         If idleTime >= TimeSpan.FromMinutes(5) AndAlso CurrentStatus.Equals(Online, StringComparison.OrdinalIgnoreCase) Then
             automaticAway = True
             Return Away
         End If
-        If idleTime < TimeSpan.FromSeconds(45) AndAlso automaticAway Then
+        If idleTime < TimeSpan.FromSeconds(45) AndAlso automaticAway AndAlso CurrentStatus.Equals(Away, StringComparison.OrdinalIgnoreCase) Then
             automaticAway = False
             Return Online
         End If

@@ -203,6 +203,10 @@ Namespace DevExpress.Utils
         Public Sub SetToolTip(control As Control, text As String)
             tip.SetToolTip(control, text)
         End Sub
+
+        Public Sub Dispose()
+            tip.Dispose()
+        End Sub
     End Class
 
 End Namespace
