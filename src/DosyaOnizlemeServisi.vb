@@ -26,11 +26,17 @@ Friend Module DosyaOnizlemeServisi
             Dim pdfPath = ConvertPresentationToPdf(filePath)
             If Not String.IsNullOrEmpty(pdfPath) AndAlso File.Exists(pdfPath) Then
                 ShowPdf(owner, pdfPath, displayName & " - Önizleme")
+                ' The converted copy's folder is removed once the preview closes.
+                Try
+                    Directory.Delete(Path.GetDirectoryName(pdfPath), True)
+                Catch
+                End Try
             Else
                 OpenWithSystem(filePath)
             End If
         Else
-            OpenWithSystem(filePath)
+            ' An unknown type is not handed to the shell, which would run a program or script.
+            XtraMessageBox.Show("Bu dosya türü için önizleme yok. Dosyayı indirerek kaydedebilirsiniz.", "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
     End Sub
 
@@ -124,6 +130,8 @@ Friend Module DosyaOnizlemeServisi
 
         Using converterProcess = Process.Start(startInfo)
             If converterProcess Is Nothing OrElse Not converterProcess.WaitForExit(60000) OrElse converterProcess.ExitCode <> 0 Then
+                ' A converter still running after sixty seconds is stopped, not left behind.
+                If converterProcess IsNot Nothing AndAlso Not converterProcess.HasExited Then converterProcess.Kill()
                 Return Nothing
             End If
         End Using

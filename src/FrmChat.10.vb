@@ -241,7 +241,8 @@ Partial Public Class FrmChat
         Dim gosterilecekMesajlar = bellekteAilesiBulunanMesajlar
         If Not String.IsNullOrWhiteSpace(aramaMetni) Then
             gosterilecekMesajlar = gosterilecekMesajlar.Where(Function(m) IsMessageInConversation(m, adi) _
-        AndAlso m.mesaj.IndexOf(aramaMetni, StringComparison.OrdinalIgnoreCase) >= 0).ToList()
+        AndAlso (If(String.IsNullOrEmpty(m.duzenlenmismesaj), m.mesaj, m.duzenlenmismesaj).IndexOf(aramaMetni, StringComparison.OrdinalIgnoreCase) >= 0 _
+        OrElse m.gonderen.IndexOf(aramaMetni, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
         End If
 
         ' Newest-first order makes Skip/Take pick a window counted back from the latest message.

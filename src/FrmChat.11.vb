@@ -126,19 +126,24 @@ Partial Public Class FrmChat
             End Function).ToList()
 
         ' Üye seçim penceresini aç
-        Dim uyeSecim As New FrmUyeSecimi(eklenebilecekProfiller, "Üye seçimi", "Üyeleri Ekle", True)
-        uyeSecim.Text = "Gruba Üye Ekle"
+        Using uyeSecim As New FrmUyeSecimi(eklenebilecekProfiller, "Üye seçimi", "Üyeleri Ekle", True)
+            uyeSecim.Text = "Gruba Üye Ekle"
 
-        If uyeSecim.ShowDialog() = DialogResult.OK Then
-            ' Seçilen üyeleri ekle
-            For Each secilenUye In uyeSecim.SeciliUyeler
-                ' One command is written per selected member. The success message follows the
-                ' writes, and no server reply is awaited here.
-                writer.WriteLine(GrupIslemServisi.UyeEklemeKomutu(grupAdi, secilenUye))
-            Next
-            XtraMessageBox.Show("Üye ekleme başarıyla tamamlandı", "Başarılı",
-                                    MessageBoxButtons.OK, MessageBoxIcon.Information)
-        End If
+            If uyeSecim.ShowDialog() = DialogResult.OK Then
+                If writer Is Nothing Then
+                    XtraMessageBox.Show("Sunucu bağlantısı yok, üyeler eklenemedi.", "Hata", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Return
+                End If
+                ' Seçilen üyeleri ekle
+                For Each secilenUye In uyeSecim.SeciliUyeler
+                    ' One command is queued per selected member. The success message follows the
+                    ' queueing, and no server reply is awaited here.
+                    QueueProtocolWrite(GrupIslemServisi.UyeEklemeKomutu(grupAdi, secilenUye), True)
+                Next
+                XtraMessageBox.Show("Üye ekleme başarıyla tamamlandı", "Başarılı",
+                                        MessageBoxButtons.OK, MessageBoxIcon.Information)
+            End If
+        End Using
     End Sub
 
     Private Sub uyeCikarToolStripMenuItem_Click(sender As Object, e As EventArgs)
@@ -177,25 +182,26 @@ Partial Public Class FrmChat
             End Function).ToList()
 
         ' Üye seçim penceresini aç
-        Dim uyeCikarWindow As New FrmUyeCikar(cikarilabilecekProfiller, gosterilecekGrupAdi, Nothing, Nothing)
+        Using uyeCikarWindow As New FrmUyeCikar(cikarilabilecekProfiller, gosterilecekGrupAdi, Nothing, Nothing)
 
-        If uyeCikarWindow.ShowDialog() = DialogResult.OK Then
-            Dim silinecekUye As String = uyeCikarWindow.SeciliUye
+            If uyeCikarWindow.ShowDialog() = DialogResult.OK Then
+                Dim silinecekUye As String = uyeCikarWindow.SeciliUye
 
-            ' OK with no member selected does nothing.
-            If Not String.IsNullOrEmpty(silinecekUye) Then
-                ' Onay mesajı
-                Dim result = XtraMessageBox.Show($"'{GetDisplayName(silinecekUye)}' kullanıcısını gruptan çıkarmak istediğinize emin misiniz?",
-                                                 "Onay", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+                ' OK with no member selected does nothing.
+                If Not String.IsNullOrEmpty(silinecekUye) Then
+                    ' Onay mesajı
+                    Dim result = XtraMessageBox.Show($"'{GetDisplayName(silinecekUye)}' kullanıcısını gruptan çıkarmak istediğinize emin misiniz?",
+                                                     "Onay", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
-                ' A command is written only after an explicit Yes.
-                If result = DialogResult.Yes Then
-                    ' Üyeyi çıkar
-                    writer.WriteLine(GrupIslemServisi.UyeCikarmaKomutu(grupAdi,
-                                                                       silinecekUye))
+                    ' A command is written only after an explicit Yes.
+                    If result = DialogResult.Yes Then
+                        ' Üyeyi çıkar
+                        QueueProtocolWrite(GrupIslemServisi.UyeCikarmaKomutu(grupAdi,
+                                                                             silinecekUye), True)
+                    End If
                 End If
             End If
-        End If
+        End Using
     End Sub
 
     Private Sub OutgoingMessageTimer_Tick(sender As Object, e As EventArgs)

@@ -195,8 +195,9 @@ Partial Public Class FrmChat
         btnDurumGuncelle.BringToFront()
         buttonkisi.BringToFront()
         ' This handler replaces the first placement above, which used a 14 margin, with a 20
-        ' margin. It runs once setSidebarLayout resizes the header through SetBounds.
-        AddHandler sidebarHeader.Resize, Sub(sender, args)
+        ' margin. It runs once setSidebarLayout resizes the header through SetBounds, and again
+        ' when the header is shown, because the buttons' Visible reads False until the form shows.
+        Dim setSearchRowLayout As EventHandler = Sub(sender, args)
                                             Dim contentMargin As Integer = 20
                                             ' With the card at y 10 and 68 high, this is 92, the
                                             ' same row used for the search box and buttonkisi at
@@ -220,6 +221,8 @@ Partial Public Class FrmChat
                                                 buttongrup.Location = New Point(sidebarHeader.Width - contentMargin - buttonkisi.Width - 10 - buttongrup.Width, searchY)
                                             End If
                                         End Sub
+        AddHandler sidebarHeader.Resize, setSearchRowLayout
+        AddHandler sidebarHeader.VisibleChanged, setSearchRowLayout
         lstusers.Parent = sidebar
         lstusers.Dock = DockStyle.Fill
         lstusers.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder

@@ -60,7 +60,7 @@ Partial Public Class FrmChat
                 Next
 
                 ' Sends command|name|codes, for example "CREATE_GROUP|Team|ali,veli".
-                writer.WriteLine((If(frm.IsAnnouncement, "CREATE_ANNOUNCEMENT|", "CREATE_GROUP|")) & frm.GroupName & "|" & String.Join(",", frm.SelectedUserCodes))
+                QueueProtocolWrite((If(frm.IsAnnouncement, "CREATE_ANNOUNCEMENT|", "CREATE_GROUP|")) & frm.GroupName & "|" & String.Join(",", frm.SelectedUserCodes))
             End If
         End Using
     End Sub

@@ -70,8 +70,13 @@ Partial Public Class FrmChat
                     ' alone.
                     searchState = New SearchResultClosure(searchState)
                     searchState.result = current
-                    ' Results already in the history are not added again.
-                    If Not outerScope.form.tumMesajgecmisi.Any(New Func(Of Mesaj, Boolean)(AddressOf searchState.IsSameMessage)) Then outerScope.form.tumMesajgecmisi.Add(searchState.result)
+                    ' Results already in the history are not added again. An added one is known by
+                    ' its id too, so a later history page does not store it twice.
+                    If Not outerScope.form.tumMesajgecmisi.Any(New Func(Of Mesaj, Boolean)(AddressOf searchState.IsSameMessage)) Then
+                        outerScope.form.tumMesajgecmisi.Add(searchState.result)
+                        outerScope.form.knownMessageIds.Add(searchState.result.mesajid)
+                        outerScope.form.messagesById(searchState.result.mesajid) = searchState.result
+                    End If
                 Next
                 ' The open conversation is re-rendered only while an in-chat search is active.
                 If Not String.IsNullOrWhiteSpace(outerScope.form.txtAra.Text) AndAlso Not String.IsNullOrWhiteSpace(outerScope.form.aktifsohbetkullanicisi) Then outerScope.form.lstusers_SelectedIndexChanged(Nothing, EventArgs.Empty)

@@ -142,7 +142,7 @@ Partial Public Class FrmChat
         Dim onlyAdminsCanSend = grupYetkiServisi.YalnizcaYoneticilerMesajAtabilir(selectedGroupId)
         ' The request carries the opposite of the locally known setting. This method does not
         ' change that setting itself. The flag is written as "True" or "False".
-        writer.WriteLine($"SET_ADMIN_ONLY|{selectedGroupId}|{Not onlyAdminsCanSend}")
+        QueueProtocolWrite($"SET_ADMIN_ONLY|{selectedGroupId}|{Not onlyAdminsCanSend}")
     End Sub
 
     Private Sub ChangeSelectedMemberRole(promote As Boolean)
@@ -170,7 +170,7 @@ Partial Public Class FrmChat
             If secimForm.ShowDialog(Me) = DialogResult.OK Then
                 ' Format is PROMOTE_ADMIN|groupId|member or DEMOTE_ADMIN|groupId|member, with the
                 ' member as chosen in the dialog.
-                writer.WriteLine(If(promote, "PROMOTE_ADMIN|", "DEMOTE_ADMIN|") & selectedGroupId & "|" & secimForm.SeciliUye)
+                QueueProtocolWrite(If(promote, "PROMOTE_ADMIN|", "DEMOTE_ADMIN|") & selectedGroupId & "|" & secimForm.SeciliUye)
             End If
         End Using
     End Sub
@@ -516,7 +516,10 @@ Partial Public Class FrmChat
             End Using
         End Using
 
+        ' The previous avatar is disposed once replaced, so switching conversations does not pile up bitmaps.
+        Dim previousAvatar = pictureAvatar.Image
         pictureAvatar.Image = bmp
+        If previousAvatar IsNot Nothing Then previousAvatar.Dispose()
 
         pictureAvatar.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
         pictureAvatar.Properties.Appearance.BackColor = Color.Transparent

@@ -42,10 +42,13 @@ Partial Public Class FrmChat
             protocolWriteTail = protocolWriteTail.ContinueWith(
                 Sub(task)
                     ' Exceptions are caught here, so a failed write never faults the chain and
-                    ' later commands still run.
+                    ' later commands still run. The writer's lock is the one that direct writes
+                    ' take, so a queued line and a direct line never interleave.
                     Try
-                        activeWriter.WriteLine(command)
-                        If flush Then activeWriter.Flush()
+                        SyncLock activeWriter
+                            activeWriter.WriteLine(command)
+                            If flush Then activeWriter.Flush()
+                        End SyncLock
                         ' Both callbacks run on a pool thread, not on the UI thread.
                         If successAction IsNot Nothing Then successAction()
                     Catch ex As Exception
@@ -404,7 +407,7 @@ Partial Public Class FrmChat
         ' No mute (0 minutes), with mentions-only on.
         AddHandler mentionsMenuItem.Click, Sub(sender, args) UpdateSelectedNotificationSettings(0, True)
         AddHandler adminSummaryMenuItem.Click, Sub(sender, args)
-                                                   If writer IsNot Nothing Then writer.WriteLine("GET_ADMIN_SUMMARY")
+                                                   If writer IsNot Nothing Then QueueProtocolWrite("GET_ADMIN_SUMMARY")
                                                End Sub
         AddHandler filesMenuItem.Click, Sub(sender, args) ShowConversationFiles()
         AddHandler sohbetiTemizleMenuItem.Click, Sub(sender, args) ClearSelectedConversation()
@@ -424,11 +427,9 @@ Partial Public Class FrmChat
         Dim target = GetConversationMenuTargetKey()
         If writer Is Nothing OrElse String.IsNullOrWhiteSpace(target) Then Return
 
-        SyncLock writer
-            ' Example for "mute for 1 hour": SET_NOTIFICATION|<encoded key>|60|False|True. The
-            ' Booleans are sent as "True"/"False".
-            writer.WriteLine("SET_NOTIFICATION|" & EncodeClientField(target) & "|" & muteMinutes.ToString() & "|" & mentionsOnly.ToString() & "|True")
-        End SyncLock
+        ' Example for "mute for 1 hour": SET_NOTIFICATION|<encoded key>|60|False|True. The
+        ' Booleans are sent as "True"/"False".
+        QueueProtocolWrite("SET_NOTIFICATION|" & EncodeClientField(target) & "|" & muteMinutes.ToString() & "|" & mentionsOnly.ToString() & "|True")
     End Sub
 
     Private Sub BuildNewConversationMenu()

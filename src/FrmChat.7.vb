@@ -19,8 +19,8 @@ Partial Public Class FrmChat
 
     Private Sub ForwardMessage_Click(sender As Object, e As EventArgs)
         ' Forwarding needs an open writer and either a message under the cursor or a non-empty
-        ' multi-selection.
-        If writer Is Nothing OrElse (seciliMesajId <= 0 AndAlso selectedMessageIds.Count = 0) Then Return
+        ' multi-selection; in selection mode only the selection counts.
+        If writer Is Nothing OrElse (seciliMesajId <= 0 AndAlso selectedMessageIds.Count = 0) OrElse (isSelectionMode AndAlso selectedMessageIds.Count = 0) Then Return
 
         Dim forwardTargets As List(Of KeyValuePair(Of String, String)) =
             gruplistesi.Select(Function(item)

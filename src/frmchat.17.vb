@@ -84,6 +84,9 @@ Partial Public Class FrmChat
             End If
         Catch ex As OperationCanceledException
             pendingAttachmentMeta.Text = "Gönderim iptal edildi · Tekrar göndermek için gönder düğmesine basın"
+        Catch ex As IOException
+            ' The pending file was moved or deleted before send, so its size could not be read.
+            XtraMessageBox.Show("Dosya okunamadı: " & ex.Message, "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             sendingAttachment = False
             ' Dispose before clearing the field, so no one can cancel a disposed source through

@@ -122,8 +122,29 @@ Public Class FrmChatDispatchTests
         Satir("CHAT_SEARCH_RESULT|" & Kodla64(MesajSatiri(9, "veli", kod, "rapor hazır")))
         Satir("CHAT_SEARCH_RESULT|" & Kodla64(MesajSatiri(3, "veli", kod, "eski rapor")))
         Satir("CHAT_SEARCH_END")
+        ' The history page that later holds the found message does not store it a second time.
+        Satir(MesajSatiri(3, "veli", kod, "eski rapor"))
         Dim gecmis = CType(Alan("tumMesajgecmisi"), List(Of FrmChat.Mesaj))
         Assert.Equal({3, 9}, gecmis.Select(Function(m) m.mesajid).OrderBy(Function(id) id))
+        Assert.Same(gecmis.Single(Function(m) m.mesajid = 3), Mesaj(3))
+    End Sub
+
+    <Fact>
+    Public Sub SecimModu_HicbirMesajSeciliDegilkenIletmez()
+        Dim akis = Yazici()
+        Satir(MesajSatiri(30, "veli", kod, "iki"))
+        AlanYaz("seciliMesajId", 30)
+        Cagir("MultiSelectMessage_Click", Nothing, EventArgs.Empty)
+        Cagir("ToggleMessageSelection", 30)
+        FrmChatGorunumTests.AcilincaYap(Of FrmIletimHedefiSecimi)(
+            Sub(f)
+                CType(GetType(FrmIletimHedefiSecimi).GetField("hedefListesi", Bayraklar).GetValue(f), DevExpress.XtraEditors.ListBoxControl).SelectedIndex = 0
+                f.DialogResult = DialogResult.OK
+            End Sub)
+
+        Cagir("ForwardMessage_Click", Nothing, EventArgs.Empty)
+
+        Assert.Equal(0L, akis.Length)
     End Sub
 
     <Fact>

@@ -40,11 +40,11 @@ Public Class FrmChatGorunumTests
     ''' Runs islem on the window of type T as soon as it is open (the timer ticks inside its modal
     ''' loop).
     ''' </summary>
-    Private Shared Sub AcilincaYap(Of T As Form)(islem As Action(Of T))
+    Friend Shared Sub AcilincaYap(Of T As Form)(islem As Action(Of T), Optional turAdi As String = Nothing)
         Dim zamanlayici As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler zamanlayici.Tick,
             Sub()
-                Dim pencere = Application.OpenForms.OfType(Of T)().FirstOrDefault()
+                Dim pencere = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) turAdi Is Nothing OrElse f.GetType().Name = turAdi)
                 If pencere Is Nothing Then Return
                 zamanlayici.Dispose()
                 islem(pencere)
@@ -68,6 +68,15 @@ Public Class FrmChatGorunumTests
     Private Function Balon(id As Integer) As HtmlContentControl
         Return CType(Alan("flowMessage"), Control).Controls.OfType(Of HtmlContentControl)().Single(Function(c) Equals(c.Tag, id))
     End Function
+
+    <Fact>
+    Public Sub Acilis_AramaKutusuYeniSohbetDugmesininSolundaBiter()
+        form.Show()
+        Application.DoEvents()
+        Dim ara = CType(Alan("txtKullaniciAra"), Control)
+        Dim dugme = CType(Alan("buttonkisi"), Control)
+        Assert.True(ara.Right <= dugme.Left, ara.Bounds.ToString() & " / " & dugme.Bounds.ToString())
+    End Sub
 
     <Fact>
     Public Sub SagTik_OffersEditAndDeleteOnlyOnOwnText()
@@ -144,6 +153,70 @@ Public Class FrmChatGorunumTests
         Satir("DELETE|6")
 
         Assert.Equal("Bu mesaj silindi", CStr(CObj(Balon(6).DataContext).Message))
+    End Sub
+
+    <Fact>
+    Public Sub SohbetIciArama_FindsTheEditedTextAndTheSender()
+        Satir(FrmChatDispatchTests.MesajSatiri(20, "ali", CStr(Alan("kullaniciAdim")), "ilk metin"), "EDITED_B64|20|" & Kodla64("yeni kelime"),
+              FrmChatDispatchTests.MesajSatiri(21, CStr(Alan("kullaniciAdim")), "ali", "cevap"))
+        Dim ara = CType(Alan("txtAra"), Control)
+        Dim gorunen = Function() CType(Alan("flowMessage"), Control).Controls.OfType(Of HtmlContentControl)().Where(Function(c) TypeOf c.Tag Is Integer).Select(Function(c) CInt(c.Tag)).ToArray()
+
+        ara.Text = "kelime"
+        SohbetiAc("ali")
+        Assert.Equal({20}, gorunen())
+
+        ara.Text = "ali"
+        Cagir("lstusers_SelectedIndexChanged", Nothing, EventArgs.Empty)
+        Assert.Equal({20}, gorunen())
+    End Sub
+
+    ''' <summary>Answers the next message box and returns its caption.</summary>
+    Private Shared Function KutuyuYanitla(yanit As DialogResult) As Func(Of String)
+        Dim baslik As String = Nothing
+        AcilincaYap(Of Form)(Sub(k)
+                                 baslik = k.Text
+                                 k.DialogResult = yanit
+                             End Sub, "MessageBoxForm")
+        Return Function() baslik
+    End Function
+
+    <Fact>
+    Public Sub BekleyenDosyaSilinince_GonderimHataGosterirVeDosyaBekler()
+        Dim yol = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".txt")
+        Satir(FrmChatDispatchTests.MesajSatiri(22, "ali", CStr(Alan("kullaniciAdim")), "dosyayı at"))
+        SohbetiAc("ali")
+        GetType(FrmChat).GetField("pendingAttachmentPath", Bayraklar).SetValue(form, yol)
+        Dim kutu = KutuyuYanitla(DialogResult.OK)
+
+        Cagir("SendPendingAttachment")
+
+        Assert.Equal("Obredex Tech Chat", kutu())
+        Assert.Equal(yol, Alan("pendingAttachmentPath"))
+    End Sub
+
+    <Fact>
+    Public Sub GrupUyeleri_BaglantiYokkenEklemeHataGosterirCikarmaCokmez()
+        Dim kod = CStr(Alan("kullaniciAdim"))
+        Satir("GROUP_CREATED|GRP_7|Satış|" & kod & "|2026-01-02T10:00:00|" & kod & ",veli|True|" & kod & ":YONETICI")
+        CType(Alan("kayitliKullanicilar"), List(Of String)).Add("ayse")
+        SohbetiAc("👥 Satış [GRP_7]")
+
+        AcilincaYap(Of FrmUyeSecimi)(Sub(f)
+                                         CType(GetType(FrmUyeSecimi).GetField("checkedUyeler", Bayraklar).GetValue(f), CheckedListBoxControl).SetItemChecked(0, True)
+                                         GetType(FrmUyeSecimi).GetMethod("ButtonIslem_Click", Bayraklar).Invoke(f, {Nothing, EventArgs.Empty})
+                                     End Sub)
+        Dim kutu = KutuyuYanitla(DialogResult.OK)
+        Cagir("uyeEkleToolStripMenuItem_Click", Nothing, EventArgs.Empty)
+        Assert.Equal("Hata", kutu())
+
+        AcilincaYap(Of FrmUyeCikar)(Sub(f)
+                                        CType(GetType(FrmUyeCikar).GetField("listBoxUyeler", Bayraklar).GetValue(f), ListBoxControl).SelectedIndex = 0
+                                        GetType(FrmUyeCikar).GetMethod("buttoncikar_Click", Bayraklar).Invoke(f, {Nothing, EventArgs.Empty})
+                                    End Sub)
+        kutu = KutuyuYanitla(DialogResult.Yes)
+        Cagir("uyeCikarToolStripMenuItem_Click", Nothing, EventArgs.Empty)
+        Assert.Equal("Onay", kutu())
     End Sub
 
     <Fact>
