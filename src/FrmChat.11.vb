@@ -130,18 +130,21 @@ Partial Public Class FrmChat
             uyeSecim.Text = "Gruba Üye Ekle"
 
             If uyeSecim.ShowDialog() = DialogResult.OK Then
-                If writer Is Nothing Then
-                    XtraMessageBox.Show("Sunucu bağlantısı yok, üyeler eklenemedi.", "Hata", MessageBoxButtons.OK, MessageBoxIcon.Error)
-                    Return
-                End If
-                ' Seçilen üyeleri ekle
-                For Each secilenUye In uyeSecim.SeciliUyeler
-                    ' One command is queued per selected member. The success message follows the
-                    ' queueing, and no server reply is awaited here.
-                    QueueProtocolWrite(GrupIslemServisi.UyeEklemeKomutu(grupAdi, secilenUye), True)
-                Next
-                XtraMessageBox.Show("Üye ekleme başarıyla tamamlandı", "Başarılı",
-                                        MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Try
+                    ' Seçilen üyeleri ekle
+                    For Each secilenUye In uyeSecim.SeciliUyeler
+                        ' One command is written per selected member, under the writer's lock. The
+                        ' success message follows the writes, and no server reply is awaited here.
+                        ' With no connection, or when a write fails, an error is shown instead.
+                        SyncLock writer
+                            writer.WriteLine(GrupIslemServisi.UyeEklemeKomutu(grupAdi, secilenUye))
+                        End SyncLock
+                    Next
+                    XtraMessageBox.Show("Üye ekleme başarıyla tamamlandı", "Başarılı",
+                                            MessageBoxButtons.OK, MessageBoxIcon.Information)
+                Catch ex As Exception
+                    XtraMessageBox.Show("Üye eklenemedi. Bağlantınızı kontrol edip tekrar deneyin.", "Hata", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                End Try
             End If
         End Using
     End Sub
@@ -193,11 +196,18 @@ Partial Public Class FrmChat
                     Dim result = XtraMessageBox.Show($"'{GetDisplayName(silinecekUye)}' kullanıcısını gruptan çıkarmak istediğinize emin misiniz?",
                                                      "Onay", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
 
-                    ' A command is written only after an explicit Yes.
+                    ' A command is written only after an explicit Yes. With no connection, or when
+                    ' the write fails, an error is shown.
                     If result = DialogResult.Yes Then
-                        ' Üyeyi çıkar
-                        QueueProtocolWrite(GrupIslemServisi.UyeCikarmaKomutu(grupAdi,
-                                                                             silinecekUye), True)
+                        Try
+                            ' Üyeyi çıkar
+                            SyncLock writer
+                                writer.WriteLine(GrupIslemServisi.UyeCikarmaKomutu(grupAdi,
+                                                                                   silinecekUye))
+                            End SyncLock
+                        Catch ex As Exception
+                            XtraMessageBox.Show("Üye çıkarılamadı. Bağlantınızı kontrol edip tekrar deneyin.", "Hata", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        End Try
                     End If
                 End If
             End If

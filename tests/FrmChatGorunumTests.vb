@@ -44,7 +44,7 @@ Public Class FrmChatGorunumTests
         Dim zamanlayici As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler zamanlayici.Tick,
             Sub()
-                Dim pencere = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) turAdi Is Nothing OrElse f.GetType().Name = turAdi)
+                Dim pencere = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(f) f.DialogResult = DialogResult.None AndAlso (turAdi Is Nothing OrElse f.GetType().Name = turAdi))
                 If pencere Is Nothing Then Return
                 zamanlayici.Dispose()
                 islem(pencere)
@@ -171,14 +171,17 @@ Public Class FrmChatGorunumTests
         Assert.Equal({20}, gorunen())
     End Sub
 
-    ''' <summary>Answers the next message box and returns its caption.</summary>
-    Private Shared Function KutuyuYanitla(yanit As DialogResult) As Func(Of String)
-        Dim baslik As String = Nothing
-        AcilincaYap(Of Form)(Sub(k)
-                                 baslik = k.Text
-                                 k.DialogResult = yanit
-                             End Sub, "MessageBoxForm")
-        Return Function() baslik
+    ''' <summary>Answers the next message boxes in turn and collects their captions.</summary>
+    Private Shared Function KutulariYanitla(ParamArray yanitlar As DialogResult()) As List(Of String)
+        Dim basliklar As New List(Of String)
+        Dim sonraki As Action = Nothing
+        sonraki = Sub() AcilincaYap(Of Form)(Sub(k)
+                                                 basliklar.Add(k.Text)
+                                                 k.DialogResult = yanitlar(basliklar.Count - 1)
+                                                 If basliklar.Count < yanitlar.Length Then sonraki()
+                                             End Sub, "MessageBoxForm")
+        sonraki()
+        Return basliklar
     End Function
 
     <Fact>
@@ -187,16 +190,16 @@ Public Class FrmChatGorunumTests
         Satir(FrmChatDispatchTests.MesajSatiri(22, "ali", CStr(Alan("kullaniciAdim")), "dosyayı at"))
         SohbetiAc("ali")
         GetType(FrmChat).GetField("pendingAttachmentPath", Bayraklar).SetValue(form, yol)
-        Dim kutu = KutuyuYanitla(DialogResult.OK)
+        Dim kutular = KutulariYanitla(DialogResult.OK)
 
         Cagir("SendPendingAttachment")
 
-        Assert.Equal("Obredex Tech Chat", kutu())
+        Assert.Equal({"Obredex Tech Chat"}, kutular)
         Assert.Equal(yol, Alan("pendingAttachmentPath"))
     End Sub
 
     <Fact>
-    Public Sub GrupUyeleri_BaglantiYokkenEklemeHataGosterirCikarmaCokmez()
+    Public Sub GrupUyeleri_BaglantiYokkenEklemeVeCikarmaHataGosterir()
         Dim kod = CStr(Alan("kullaniciAdim"))
         Satir("GROUP_CREATED|GRP_7|Satış|" & kod & "|2026-01-02T10:00:00|" & kod & ",veli|True|" & kod & ":YONETICI")
         CType(Alan("kayitliKullanicilar"), List(Of String)).Add("ayse")
@@ -206,17 +209,17 @@ Public Class FrmChatGorunumTests
                                          CType(GetType(FrmUyeSecimi).GetField("checkedUyeler", Bayraklar).GetValue(f), CheckedListBoxControl).SetItemChecked(0, True)
                                          GetType(FrmUyeSecimi).GetMethod("ButtonIslem_Click", Bayraklar).Invoke(f, {Nothing, EventArgs.Empty})
                                      End Sub)
-        Dim kutu = KutuyuYanitla(DialogResult.OK)
+        Dim kutular = KutulariYanitla(DialogResult.OK)
         Cagir("uyeEkleToolStripMenuItem_Click", Nothing, EventArgs.Empty)
-        Assert.Equal("Hata", kutu())
+        Assert.Equal({"Hata"}, kutular)
 
         AcilincaYap(Of FrmUyeCikar)(Sub(f)
                                         CType(GetType(FrmUyeCikar).GetField("listBoxUyeler", Bayraklar).GetValue(f), ListBoxControl).SelectedIndex = 0
                                         GetType(FrmUyeCikar).GetMethod("buttoncikar_Click", Bayraklar).Invoke(f, {Nothing, EventArgs.Empty})
                                     End Sub)
-        kutu = KutuyuYanitla(DialogResult.Yes)
+        kutular = KutulariYanitla(DialogResult.Yes, DialogResult.OK)
         Cagir("uyeCikarToolStripMenuItem_Click", Nothing, EventArgs.Empty)
-        Assert.Equal("Onay", kutu())
+        Assert.Equal({"Onay", "Hata"}, kutular)
     End Sub
 
     <Fact>
