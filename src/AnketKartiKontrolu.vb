@@ -165,7 +165,7 @@ Friend NotInheritable Class AnketKartiKontrolu
             .Size = New System.Drawing.Size(370, 44),
             .Margin = New System.Windows.Forms.Padding(0, 0, 0, 6),
             .BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.Simple,
-            .BackColor = If(optionState.KullaniciSecti, ArayuzTemasi.PrimarySoft, System.Drawing.Color.FromArgb(249, 250, 252)),
+            .BackColor = If(optionState.KullaniciSecti, ArayuzTemasi.PrimarySoft, ArayuzTemasi.SurfaceSoft),
             .Tag = optionState.SecenekId,
             .Cursor = If(durum.Kapali, Cursors.Default, Cursors.Hand)
         }
@@ -278,7 +278,7 @@ Friend NotInheritable Class AnketKartiKontrolu
         For Each row In optionsPanel.Controls.OfType(Of DevExpress.XtraEditors.PanelControl)()
             Dim optionId = Convert.ToInt32(row.Tag)
             Dim selected = selectedOptionIds.Contains(optionId)
-            row.BackColor = If(selected, ArayuzTemasi.PrimarySoft, System.Drawing.Color.FromArgb(249, 250, 252))
+            row.BackColor = If(selected, ArayuzTemasi.PrimarySoft, ArayuzTemasi.SurfaceSoft)
             row.Appearance.BorderColor = If(selected, System.Drawing.Color.FromArgb(147, 197, 253), ArayuzTemasi.Border)
 
             ' The first label is the marker because it is added to the row first. Checkbox glyphs

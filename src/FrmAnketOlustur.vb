@@ -413,8 +413,7 @@ Friend NotInheritable Class FrmAnketOlustur
 
         ' Options are compared after trimming with an ordinal, case-insensitive comparer, so
         ' "Evet" and " EVET " count as the same option and the poll is rejected.
-        Dim distinctCount = secenekler.Distinct(StringComparer.OrdinalIgnoreCase).Count()
-        If distinctCount <> secenekler.Count Then
+        If secenekler.Distinct(StringComparer.OrdinalIgnoreCase).Count() <> secenekler.Count Then
             XtraMessageBox.Show("Aynı seçenek birden fazla kez kullanılamaz.", "Yeni Anket", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If

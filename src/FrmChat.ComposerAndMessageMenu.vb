@@ -50,12 +50,12 @@ Partial Public Class FrmChat
         ' dispatches by caption.
         Dim grupMenusunuAc As MouseEventHandler =
             Sub(sender, args)
-                If args.Button = MouseButtons.Right AndAlso Not String.IsNullOrEmpty(GetSelectedGroupId()) Then contextMenuStrip2.Show(CType(sender, Control), args.Location)
+                If args.Button = MouseButtons.Right AndAlso Not String.IsNullOrEmpty(GetSelectedGroupId()) Then grupMenusu.Show(CType(sender, Control), args.Location)
             End Sub
         AddHandler pictureAvatar.MouseUp, grupMenusunuAc
         AddHandler conversationTitle.MouseUp, grupMenusunuAc
-        AddHandler contextMenuStrip2.Opening, AddressOf GrupMenusu_Opening
-        For Each grupOgesi In contextMenuStrip2.Items.OfType(Of DxMenuOgesi)()
+        AddHandler grupMenusu.Opening, AddressOf GrupMenusu_Opening
+        For Each grupOgesi In grupMenusu.Items.OfType(Of DxMenuOgesi)()
             AddHandler grupOgesi.Click, Sub(sender, args) PopupMenu1_ItemClick(sender, DirectCast(args, DevExpress.XtraBars.ItemClickEventArgs))
         Next
 
@@ -223,14 +223,14 @@ Partial Public Class FrmChat
     Private Sub WireBaseMessageMenuEvents()
         AddHandler kopyalaToolStripMenuItem.Click, AddressOf KopyalaMesaj_Click
         AddHandler duzenleToolStripMenuItem.Click, AddressOf DuzenleMesaj_Click
-        AddHandler silToolStripMenuItem1.Click, AddressOf SilMesaj_Click
-        AddHandler contextMenuStrip1.Opening, AddressOf TemelMesajMenusu_Opening
+        AddHandler silToolStripMenuItem.Click, AddressOf SilMesaj_Click
+        AddHandler mesajMenusu.Opening, AddressOf TemelMesajMenusu_Opening
     End Sub
 
     Private Sub TemelMesajMenusu_Opening(sender As Object, e As CancelEventArgs)
         Dim secili = GetCachedMessage(seciliMesajId)
-        silToolStripMenuItem1.Visible = KendiSilinmemisMesajMi(secili)
-        duzenleToolStripMenuItem.Visible = silToolStripMenuItem1.Visible AndAlso String.Equals(secili.mesajtipi, "text", StringComparison.OrdinalIgnoreCase)
+        silToolStripMenuItem.Visible = KendiSilinmemisMesajMi(secili)
+        duzenleToolStripMenuItem.Visible = silToolStripMenuItem.Visible AndAlso String.Equals(secili.mesajtipi, "text", StringComparison.OrdinalIgnoreCase)
     End Sub
 
     Private Sub KopyalaMesaj_Click(sender As Object, e As EventArgs)
@@ -285,7 +285,7 @@ Partial Public Class FrmChat
         If row Is Nothing Then Return
 
         seciliMesajId = CInt(row.Tag)
-        contextMenuStrip1.Show(clicked, e.Location)
+        mesajMenusu.Show(clicked, e.Location)
     End Sub
 
 #End Region
@@ -405,7 +405,7 @@ Partial Public Class FrmChat
         PreviewAttachment(New AttachmentActionInfo With {.MessageId = m.mesajid, .FileName = m.mesaj})
     End Sub
 
-    Private Sub KullanicininSistemiIslemSurecineAcmasiniIste(messageId As Integer)
+    Private Sub OpenCachedMessageAttachment(messageId As Integer)
         Dim m = GetCachedMessage(messageId)
         If m IsNot Nothing Then OpenMessageAttachment(m)
     End Sub

@@ -153,7 +153,7 @@ Partial Public Class FrmChat
             Return False
         End If
 
-        Dim conversationKey = KullaniciAdiAl(clickedItem.RawText)
+        Dim conversationKey = HedefKoduAl(clickedItem.RawText)
         If String.IsNullOrWhiteSpace(conversationKey) OrElse conversationKey.StartsWith("__SECTION__", StringComparison.Ordinal) Then
             Return False
         End If
@@ -241,7 +241,7 @@ Partial Public Class FrmChat
             lstusers.SelectedIndex = rowIndex
         End If
 
-        Dim conversationKey = KullaniciAdiAl(clickedItem.RawText)
+        Dim conversationKey = HedefKoduAl(clickedItem.RawText)
         ' Search results carry their own conversation key instead of the one parsed from the list
         ' text.
         If clickedItem.IsSearchResult Then
@@ -508,7 +508,7 @@ Partial Public Class FrmChat
         Dim lblMesaj As New LabelControl()
         lblMesaj.AutoSizeMode = LabelAutoSizeMode.Vertical
         lblMesaj.MaximumSize = New Size(320, 0) ' Genişlik sınırlaması burada
-        lblMesaj.Padding = New Padding(HistoryRequestTimeoutSeconds, 8, HistoryRequestTimeoutSeconds, 8)
+        lblMesaj.Padding = New Padding(12, 8, 12, 8)
         lblMesaj.Font = New Font("Segoe UI", 10)
         lblMesaj.Tag = mesajId
 
@@ -550,7 +550,7 @@ Partial Public Class FrmChat
         End If
 
         ' Balon metni
-        lblMesaj.Text = $"{mesaj}{Environment.NewLine.ToString()}{mesajSaat.ToString()}{tikSimge}"
+        lblMesaj.Text = $"{mesaj}{Environment.NewLine}{mesajSaat}{tikSimge}"
 
         ' 3. Stil ayarları
         Dim balonRenk = If(benimMesajim, Color.FromArgb(0, 132, 255), Color.FromArgb(240, 240, 240))
@@ -574,7 +574,7 @@ Partial Public Class FrmChat
         ' 4. Balon pozisyonu
         If benimMesajim Then
             ' Placed after text and font are set, because PreferredSize depends on them.
-            lblMesaj.Left = pnlBalonContainer.Width - lblMesaj.PreferredSize.Width - MaximumReplyNavigationPages ' Sağa
+            lblMesaj.Left = pnlBalonContainer.Width - lblMesaj.PreferredSize.Width - 20 ' Sağa
         Else
             lblMesaj.Left = 10 ' Sola
         End If
@@ -589,7 +589,7 @@ Partial Public Class FrmChat
             toolTip.SetToolTip(lblMesaj, tooltipText)
             toolTip.SetToolTip(pnlBalonContainer, tooltipText)
             toolTip.InitialDelay = 300
-            toolTip.ReshowDelay = MaximumOutgoingQueueSize
+            toolTip.ReshowDelay = 100
             ' The controller goes with the bubble it serves.
             AddHandler pnlBalonContainer.Disposed, Sub() toolTip.Dispose()
         End If
@@ -616,8 +616,8 @@ Partial Public Class FrmChat
 
         ' Dış Panel (Tüm genişlik)
         Dim pnlBalonContainer As New PanelControl()
-        pnlBalonContainer.Width = flowMessage.ClientSize.Width - MaximumReplyNavigationPages
-        pnlBalonContainer.Height = MaximumOutgoingQueueSize
+        pnlBalonContainer.Width = flowMessage.ClientSize.Width - 20
+        pnlBalonContainer.Height = 100
         pnlBalonContainer.Margin = New Padding(0, 5, 0, 5)
         pnlBalonContainer.BackColor = Color.Transparent
         pnlBalonContainer.Tag = mesajId
@@ -627,8 +627,8 @@ Partial Public Class FrmChat
         Dim pnlBalon As New PanelControl()
         pnlBalon.Width = balonGenislik
         pnlBalon.Height = 70
-        pnlBalon.Padding = New Padding(HistoryRequestTimeoutSeconds)
-        pnlBalon.BackColor = If(benimMesajim, Color.FromArgb(0, MaximumRenderedMessages, 215), Color.White)
+        pnlBalon.Padding = New Padding(12)
+        pnlBalon.BackColor = If(benimMesajim, Color.FromArgb(0, 120, 215), Color.White)
         pnlBalon.BorderStyle = BorderStyles.Simple
         pnlBalon.Tag = mesajId
 
@@ -652,7 +652,7 @@ Partial Public Class FrmChat
         }
         lblIkon.Appearance.TextOptions.HAlignment = HorzAlignment.Center
         lblIkon.Appearance.TextOptions.VAlignment = VertAlignment.Center
-        lblIkon.ForeColor = If(benimMesajim, Color.White, Color.FromArgb(0, MaximumRenderedMessages, 215))
+        lblIkon.ForeColor = If(benimMesajim, Color.White, Color.FromArgb(0, 120, 215))
         lblIkon.Location = New Point(5, 10)
 
         ' Dosya adı ve indirme bağlantısı
@@ -663,7 +663,7 @@ Partial Public Class FrmChat
             .AutoSize = False,
             .Width = balonGenislik - 70,
             .Height = 40,
-            .Location = New Point(HistoryPageSize, 8)
+            .Location = New Point(50, 8)
         }
         lblDosyaAdi.Appearance.TextOptions.HAlignment = HorzAlignment.Near
         lblDosyaAdi.Appearance.TextOptions.VAlignment = VertAlignment.Center
@@ -679,7 +679,7 @@ Partial Public Class FrmChat
         Dim pnlAlt As New PanelControl() With {
             .Width = balonGenislik - 24,
             .Height = 25,
-            .Location = New Point(HistoryRequestTimeoutSeconds, 52),
+            .Location = New Point(12, 52),
             .BackColor = Color.Transparent
         }
 
@@ -696,7 +696,7 @@ Partial Public Class FrmChat
         Dim lblIndir As New LabelControl() With {
             .Text = " İndir",
             .Font = New Font("Segoe UI", 8.5F, FontStyle.Underline),
-            .ForeColor = If(benimMesajim, Color.FromArgb(200, 230, 255), Color.FromArgb(0, MaximumRenderedMessages, 215)),
+            .ForeColor = If(benimMesajim, Color.FromArgb(200, 230, 255), Color.FromArgb(0, 120, 215)),
             .AutoSize = True,
             .Location = New Point(balonGenislik - 70, 4),
             .Cursor = Cursors.Hand,

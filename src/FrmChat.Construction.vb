@@ -56,7 +56,7 @@ Partial Public Class FrmChat
         questionLabel.Appearance.ForeColor = ArayuzTemasi.TextStrong
         questionLabel.Appearance.Options.UseFont = True
         questionLabel.Appearance.Options.UseForeColor = True
-        Dim statusLabel As New DevExpress.XtraEditors.LabelControl With {.Text = "Anket seçenekleri yükleniyor…", .Location = New Point(18, MaximumOutgoingQueueSize)}
+        Dim statusLabel As New DevExpress.XtraEditors.LabelControl With {.Text = "Anket seçenekleri yükleniyor…", .Location = New Point(18, 100)}
         statusLabel.Appearance.Font = New Font("Segoe UI", 8.8F)
         statusLabel.Appearance.ForeColor = ArayuzTemasi.TextMuted
         statusLabel.Appearance.Options.UseFont = True
@@ -492,7 +492,7 @@ Partial Public Class FrmChat
         BuildPresenceMenu()
         BuildMessageActionsMenu()
         WireBaseMessageMenuEvents()
-        BuildCorporateFeaturesV22()
+        BuildCorporateFeatures()
         BuildMessageInfoFeature()
 
         ' The current user's profile is added first. A directory entry with the same code, in any

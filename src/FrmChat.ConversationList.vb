@@ -21,7 +21,7 @@ Partial Public Class FrmChat
         Dim arama = If(searchText, String.Empty).Trim()
         Dim destekSatiriGorunur = TECHNICAL_SUPPORT_VISIBLE AndAlso activeConversationFilter = ConversationListFilter.All AndAlso arama.Length = 0
         Dim sira = sohbetSiralamasiServisi.OncelikHaritasiOlustur()
-        Dim anahtarlar = gruplistesi.Select(Function(etiket) KullaniciAdiAl(etiket)).
+        Dim anahtarlar = gruplistesi.Select(Function(etiket) HedefKoduAl(etiket)).
             Concat(eklenenKullanicilar).
             Concat(sonKonusmaZamanlari.Keys.Where(Function(kod) Not SohbetHedefCozumleyicisi.GrupKoduMu(kod))).
             Where(Function(kod) Not String.IsNullOrWhiteSpace(kod) AndAlso
@@ -151,7 +151,7 @@ Partial Public Class FrmChat
     ''' to the stored one.
     ''' </summary>
     Private Sub GrupListeKaydiniGuncelle(groupId As String, groupName As String)
-        gruplistesi.RemoveAll(Function(etiket) String.Equals(KullaniciAdiAl(etiket), groupId, StringComparison.OrdinalIgnoreCase))
+        gruplistesi.RemoveAll(Function(etiket) String.Equals(HedefKoduAl(etiket), groupId, StringComparison.OrdinalIgnoreCase))
         gruplistesi.Add("👥 " & If(KullanilabilirGrupAdiMi(groupName), groupName.Trim(), GetConversationDisplayName(groupId)) & " [" & groupId & "]")
     End Sub
 

@@ -35,7 +35,7 @@ Partial Public Class FrmChat
         ' user picks reset the paging, restore the draft, and drop the attachment and reply state.
         Dim preserveViewport = sender Is Nothing
         Dim isNearBottom = False
-        Dim anchorIndex = 0
+        Dim anchorMessageId = 0
         Dim anchorOffset = 0
         ' The one-shot flag is read and cleared on every call that gets past the suppression
         ' check, so it affects only this refresh.
@@ -45,9 +45,9 @@ Partial Public Class FrmChat
         If preserveViewport AndAlso flowMessage IsNot Nothing AndAlso Not flowMessage.IsDisposed Then
             isNearBottom = IsConversationNearBottom()
             ' The anchor is captured only when the one-shot flag was set or the view is not near
-            ' the bottom. Otherwise anchorIndex stays 0 and the view goes to the bottom.
+            ' the bottom. Otherwise anchorMessageId stays 0 and the view goes to the bottom.
             If wasPreservingViewportThisCall OrElse Not isNearBottom Then
-                CaptureConversationViewportAnchor(anchorIndex, anchorOffset)
+                CaptureConversationViewportAnchor(anchorMessageId, anchorOffset)
             End If
         End If
         ' The counter is bumped even when the checks below return early.
@@ -119,15 +119,15 @@ Partial Public Class FrmChat
         End If
 
         Dim grupSohbeti = hedef.GrupMu
-        Dim adi = hedef.HedefKodu
+        Dim hedefKodu = hedef.HedefKodu
         If grupSohbeti Then
             Dim listedeGorunenGrupAdi = If(selectedListItem Is Nothing, String.Empty, selectedListItem.DisplayName)
             ' A name carried by the target itself always wins. The name shown in the list is used
             ' only when no name is stored for this group yet.
             If KullanilabilirGrupAdiMi(hedef.GrupAdi) Then
-                grupAdlari(adi) = hedef.GrupAdi.Trim()
-            ElseIf Not grupAdlari.ContainsKey(adi) AndAlso KullanilabilirGrupAdiMi(listedeGorunenGrupAdi) Then
-                grupAdlari(adi) = listedeGorunenGrupAdi.Trim()
+                grupAdlari(hedefKodu) = hedef.GrupAdi.Trim()
+            ElseIf Not grupAdlari.ContainsKey(hedefKodu) AndAlso KullanilabilirGrupAdiMi(listedeGorunenGrupAdi) Then
+                grupAdlari(hedefKodu) = listedeGorunenGrupAdi.Trim()
             End If
         End If
 
@@ -138,27 +138,26 @@ Partial Public Class FrmChat
         End If
 
         If grupSohbeti Then
-            Dim grupBaslik = GetConversationDisplayName(adi)
-            ApplyGroupPhotoToHeader(adi, grupBaslik)
+            ApplyGroupPhotoToHeader(hedefKodu, GetConversationDisplayName(hedefKodu))
         Else
             Dim profil As KullaniciProfilBilgisi = Nothing
-            If kullaniciProfilleri.TryGetValue(adi, profil) Then
+            If kullaniciProfilleri.TryGetValue(hedefKodu, profil) Then
                 SetProfileImage(pictureAvatar, profil, profil.DisplayName)
             Else
-                OlusturAvatar(GetDisplayName(adi))
+                OlusturAvatar(GetDisplayName(hedefKodu))
             End If
         End If
 
         ' Switching to a different conversation by user choice stops the local typing signal and
         ' drops the pending attachment and reply. A refresh of the same or another conversation
         ' without a sender keeps them.
-        If sender IsNot Nothing AndAlso Not String.Equals(aktifsohbetkullanicisi, adi, StringComparison.OrdinalIgnoreCase) Then
+        If sender IsNot Nothing AndAlso Not String.Equals(aktifsohbetkullanicisi, hedefKodu, StringComparison.OrdinalIgnoreCase) Then
             SendTypingSignal("STOP_TYPING", yazmaDurumServisi.EndLocalTyping())
             ClearPendingAttachment()
             CancelReplyComposer()
         End If
-        aktifsohbetkullanicisi = adi
-        RefreshTypingIndicator(adi)
+        aktifsohbetkullanicisi = hedefKodu
+        RefreshTypingIndicator(hedefKodu)
         If sender IsNot Nothing Then
 
             ' Eski kullanıcının yazıyor yazısını temizle
@@ -176,7 +175,7 @@ Partial Public Class FrmChat
             taslakYukleniyor = True
             Try
                 Dim mevcutTaslak As String = String.Empty
-                sohbetTaslaklari.TryGetValue(adi, mevcutTaslak)
+                sohbetTaslaklari.TryGetValue(hedefKodu, mevcutTaslak)
                 txtMessage.Text = mevcutTaslak
                 txtMessage.SelectionStart = txtMessage.Text.Length
             Finally
@@ -190,17 +189,15 @@ Partial Public Class FrmChat
         ' The unread count is read here, before ClearUnreadBadge further down, so the new-messages
         ' separator is placed using the count from before this selection cleared it.
         If sender IsNot Nothing Then
-            secimdekiOkunmamisSayisi = okunmamisMesajServisi.SayiyiGetir(adi)
+            secimdekiOkunmamisSayisi = okunmamisMesajServisi.SayiyiGetir(hedefKodu)
             yeniMesajlarAyiriciId = 0
         End If
         Dim okunmamisSayisi = secimdekiOkunmamisSayisi
 
         If Not writer Is Nothing Then
-            Dim read As String = "READ_CONVERSATION|" & adi
-
-            QueueProtocolWrite(read, False, Nothing, Nothing)
+            QueueProtocolWrite("READ_CONVERSATION|" & hedefKodu, False, Nothing, Nothing)
         End If
-        Dim historyPage = GetGecmisSayfaDurumu(adi)
+        Dim historyPage = GetGecmisSayfaDurumu(hedefKodu)
 
         If sender IsNot Nothing Then
             ' A user pick always starts at the newest page. A refresh keeps the current
@@ -208,18 +205,18 @@ Partial Public Class FrmChat
             historyPage.RenderSkip = 0
         End If
 
-        Dim bellekteAilesiBulunanMesajlar = tumMesajgecmisi.Where(Function(m) IsMessageInConversation(m, adi)).ToList()
-        Dim bellekteAilesiBulunanMesajSayisi = bellekteAilesiBulunanMesajlar.Count
+        Dim bellektekiSohbetMesajlari = tumMesajgecmisi.Where(Function(m) IsMessageInConversation(m, hedefKodu)).ToList()
+        Dim bellektekiSohbetMesajSayisi = bellektekiSohbetMesajlari.Count
         ' If nothing is initialized yet, a history request goes out. The loading state replaces
         ' the view only when no message for this conversation is already in memory; otherwise
         ' cached messages render while the request is pending.
         If Not historyPage.Initialized Then
-            RequestHistoryPage(adi, False)
+            RequestHistoryPage(hedefKodu, False)
         End If
-        ClearUnreadBadge(adi)
+        ClearUnreadBadge(hedefKodu)
         UpdateComposerAccessPresentation()
 
-        If Not historyPage.Initialized AndAlso bellekteAilesiBulunanMesajSayisi = 0 Then
+        If Not historyPage.Initialized AndAlso bellektekiSohbetMesajSayisi = 0 Then
             ShowHistoryLoadingState()
             Return
         End If
@@ -228,19 +225,19 @@ Partial Public Class FrmChat
 
         Dim aramaMetni = ""
         Dim aramaKutulari = Me.Controls.Find("txtAra", True)
-        Dim txtAramaTemp As DevExpress.XtraEditors.SearchControl = Nothing
+        Dim aramaKutusu As DevExpress.XtraEditors.SearchControl = Nothing
 
         If aramaKutulari.Length > 0 Then
-            txtAramaTemp = TryCast(aramaKutulari(0), DevExpress.XtraEditors.SearchControl)
+            aramaKutusu = TryCast(aramaKutulari(0), DevExpress.XtraEditors.SearchControl)
         End If
 
-        If txtAramaTemp IsNot Nothing Then
-            aramaMetni = txtAramaTemp.Text.Trim()
+        If aramaKutusu IsNot Nothing Then
+            aramaMetni = aramaKutusu.Text.Trim()
         End If
 
-        Dim gosterilecekMesajlar = bellekteAilesiBulunanMesajlar
+        Dim gosterilecekMesajlar = bellektekiSohbetMesajlari
         If Not String.IsNullOrWhiteSpace(aramaMetni) Then
-            gosterilecekMesajlar = gosterilecekMesajlar.Where(Function(m) IsMessageInConversation(m, adi) _
+            gosterilecekMesajlar = gosterilecekMesajlar.Where(Function(m) IsMessageInConversation(m, hedefKodu) _
         AndAlso (If(String.IsNullOrEmpty(m.duzenlenmismesaj), m.mesaj, m.duzenlenmismesaj).IndexOf(aramaMetni, StringComparison.OrdinalIgnoreCase) >= 0 _
         OrElse m.gonderen.IndexOf(aramaMetni, StringComparison.OrdinalIgnoreCase) >= 0)).ToList()
         End If
@@ -280,7 +277,7 @@ Partial Public Class FrmChat
         ' The oldest message is taken from all in-memory messages of the conversation, not from
         ' the search result. The start notice appears only when the server reports no more pages
         ' and that message is inside the rendered window.
-        Dim enEskiGosterilenMesaj = bellekteAilesiBulunanMesajlar.
+        Dim enEskiGosterilenMesaj = bellektekiSohbetMesajlari.
             OrderBy(Function(m) m.tarih).
             ThenBy(Function(m) m.mesajid).
             FirstOrDefault()
@@ -294,10 +291,10 @@ Partial Public Class FrmChat
                                 gorunenSohbetMesajIdleri.Contains(enEskiGosterilenMesajId)
 
         Dim sohbetBaslangiciEklendi = False
-        Dim secilenSohbetAileBosMu = String.IsNullOrWhiteSpace(aramaMetni) AndAlso
+        Dim secilenSohbetMesajiYok = String.IsNullOrWhiteSpace(aramaMetni) AndAlso
                                      historyPage.Initialized AndAlso
                                      Not historyPage.HasMore AndAlso
-                                     bellekteAilesiBulunanMesajlar.Count = 0
+                                     bellektekiSohbetMesajlari.Count = 0
         ' With no anchor message, the panel is hidden while it is filled and shown again after one
         ' layout pass further down.
         Dim preserveViewportForInitialRender = historyPage.AnchorMessageId = 0
@@ -311,11 +308,11 @@ Partial Public Class FrmChat
         flowMessage.SuspendLayout()
         bulkRenderingMessages = True
         Dim toplanmaBekleyenOkuduId As New List(Of Integer)()
-        Dim aileRenderYazariAdi As String = Nothing
+        Dim sonCizilenGonderen As String = Nothing
         Try
             ' The start card for an empty conversation is shown only when the server has confirmed
             ' there is no more history and no search is active.
-            If secilenSohbetAileBosMu Then
+            If secilenSohbetMesajiYok Then
                 ' Sohbette hiç mesaj yoksa sohbet başlangıcı kartını göster.
                 flowMessage.Controls.Add(CreateConversationStartNotice())
                 sohbetBaslangiciEklendi = True
@@ -323,8 +320,8 @@ Partial Public Class FrmChat
 
             ' The window chosen newest-first is drawn oldest-first, so the latest message ends up
             ' at the bottom.
-            For Each m As Mesaj In bellekteAilesiBulunanMesajlar _
-            .Where(Function(message) IsMessageInConversation(message, adi) AndAlso gorunenSohbetMesajIdleri.Contains(message.mesajid)) _
+            For Each m As Mesaj In bellektekiSohbetMesajlari _
+            .Where(Function(message) IsMessageInConversation(message, hedefKodu) AndAlso gorunenSohbetMesajIdleri.Contains(message.mesajid)) _
             .OrderBy(Function(message) message.tarih) _
             .ThenBy(Function(message) message.mesajid)
 
@@ -355,19 +352,19 @@ Partial Public Class FrmChat
                         flowMessage.Controls.Add(CreateNewMessagesSeparator())
                     End If
 
-                    Dim Gonderen_ As Boolean = (m.gonderen = kullaniciAdim)
+                    Dim benimMesajim As Boolean = (m.gonderen = kullaniciAdim)
 
                     If m.mesajtipi = "file" Then
 
                         ' Dosya mesajları özel arayüz
-                        AddFileMessage(m.mesajid, m.mesaj, m.tarih, Gonderen_, m.dosyayolu)
+                        AddFileMessage(m.mesajid, m.mesaj, m.tarih, benimMesajim, m.dosyayolu)
                         ' File and poll bubbles break a run of messages from one sender, so the
                         ' next group text message shows its sender as the first of a new run.
-                        aileRenderYazariAdi = Nothing
+                        sonCizilenGonderen = Nothing
                     ElseIf String.Equals(m.mesajtipi, "poll", StringComparison.OrdinalIgnoreCase) Then
 
                         AddPollMessage(m)
-                        aileRenderYazariAdi = Nothing
+                        sonCizilenGonderen = Nothing
                     Else
 
                         ' Normal metin
@@ -386,19 +383,19 @@ Partial Public Class FrmChat
 
                         ' Grup sohbetlerinde mesajın başına gönderenin adı eklenir; başka bir üyenin
                         ' ardışık mesaj dizisinin ilk mesajı ayrıca işaretlenir.
-                        Dim baloncukIcerigi As String = If(grupSohbeti, GetDisplayName(m.gonderen) & ": ".ToString() & icerik, icerik)
-                        Dim ilkAileMesajiMi As Boolean = grupSohbeti AndAlso
-                                                         Not Gonderen_ AndAlso
-                                                         Not String.Equals(aileRenderYazariAdi, m.gonderen, StringComparison.OrdinalIgnoreCase)
+                        Dim baloncukIcerigi As String = If(grupSohbeti, GetDisplayName(m.gonderen) & ": " & icerik, icerik)
+                        Dim ilkDiziMesajiMi As Boolean = grupSohbeti AndAlso
+                                                         Not benimMesajim AndAlso
+                                                         Not String.Equals(sonCizilenGonderen, m.gonderen, StringComparison.OrdinalIgnoreCase)
 
-                        AddMessage(m.mesajid, baloncukIcerigi, m.tarih, Gonderen_, m.okundu, m.okunmatarihi, m.okuyanlar, grupSohbeti, ilkAileMesajiMi)
+                        AddMessage(m.mesajid, baloncukIcerigi, m.tarih, benimMesajim, m.okundu, m.okunmatarihi, m.okuyanlar, grupSohbeti, ilkDiziMesajiMi)
                         If grupSohbeti Then
-                            aileRenderYazariAdi = m.gonderen
+                            sonCizilenGonderen = m.gonderen
                         End If
 
                         ' Sadece kendi mesajlarımız değilse okundu bilgisini topla;
                         ' tek toplu okundu sinyali döngüden sonra gönderilir.
-                        If Not Gonderen_ Then
+                        If Not benimMesajim Then
                             If m.okuyanlar Is Nothing Then m.okuyanlar = New List(Of String)()
 
                             If Not m.okuyanlar.Contains(kullaniciAdim) Then
@@ -433,7 +430,7 @@ Partial Public Class FrmChat
         If toplanmaBekleyenOkuduId.Count > 0 AndAlso writer IsNot Nothing Then
             ' Ids are de-duplicated and at most 100 go into one READ_BATCH line. For example, 130
             ' collected ids send the first 100.
-            QueueProtocolWrite("READ_BATCH|" & String.Join(",", toplanmaBekleyenOkuduId.Distinct().Take(MaximumOutgoingQueueSize)).ToString(), False, Nothing, Nothing)
+            QueueProtocolWrite("READ_BATCH|" & String.Join(",", toplanmaBekleyenOkuduId.Distinct().Take(100)), False, Nothing, Nothing)
 
         End If
 
@@ -448,14 +445,14 @@ Partial Public Class FrmChat
                 flowMessage.Visible = flowWasVisible
             End If
 
-            Dim tarihAyiriciOncesiScrollKorundu = preserveViewport _
-                AndAlso String.Equals(oncekiAktifSohbet, adi, StringComparison.OrdinalIgnoreCase)
+            Dim ayniSohbetGorunumuKorunuyor = preserveViewport _
+                AndAlso String.Equals(oncekiAktifSohbet, hedefKodu, StringComparison.OrdinalIgnoreCase)
             ' The saved anchor is restored only when a refresh with no sender redraws the same
             ' conversation and an anchor was captured. Every other path scrolls to the bottom now
             ' and asks for another scroll after layout.
-            If tarihAyiriciOncesiScrollKorundu AndAlso anchorIndex > 0 Then
-                RestoreConversationViewportAnchor(anchorIndex, anchorOffset)
-            ElseIf Not (tarihAyiriciOncesiScrollKorundu AndAlso Not isNearBottom) OrElse anchorIndex <= 0 Then
+            If ayniSohbetGorunumuKorunuyor AndAlso anchorMessageId > 0 Then
+                RestoreConversationViewportAnchor(anchorMessageId, anchorOffset)
+            ElseIf Not (ayniSohbetGorunumuKorunuyor AndAlso Not isNearBottom) OrElse anchorMessageId <= 0 Then
                 ScrollConversationToBottomNow()
                 konusmaAltinaKaydirilacak = True
             End If
@@ -567,8 +564,8 @@ Partial Public Class FrmChat
             .Visible = False
         }
         pendingAttachmentProgress.Properties.Minimum = 0
-        ' The progress range is 0 to 100, reusing the queue-size constant as the maximum.
-        pendingAttachmentProgress.Properties.Maximum = MaximumOutgoingQueueSize
+        ' The progress range is 0 to 100.
+        pendingAttachmentProgress.Properties.Maximum = 100
         pendingAttachmentProgress.Properties.ShowTitle = False
         pendingAttachmentProgress.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
 

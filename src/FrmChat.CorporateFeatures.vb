@@ -357,10 +357,10 @@ Partial Public Class FrmChat : Inherits DevExpress.XtraEditors.XtraForm
         AddHandler openLinkMenuItem.Click, AddressOf OpenSelectedMessageLink
         ' The new entries are inserted at positions 4 to 6, so this assumes the menu already holds
         ' at least four items.
-        contextMenuStrip1.Items.Insert(4, calendarMenuItem)
-        contextMenuStrip1.Items.Insert(5, openLinkMenuItem)
-        contextMenuStrip1.Items.Insert(6, New DxMenuAyirici())
-        AddHandler contextMenuStrip1.Opening, AddressOf CorporateMessageMenu_Opening
+        mesajMenusu.Items.Insert(4, calendarMenuItem)
+        mesajMenusu.Items.Insert(5, openLinkMenuItem)
+        mesajMenusu.Items.Insert(6, New DxMenuAyirici())
+        AddHandler mesajMenusu.Opening, AddressOf CorporateMessageMenu_Opening
     End Sub
 
     Private Sub CorporateMessageMenu_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs)

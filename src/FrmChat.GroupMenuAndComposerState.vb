@@ -22,46 +22,46 @@ Partial Public Class FrmChat
     ''' duplicate entries. The Manager is still reassigned on each call.
     ''' </summary>
     Private Sub EnsureContextMenusInitialized()
-        If Me.contextMenuStrip1 Is Nothing Then
-            Me.contextMenuStrip1 = New DxAcilirMenu()
+        If Me.mesajMenusu Is Nothing Then
+            Me.mesajMenusu = New DxAcilirMenu()
         End If
-        Me.contextMenuStrip1.Manager = barManager1
+        Me.mesajMenusu.Manager = barManager1
         If Me.kopyalaToolStripMenuItem Is Nothing Then
             Me.kopyalaToolStripMenuItem = New DxMenuOgesi("Kopyala")
-            Me.contextMenuStrip1.Items.Add(Me.kopyalaToolStripMenuItem)
+            Me.mesajMenusu.Items.Add(Me.kopyalaToolStripMenuItem)
         End If
         If Me.duzenleToolStripMenuItem Is Nothing Then
             Me.duzenleToolStripMenuItem = New DxMenuOgesi("Düzenle")
-            Me.contextMenuStrip1.Items.Add(Me.duzenleToolStripMenuItem)
+            Me.mesajMenusu.Items.Add(Me.duzenleToolStripMenuItem)
         End If
-        If Me.silToolStripMenuItem1 Is Nothing Then
-            Me.silToolStripMenuItem1 = New DxMenuOgesi("Sil")
-            Me.contextMenuStrip1.Items.Add(Me.silToolStripMenuItem1)
+        If Me.silToolStripMenuItem Is Nothing Then
+            Me.silToolStripMenuItem = New DxMenuOgesi("Sil")
+            Me.mesajMenusu.Items.Add(Me.silToolStripMenuItem)
         End If
 
-        If Me.contextMenuStrip2 Is Nothing Then
-            Me.contextMenuStrip2 = New DxAcilirMenu()
+        If Me.grupMenusu Is Nothing Then
+            Me.grupMenusu = New DxAcilirMenu()
         End If
-        Me.contextMenuStrip2.Manager = barManager1
+        Me.grupMenusu.Manager = barManager1
         If Me.grupDetaylarıToolStripMenuItem Is Nothing Then
             Me.grupDetaylarıToolStripMenuItem = New DxMenuOgesi("Grup Bilgileri")
-            Me.contextMenuStrip2.Items.Add(Me.grupDetaylarıToolStripMenuItem)
+            Me.grupMenusu.Items.Add(Me.grupDetaylarıToolStripMenuItem)
         End If
         If Me.uyeEkleToolStripMenuItem Is Nothing Then
             Me.uyeEkleToolStripMenuItem = New DxMenuOgesi("Üye Ekle")
-            Me.contextMenuStrip2.Items.Add(Me.uyeEkleToolStripMenuItem)
+            Me.grupMenusu.Items.Add(Me.uyeEkleToolStripMenuItem)
         End If
         If Me.uyeCikarToolStripMenuItem Is Nothing Then
             Me.uyeCikarToolStripMenuItem = New DxMenuOgesi("Üye Çıkar")
-            Me.contextMenuStrip2.Items.Add(Me.uyeCikarToolStripMenuItem)
+            Me.grupMenusu.Items.Add(Me.uyeCikarToolStripMenuItem)
         End If
         If Me.gruptanAyrılToolStripMenuItem Is Nothing Then
             Me.gruptanAyrılToolStripMenuItem = New DxMenuOgesi("Gruptan Ayrıl")
-            Me.contextMenuStrip2.Items.Add(Me.gruptanAyrılToolStripMenuItem)
+            Me.grupMenusu.Items.Add(Me.gruptanAyrılToolStripMenuItem)
         End If
         If Me.grubuSilToolStripMenuItem Is Nothing Then
             Me.grubuSilToolStripMenuItem = New DxMenuOgesi("Grubu Sil")
-            Me.contextMenuStrip2.Items.Add(Me.grubuSilToolStripMenuItem)
+            Me.grupMenusu.Items.Add(Me.grubuSilToolStripMenuItem)
         End If
     End Sub
 
@@ -86,7 +86,7 @@ Partial Public Class FrmChat
         ' Promote, demote and delete depend on KurucuMu, while adding and removing members also
         ' allow YoneticiVeyaKurucuMu. A manager who is not a founder sees the member items but not
         ' the role or delete items.
-        Dim isGroupAdmin = grupYetkiServisi.KurucuMu(selectedGroupId, kullaniciAdim)
+        Dim isGroupFounder = grupYetkiServisi.KurucuMu(selectedGroupId, kullaniciAdim)
         Dim canManageMembers = grupYetkiServisi.YoneticiVeyaKurucuMu(selectedGroupId, kullaniciAdim)
         Dim onlyAdminsCanSend = grupYetkiServisi.YalnizcaYoneticilerMesajAtabilir(selectedGroupId)
 
@@ -102,10 +102,10 @@ Partial Public Class FrmChat
         menuYoneticiMesajIzni.Down = onlyAdminsCanSend
         menuYoneticiMesajIzni.Caption = If(onlyAdminsCanSend, "Sadece yöneticiler mesaj atabilir  ✓", "Sadece yöneticiler mesaj atabilir")
 
-        menuYoneticiYap.Visibility = If(isGroupAdmin, BarItemVisibility.Always, BarItemVisibility.Never)
-        menuYoneticiligiKaldir.Visibility = If(isGroupAdmin, BarItemVisibility.Always, BarItemVisibility.Never)
+        menuYoneticiYap.Visibility = If(isGroupFounder, BarItemVisibility.Always, BarItemVisibility.Never)
+        menuYoneticiligiKaldir.Visibility = If(isGroupFounder, BarItemVisibility.Always, BarItemVisibility.Never)
 
-        menuGrupSil.Visibility = If(isGroupAdmin, BarItemVisibility.Always, BarItemVisibility.Never)
+        menuGrupSil.Visibility = If(isGroupFounder, BarItemVisibility.Always, BarItemVisibility.Never)
     End Sub
 
     Private Sub BtnMenuDetay_ItemClick(sender As Object, e As DevExpress.XtraBars.ItemClickEventArgs)
@@ -458,8 +458,8 @@ Partial Public Class FrmChat
             Color.FromArgb(241, 196, 15)
         }
         ' The index is always in 0..7, so the same name picks the same colour each time this runs.
-        Dim hash As Integer = Math.Abs(kullaniciAdi.GetHashCode()) Mod avatarColors.Length
-        Dim avatarColor As Color = avatarColors(hash)
+        Dim colorIndex As Integer = Math.Abs(kullaniciAdi.GetHashCode()) Mod avatarColors.Length
+        Dim avatarColor As Color = avatarColors(colorIndex)
 
         Dim w As Integer = pictureAvatar.Width
         Dim h As Integer = pictureAvatar.Height
@@ -495,8 +495,8 @@ Partial Public Class FrmChat
 
             ' The font size is 40 percent of the avatar width, so a 40 px avatar gets a 16 pt
             ' font.
-            Dim rFontSize As Single = w * 0.4F
-            Using drawFont As New Font("Segoe UI", rFontSize, FontStyle.Bold)
+            Dim fontSize As Single = w * 0.4F
+            Using drawFont As New Font("Segoe UI", fontSize, FontStyle.Bold)
                 Using sf As New StringFormat()
                     sf.Alignment = StringAlignment.Center
                     sf.LineAlignment = StringAlignment.Center
@@ -564,7 +564,7 @@ Partial Public Class FrmChat
         searchEditor.Properties.NullValuePromptShowForEmptyValue = True
 
         searchEditor.Properties.Appearance.ForeColor = textColor
-        searchEditor.Properties.Appearance.BackColor = Color.FromArgb(248, 250, 252)
+        searchEditor.Properties.Appearance.BackColor = backgroundColor
         searchEditor.Properties.Appearance.Options.UseForeColor = True
         searchEditor.Properties.Appearance.Options.UseBackColor = True
 
@@ -584,17 +584,17 @@ Partial Public Class FrmChat
         ' The colours are reapplied on handle creation, focus changes and value changes so the
         ' ones set here stay in force. Each call adds these handlers again, so configure an editor
         ' only once.
-        Dim applyPromptColor As Action = Sub()
+        Dim applyInputColors As Action = Sub()
                                              searchEditor.ForeColor = textColor
                                              searchEditor.BackColor = backgroundColor
                                          End Sub
 
-        applyPromptColor.Invoke()
+        applyInputColors.Invoke()
 
-        AddHandler searchEditor.HandleCreated, Sub(s, args) applyPromptColor()
-        AddHandler searchEditor.Enter, Sub(s, args) applyPromptColor()
-        AddHandler searchEditor.Leave, Sub(s, args) applyPromptColor()
-        AddHandler searchEditor.EditValueChanged, Sub(s, args) applyPromptColor()
+        AddHandler searchEditor.HandleCreated, Sub(s, args) applyInputColors()
+        AddHandler searchEditor.Enter, Sub(s, args) applyInputColors()
+        AddHandler searchEditor.Leave, Sub(s, args) applyInputColors()
+        AddHandler searchEditor.EditValueChanged, Sub(s, args) applyInputColors()
     End Sub
 
     Private Sub TxtMessage_TextChanged(sender As Object, e As EventArgs)

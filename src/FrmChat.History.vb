@@ -57,7 +57,7 @@ Partial Public Class FrmChat
     Private Sub ShowHistoryLoadingState()
         ClearRenderedMessageControls()
         ' The string tag keeps this placeholder out of message counting, trimming and anchoring.
-        Dim labelControl As New LabelControl With {
+        Dim loadingLabel As New LabelControl With {
             .Text = "Mesajlar yükleniyor...",
             .AutoSizeMode = LabelAutoSizeMode.None,
             .Height = 42,
@@ -65,13 +65,13 @@ Partial Public Class FrmChat
             .Margin = New Padding(10, 28, 10, 0),
             .Tag = "HISTORY_LOADING"
         }
-        labelControl.Appearance.TextOptions.HAlignment = HorzAlignment.Center
-        labelControl.Appearance.TextOptions.VAlignment = VertAlignment.Center
-        labelControl.Appearance.ForeColor = Color.FromArgb(100, 116, 139)
-        labelControl.Appearance.Font = New Font("Segoe UI", 9.5!, FontStyle.Regular)
-        labelControl.Appearance.Options.UseForeColor = True
-        labelControl.Appearance.Options.UseFont = True
-        flowMessage.Controls.Add(labelControl)
+        loadingLabel.Appearance.TextOptions.HAlignment = HorzAlignment.Center
+        loadingLabel.Appearance.TextOptions.VAlignment = VertAlignment.Center
+        loadingLabel.Appearance.ForeColor = Color.FromArgb(100, 116, 139)
+        loadingLabel.Appearance.Font = New Font("Segoe UI", 9.5!, FontStyle.Regular)
+        loadingLabel.Appearance.Options.UseForeColor = True
+        loadingLabel.Appearance.Options.UseFont = True
+        flowMessage.Controls.Add(loadingLabel)
     End Sub
 
     Private Sub UpdateRenderedReadReceipt(message As Mesaj)

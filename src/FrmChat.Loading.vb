@@ -21,8 +21,8 @@ Partial Public Class FrmChat
         ' A manager that is already set is left in place; barManager1 is used only when none is
         ' assigned.
         If popupMenu1.Manager Is Nothing AndAlso barManager1 IsNot Nothing Then popupMenu1.Manager = barManager1
-        contextMenuStrip1.Manager = barManager1
-        contextMenuStrip2.Manager = barManager1
+        mesajMenusu.Manager = barManager1
+        grupMenusu.Manager = barManager1
         If txtKullaniciAra IsNot Nothing Then AddHandler txtKullaniciAra.EditValueChanged, AddressOf TxtKullaniciAra_EditValueChanged
         Me.Text = "Obredex Tech Chat"
         AddHandler lstusers.MouseClick, AddressOf Lstusers_MouseClick
@@ -56,7 +56,7 @@ Partial Public Class FrmChat
 
         ' lblyazıyor
         lblyaziyor = New DevExpress.XtraEditors.LabelControl
-        lblyaziyor.ForeColor = System.Drawing.Color.FromArgb(MaximumOutgoingQueueSize, 116, 139)
+        lblyaziyor.ForeColor = System.Drawing.Color.FromArgb(100, 116, 139)
         lblyaziyor.Font = New Font("Segoe UI", 8.75!, System.Drawing.FontStyle.Italic)
         lblyaziyor.Visible = False
         lblyaziyor.BackColor = Color.FromArgb(245, 247, 250)
@@ -111,10 +111,10 @@ Partial Public Class FrmChat
                 ScheduleReconnect()
             End Try
         End If
-        AddHandler Me.Resize, AddressOf Form2_Resize
+        AddHandler Me.Resize, AddressOf FrmChat_Resize
         flowMessage.AutoScroll = True     ' Form üzerinden erişiyoruz
         flowMessage.BackColor = Color.FromArgb(245, 247, 251)
-        ' YENİ: Sürükle-bırak trafiğini etkinleştir
+        ' Sürükle-bırak trafiğini etkinleştir
         flowMessage.AllowDrop = True
         AddHandler flowMessage.DragEnter, AddressOf Chat_DragEnter
         AddHandler flowMessage.DragDrop, AddressOf Chat_DragDrop
@@ -155,7 +155,7 @@ Partial Public Class FrmChat
             Dim profil = Await SohbetKullaniciRehberServisi.ProfiliYukleAsync(sessionToken, kullaniciAdim)
             ApplyLoadedProfile(profil)
         Catch ex As Exception
-            XtraMessageBox.Show("Kullanıcı dizini yüklenemedi: " & ex.Message.ToString(), "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            XtraMessageBox.Show("Kullanıcı dizini yüklenemedi: " & ex.Message, "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 

@@ -29,7 +29,6 @@ Partial Public Class FrmChat
         ''' creation time.
         ''' </summary>
         Public tarih As DateTime = DateTime.Now
-        ' Yeni özellikler
         Public Property okunmatarihi As DateTime? ' Nullable DateTime
         Public Property mesajtipi As String = "text"
         Public Property duzenlendi As Boolean = False
@@ -42,14 +41,6 @@ Partial Public Class FrmChat
         Public Property okuyanlar As New List(Of String)()
         Public Property yanitmesajid As Integer?
         Public Property sabitlenmis As Boolean
-    End Class
-
-    Private Class CSharpImpl
-        <Obsolete("Please refactor calling code to use normal Visual Basic assignment")>
-        Public Shared Function __Assign(Of T)(ByRef target As T, value As T) As T
-            target = value
-            Return value
-        End Function
     End Class
 
     Private NotInheritable Class ChatListItem

@@ -12,7 +12,7 @@ Partial Public Class FrmChat
     ''' profiles.
     ''' </summary>
     Private Sub UpdateConversationHeader(rawText As String, isGroup As Boolean)
-        Dim userId As String = If(isGroup, String.Empty, KullaniciAdiAl(rawText))
+        Dim userId As String = If(isGroup, String.Empty, HedefKoduAl(rawText))
 
         Dim info As KullaniciProfilBilgisi = Nothing
         If Not isGroup Then
@@ -21,7 +21,7 @@ Partial Public Class FrmChat
 
         Dim title As String
         If isGroup Then
-            Dim conversationKey As String = KullaniciAdiAl(rawText)
+            Dim conversationKey As String = HedefKoduAl(rawText)
 
             ' This handles list text that does not resolve to a conversation key but is itself a
             ' GRP_ key. In that case the trimmed text is used as the key.
@@ -274,7 +274,7 @@ Partial Public Class FrmChat
         ' triggers it.
         AddHandler control.ElementMouseClick,
             Sub(sender As Object, e As DxHtmlElementMouseEventArgs)
-                KullanicininSistemiIslemSurecineAcmasiniIste(messageId)
+                OpenCachedMessageAttachment(messageId)
             End Sub
 
         AddHandler control.MouseUp, AddressOf MessageContext_MouseUp

@@ -19,7 +19,7 @@ Partial Public Class FrmChat
 
                 KullaniciListesiniYenile()
             Catch ex As Exception
-                XtraMessageBox.Show("Grup üyeleri yüklenemedi: " & ex.Message.ToString(), "Yeni grup", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                XtraMessageBox.Show("Grup üyeleri yüklenemedi: " & ex.Message, "Yeni grup", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End Try
         End If
@@ -77,7 +77,7 @@ Partial Public Class FrmChat
                     End If
                 Next
             Catch ex As Exception
-                XtraMessageBox.Show("Kullanıcı rehberi yüklenemedi: " & ex.Message.ToString(), "Kişi ekle", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                XtraMessageBox.Show("Kullanıcı rehberi yüklenemedi: " & ex.Message, "Kişi ekle", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Return
             End Try
         End If

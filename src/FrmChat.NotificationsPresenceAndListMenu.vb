@@ -332,7 +332,7 @@ Partial Public Class FrmChat
                          ' Fallbacks: two rising console tones if the resource cannot be played,
                          ' then the system beep if Console.Beep itself fails.
                          Try
-                             Console.Beep(659, MaximumRenderedMessages)
+                             Console.Beep(659, 120)
                              Threading.Thread.Sleep(40)
                              Console.Beep(880, 190)
                          Catch
@@ -376,7 +376,7 @@ Partial Public Class FrmChat
         If Not IsDisposed Then Close()
     End Sub
 
-    Private Sub Form2_Resize(sender As Object, e As EventArgs)
+    Private Sub FrmChat_Resize(sender As Object, e As EventArgs)
 
         If Me.WindowState = FormWindowState.Minimized Then
 
@@ -386,7 +386,7 @@ Partial Public Class FrmChat
 
     End Sub
 
-    Private Function KullaniciAdiAl(listemetni As String) As String
+    Private Function HedefKoduAl(listemetni As String) As String
         Return SohbetHedefCozumleyicisi.ListeMetnindenHedefKodu(listemetni)
     End Function
 
@@ -473,7 +473,7 @@ Partial Public Class FrmChat
         durumServisi.SetCurrentStatus(statusCode, automatic)
         ApplyCurrentUserToLayout()
         KullaniciListesiniYenile()
-        QueueProtocolWrite("SET_STATUS|" & statusCode.ToString() & "|")
+        QueueProtocolWrite("SET_STATUS|" & statusCode & "|")
     End Sub
 
     Private Shared Function PresenceDisplayName(code As String) As String
@@ -530,7 +530,7 @@ Partial Public Class FrmChat
         ' A right-clicked conversation takes precedence over the list selection. Menu actions
         ' clear it once they have used it.
         If Not String.IsNullOrWhiteSpace(sagTikSohbetAnahtari) Then Return sagTikSohbetAnahtari
-        Return KullaniciAdiAl(lstusers.SelectedItem?.ToString())
+        Return HedefKoduAl(lstusers.SelectedItem?.ToString())
     End Function
 
     Private Sub ToggleSelectedFavorite()
@@ -595,7 +595,7 @@ Partial Public Class FrmChat
                 .Text = description
             }
             bodyLabel.Appearance.Font = New Font("Segoe UI", 9.5F, FontStyle.Regular)
-            bodyLabel.Appearance.ForeColor = Color.FromArgb(MaximumOutgoingQueueSize, 116, 139)
+            bodyLabel.Appearance.ForeColor = Color.FromArgb(100, 116, 139)
             bodyLabel.Appearance.TextOptions.WordWrap = WordWrap.Wrap
             bodyLabel.AutoSizeMode = DevExpress.XtraEditors.LabelAutoSizeMode.Vertical
             bodyLabel.Size = New Size(315, 58)

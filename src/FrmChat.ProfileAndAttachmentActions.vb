@@ -31,7 +31,7 @@ Partial Public Class FrmChat
                 End If
             End Using
         Catch ex As Exception
-            XtraMessageBox.Show("Profil işlemi tamamlanamadı: " & ex.Message.ToString(), "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            XtraMessageBox.Show("Profil işlemi tamamlanamadı: " & ex.Message, "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         Finally
             Me.UseWaitCursor = False
         End Try
@@ -92,7 +92,7 @@ Partial Public Class FrmChat
         Me.reconnecting = True
         Me.reconnectTimer.Stop()
         Try
-            Dim connection = Await Task.Run(Function() SohbetBaglantiServisi.OpenAuthenticated(Me.kullaniciAdim, Me.sessionToken, 2, Me.clientInstanceId, 5000))
+            Dim connection = Await Task.Run(Function() SohbetBaglantiServisi.OpenAuthenticated(Me.kullaniciAdim, Me.sessionToken, ProtocolVersion, Me.clientInstanceId, 5000))
             Try
                 ' The old client is closed only after the new connection opens. Close errors are
                 ' ignored so they cannot discard the new connection.
@@ -153,19 +153,18 @@ Partial Public Class FrmChat
                                        DownloadAttachmentToFile(info, savePath)
                                    End Sub)
 
-                    Dim result = XtraMessageBox.Show("Dosya başarıyla indirildi. Şimdi açmak ister misiniz?", "Obredex Tech Chat", MessageBoxButtons.YesNo, MessageBoxIcon.Asterisk)
-                    If result = DialogResult.Yes Then
+                    If XtraMessageBox.Show("Dosya başarıyla indirildi. Şimdi açmak ister misiniz?", "Obredex Tech Chat", MessageBoxButtons.YesNo, MessageBoxIcon.Asterisk) = DialogResult.Yes Then
                         Try
                             Dim psi As New ProcessStartInfo(savePath) With {
                                 .UseShellExecute = True
                             }
                             Process.Start(psi)
                         Catch ex As Exception
-                            XtraMessageBox.Show("Dosya açılamadı: " & ex.Message.ToString())
+                            XtraMessageBox.Show("Dosya açılamadı: " & ex.Message)
                         End Try
                     End If
                 Catch ex As Exception
-                    XtraMessageBox.Show("Dosya indirilemedi: " & ex.Message.ToString(), "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    XtraMessageBox.Show("Dosya indirilemedi: " & ex.Message, "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Finally
                     Me.UseWaitCursor = False
                 End Try
@@ -184,14 +183,14 @@ Partial Public Class FrmChat
             ' The preview file is prefixed with the message id, or a new GUID when the id is 0 or
             ' less. For example, id 42 and "a.pdf" give "42_a.pdf", which a later preview of that
             ' message overwrites.
-            Dim previewTempPath As String = Path.Combine(previewDirectory, (If(info.MessageId > 0, info.MessageId.ToString(), Guid.NewGuid().ToString("N")).ToString() & "_".ToString() & previewFileName))
+            Dim previewTempPath As String = Path.Combine(previewDirectory, (If(info.MessageId > 0, info.MessageId.ToString(), Guid.NewGuid().ToString("N")) & "_" & previewFileName))
             Await Task.Run(Sub()
                                DownloadAttachmentToFile(info, previewTempPath)
                            End Sub)
             Me.UseWaitCursor = False
             DosyaOnizlemeServisi.ShowPreview(Me, previewTempPath, info.FileName)
         Catch ex As Exception
-            XtraMessageBox.Show("Önizleme açılamadı: " & ex.Message.ToString(), "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            XtraMessageBox.Show("Önizleme açılamadı: " & ex.Message, "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             Me.UseWaitCursor = False
         End Try

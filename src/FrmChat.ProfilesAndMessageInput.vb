@@ -23,12 +23,12 @@ Partial Public Class FrmChat
         ' The suppression flag stops this selection change from opening the conversation. The
         ' earlier value is restored in Finally rather than set to False, so a caller that was
         ' already suppressing stays suppressed even if the assignment throws.
-        Dim previousPrintState = sohbetSecimOlayiniBastir
+        Dim previousSuppressState = sohbetSecimOlayiniBastir
         sohbetSecimOlayiniBastir = True
         Try
             lstusers.SelectedItem = targetItem
         Finally
-            sohbetSecimOlayiniBastir = previousPrintState
+            sohbetSecimOlayiniBastir = previousSuppressState
         End Try
     End Sub
 
@@ -390,8 +390,7 @@ Partial Public Class FrmChat
             Return
         End If
 
-        Dim arama = If(txtKullaniciAra IsNot Nothing, txtKullaniciAra.Text, "")
-        KullaniciListesiniFiltrele(arama)
+        KullaniciListesiniFiltrele(If(txtKullaniciAra IsNot Nothing, txtKullaniciAra.Text, ""))
     End Sub
 
     ''' <summary>
@@ -606,11 +605,11 @@ Partial Public Class FrmChat
 
         ' The actions go above the existing items, followed by a separator. Each call inserts
         ' another set.
-        contextMenuStrip1.Items.Insert(0, replyMenuItem)
-        contextMenuStrip1.Items.Insert(1, pinMenuItem)
-        contextMenuStrip1.Items.Insert(2, forwardMenuItem)
-        contextMenuStrip1.Items.Insert(3, multiSelectMenuItem)
-        contextMenuStrip1.Items.Insert(4, New DxMenuAyirici())
+        mesajMenusu.Items.Insert(0, replyMenuItem)
+        mesajMenusu.Items.Insert(1, pinMenuItem)
+        mesajMenusu.Items.Insert(2, forwardMenuItem)
+        mesajMenusu.Items.Insert(3, multiSelectMenuItem)
+        mesajMenusu.Items.Insert(4, New DxMenuAyirici())
     End Sub
 
     Private Shared Function EncodeClientField(value As String) As String

@@ -24,7 +24,7 @@ Partial Public Class FrmChat
 
         Dim forwardTargets As List(Of KeyValuePair(Of String, String)) =
             gruplistesi.Select(Function(item)
-                                   Dim code As String = KullaniciAdiAl(item)
+                                   Dim code As String = HedefKoduAl(item)
                                    Return New KeyValuePair(Of String, String)(code, GetConversationDisplayName(code))
                                End Function).Where(Function(item) Not String.IsNullOrWhiteSpace(item.Key) AndAlso item.Key.StartsWith("GRP_", StringComparison.OrdinalIgnoreCase)).ToList()
         ' Direct-message targets exclude the current user and hidden conversations.

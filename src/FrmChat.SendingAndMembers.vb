@@ -300,7 +300,7 @@ Partial Public Class FrmChat
         Dim kullanici As String = (If(aktifsohbetkullanicisi, String.Empty)).Trim()
         If String.IsNullOrWhiteSpace(kullanici) Then
             Dim selectedText As String = If(lstusers.SelectedItem IsNot Nothing, lstusers.SelectedItem.ToString(), String.Empty)
-            Dim conversationKey As String = KullaniciAdiAl(selectedText)
+            Dim conversationKey As String = HedefKoduAl(selectedText)
             If Not String.IsNullOrWhiteSpace(conversationKey) Then
                 kullanici = conversationKey
             Else

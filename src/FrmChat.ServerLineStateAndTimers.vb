@@ -56,14 +56,14 @@ Partial Public Class FrmChat
             Friend parent As ServerLineClosure
             Friend conversation As String
             ' The server sends the id of the last cleared message; 0 clears everything.
-            Friend clearedCount As Integer
+            Friend clearUntilMessageId As Integer
 
             Sub New(other As ConversationClearedClosure)
-                If other IsNot Nothing Then parent = other.parent : conversation = other.conversation : clearedCount = other.clearedCount
+                If other IsNot Nothing Then parent = other.parent : conversation = other.conversation : clearUntilMessageId = other.clearUntilMessageId
             End Sub
 
             Friend Sub Apply()
-                parent.outerScope.form.ApplyConversationCleared(conversation, clearedCount)
+                parent.outerScope.form.ApplyConversationCleared(conversation, clearUntilMessageId)
             End Sub
         End Class
 

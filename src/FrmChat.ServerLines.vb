@@ -85,8 +85,8 @@ Partial Public Class FrmChat
                 clearedState.parent = Me
                 Dim parts As String() = line.Split("|"c)
                 clearedState.conversation = If(parts.Length > 1, DecodeProtocolField(parts(1)), String.Empty)
-                ' clearedCount stays 0 when the count is missing or non-numeric.
-                If parts.Length > 2 Then Integer.TryParse(parts(2), clearedState.clearedCount)
+                ' clearUntilMessageId stays 0 when the id is missing or non-numeric.
+                If parts.Length > 2 Then Integer.TryParse(parts(2), clearedState.clearUntilMessageId)
                 outerScope.form.Invoke(New Action(AddressOf clearedState.Apply))
             ElseIf line.StartsWith("CONVERSATION_CLEAR_FAILED|", StringComparison.Ordinal) Then
                 Dim failedState As New ClearFailedClosure(Nothing)
@@ -493,13 +493,13 @@ Partial Public Class FrmChat
                     ' id in field 0, a parsable date in field 4, exactly "file" (case-sensitive)
                     ' in field 11, and non-blank content. A line that fails any of these drops to
                     ' the branch below and is stored as "text".
-                    If fields.Length >= 13 AndAlso Integer.TryParse(fields(0), parsedId) AndAlso DateTime.TryParse(fields(4), parsedDate) AndAlso Equals(fields(11), "file") AndAlso Not String.IsNullOrWhiteSpace(fields(3)) AndAlso Not String.IsNullOrWhiteSpace(fields(HistoryRequestTimeoutSeconds)) Then
+                    If fields.Length >= 13 AndAlso Integer.TryParse(fields(0), parsedId) AndAlso DateTime.TryParse(fields(4), parsedDate) AndAlso Equals(fields(11), "file") AndAlso Not String.IsNullOrWhiteSpace(fields(3)) AndAlso Not String.IsNullOrWhiteSpace(fields(12)) Then
                         Dim messageId As Integer = parsedId
                         Dim sender As String = fields(1)
                         Dim receiver As String = fields(2)
                         Dim content As String = fields(3)
                         Dim timestamp As DateTime = parsedDate
-                        Dim filePath As String = fields(HistoryRequestTimeoutSeconds)
+                        Dim filePath As String = fields(12)
                         Dim isNew As Boolean = False
                         ' Add returns False for an id already seen. A repeated line therefore
                         ' creates no second Mesaj, registers no activity and raises no

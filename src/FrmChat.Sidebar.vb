@@ -182,11 +182,11 @@ Partial Public Class FrmChat
         pictureBrandLogo.BackColor = Color.Transparent
         pictureBrandLogo.Cursor = Cursors.Hand
         pictureBrandLogo.ToolTip = "Profil detaylarımı göster"
-        Using logoSecenek As New GraphicsPath()
+        Using logoClipPath As New GraphicsPath()
             ' Width - 1 and Height - 1 keep the ellipse inside the 48x48 bounds, so the logo is
             ' clipped to a circle without losing its right and bottom edge.
-            logoSecenek.AddEllipse(0, 0, pictureBrandLogo.Width - 1, pictureBrandLogo.Height - 1)
-            pictureBrandLogo.Region = New Region(logoSecenek)
+            logoClipPath.AddEllipse(0, 0, pictureBrandLogo.Width - 1, pictureBrandLogo.Height - 1)
+            pictureBrandLogo.Region = New Region(logoClipPath)
         End Using
 
         brandCard.Controls.Add(brandHeader)

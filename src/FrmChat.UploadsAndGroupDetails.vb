@@ -38,7 +38,7 @@ Partial Public Class FrmChat
 
         ' Galeri ve belge RichEdit kartlarının yüksekliği geç çözülebildiği için bir kaç akıllı onay yapıyoruz;
         ' ilk kısa gecikme yeni açışı hızlı hissettirir, son gecikme ise geç ölçümde akışı yeniden sabitler.
-        For Each delayMs As Integer In {HistoryPageSize, MaximumOutgoingQueueSize, 150, 250, 400}
+        For Each delayMs As Integer In {50, 100, 150, 250, 400}
             Await Task.Delay(delayMs)
             ' Stop if a newer request started, the form or flow was disposed, or the user switched
             ' to another conversation (compared case-insensitively).
@@ -212,29 +212,29 @@ Partial Public Class FrmChat
             Distinct(StringComparer.OrdinalIgnoreCase).
             ToList()
         Dim memberLines As New List(Of String)
-        Dim roleSortOrder As String() = {"CEVRIMICI", "CEVRIMDISI", "MESGUL", "DISARIDA"}
-        Dim roleTitles As String() = {
+        Dim statusOrder As String() = {SohbetDurumServisi.Online, SohbetDurumServisi.Offline, SohbetDurumServisi.Busy, SohbetDurumServisi.Away}
+        Dim statusTitles As String() = {
             "🟢  ÇEVRİMİÇİLER",
             "🔵  ÇEVRİMDIŞILAR",
             "🔴  MEŞGULLER",
             "🟡  DIŞARIDAKİLER"
         }
 
-        For i As Integer = 0 To roleSortOrder.Length - 1
-            Dim roleName As String = roleSortOrder(i)
-            ' A member whose presence role is not one of the four listed values does not appear in
+        For i As Integer = 0 To statusOrder.Length - 1
+            Dim statusCode As String = statusOrder(i)
+            ' A member whose presence status is not one of the four listed values does not appear in
             ' the list.
-            Dim roleCodes = memberCodes.Where(Function(code) durumServisi.GetStatus(code) = roleName).
+            Dim statusMemberCodes = memberCodes.Where(Function(code) durumServisi.GetStatus(code) = statusCode).
                 OrderBy(Function(code) Me.GetPresenceSortPriority(code)).
                 ThenBy(Function(code) Me.GetDisplayName(code)).
                 ToList()
 
-            If roleCodes.Count = 0 Then Continue For
+            If statusMemberCodes.Count = 0 Then Continue For
 
             ' The "#BASLIK#" prefix marks a header line, e.g. "🟢  ÇEVRİMİÇİLER  (3)". Empty groups
             ' get no header.
-            memberLines.Add("#BASLIK#" & roleTitles(i) & "  (" & roleCodes.Count.ToString() & ")")
-            For Each memberCode As String In roleCodes
+            memberLines.Add("#BASLIK#" & statusTitles(i) & "  (" & statusMemberCodes.Count.ToString() & ")")
+            For Each memberCode As String In statusMemberCodes
                 Dim roleText As String
                 If roleMap Is Nothing OrElse Not roleMap.TryGetValue(memberCode, roleText) Then roleText = "UYE"
                 ' The comparison is exact and case-sensitive. Any role other than KURUCU or
@@ -243,8 +243,8 @@ Partial Public Class FrmChat
                                              If(Object.Equals(roleText, "YONETICI"), "Yönetici", "Üye"))
                 Dim memberProfile As KullaniciProfilBilgisi
                 Me.kullaniciProfilleri.TryGetValue(memberCode, memberProfile)
-                Dim memberDepartment As String = If(memberProfile Is Nothing OrElse String.IsNullOrWhiteSpace(memberProfile.Department), String.Empty, memberProfile.Department.ToString() & " · ")
-                memberLines.Add("    " & Me.GetPresenceIcon(memberCode).ToString() & "  " & Me.GetDisplayName(memberCode).ToString() & "  —  " & roleLabel.ToString() & "  ·  " & memberDepartment.ToString() & Me.GetPresenceText(memberCode))
+                Dim memberDepartment As String = If(memberProfile Is Nothing OrElse String.IsNullOrWhiteSpace(memberProfile.Department), String.Empty, memberProfile.Department & " · ")
+                memberLines.Add("    " & Me.GetPresenceIcon(memberCode) & "  " & Me.GetDisplayName(memberCode) & "  —  " & roleLabel & "  ·  " & memberDepartment & Me.GetPresenceText(memberCode))
             Next
         Next
 
@@ -314,7 +314,7 @@ Partial Public Class FrmChat
             Catch ex As Exception
                 ' Errors are shown to the user and not rethrown, so the caller's Await always
                 ' completes.
-                XtraMessageBox.Show("Grup fotoğrafı yüklenemedi: " & ex.Message.ToString(), "Obredex Tech Chat",
+                XtraMessageBox.Show("Grup fotoğrafı yüklenemedi: " & ex.Message, "Obredex Tech Chat",
                                     MessageBoxButtons.OK, MessageBoxIcon.Error)
             Finally
                 Me.UseWaitCursor = False

@@ -171,11 +171,11 @@ Partial Public Class FrmChat
     Private btnFilterFolders As DevExpress.XtraEditors.SimpleButton
     Private emptyConversationContent As DevExpress.XtraEditors.HtmlContentControl
     Private chatItems As BindingList(Of ChatListItem)
-    Private contextMenuStrip1 As DxAcilirMenu
-    Private contextMenuStrip2 As DxAcilirMenu
+    Private mesajMenusu As DxAcilirMenu
+    Private grupMenusu As DxAcilirMenu
     Private kopyalaToolStripMenuItem As DxMenuOgesi
     Private duzenleToolStripMenuItem As DxMenuOgesi
-    Private silToolStripMenuItem1 As DxMenuOgesi
+    Private silToolStripMenuItem As DxMenuOgesi
     Private grubuSilToolStripMenuItem As DxMenuOgesi
     Private gruptanAyrılToolStripMenuItem As DxMenuOgesi
     Private grupDetaylarıToolStripMenuItem As DxMenuOgesi
@@ -208,9 +208,9 @@ Partial Public Class FrmChat
         AddHandler mesajBilgisiMenuItem.Click, AddressOf MesajBilgisiMenu_Click
         ' Math.Min keeps the insert position within range when the menu has fewer than six items.
         ' In that case the item is simply appended at the end.
-        Dim menuInsertIndex As Integer = Math.Min(6, contextMenuStrip1.Items.Count)
-        contextMenuStrip1.Items.Insert(menuInsertIndex, mesajBilgisiMenuItem)
-        AddHandler contextMenuStrip1.Opening, AddressOf MesajBilgisiMenu_Opening
+        Dim menuInsertIndex As Integer = Math.Min(6, mesajMenusu.Items.Count)
+        mesajMenusu.Items.Insert(menuInsertIndex, mesajBilgisiMenuItem)
+        AddHandler mesajMenusu.Opening, AddressOf MesajBilgisiMenu_Opening
     End Sub
 
     ''' <summary>
@@ -335,7 +335,7 @@ Partial Public Class FrmChat
         Return True
     End Function
 
-#Region "Profesyonel Yapı Geliştirmeleri (Etiket, Klasör, Takvim ve Link)"
+#Region "Etiket, Klasör, Takvim ve Link"
 
     ''' <summary>
     ''' This reads through to the state store, so sohbetDurumDeposu must be assigned before any
@@ -347,7 +347,7 @@ Partial Public Class FrmChat
         End Get
     End Property
 
-    Private Sub BuildCorporateFeaturesV22()
+    Private Sub BuildCorporateFeatures()
         BuildMentionAutocomplete()
         BuildCalendarButton()
         BuildFolderFeatures()

@@ -72,10 +72,10 @@ Friend NotInheritable Class FrmDurumSecimi
 
         ' The fourth argument is the code that SelectedStatus returns. The order of these calls is
         ' the display order.
-        statusFlow.Controls.Add(CreateStatusButton("Çevrimiçi", "Bildirimleri alıyorum ve iletişime açığım.", "CEVRIMICI", Color.FromArgb(22, 163, 74), currentStatus))
-        statusFlow.Controls.Add(CreateStatusButton("Çevrimdışı", "Şu anda uygulamada görünmek istemiyorum.", "CEVRIMDISI", Color.FromArgb(37, 99, 235), currentStatus))
-        statusFlow.Controls.Add(CreateStatusButton("Meşgul", "Odaklanıyorum; yalnızca önemli konular için ulaşın.", "MESGUL", Color.FromArgb(220, 38, 38), currentStatus))
-        statusFlow.Controls.Add(CreateStatusButton("Dışarıda", "Bilgisayar başında değilim, daha sonra döneceğim.", "DISARIDA", Color.FromArgb(234, 179, 8), currentStatus))
+        statusFlow.Controls.Add(CreateStatusButton("Çevrimiçi", "Bildirimleri alıyorum ve iletişime açığım.", SohbetDurumServisi.Online, Color.FromArgb(22, 163, 74), currentStatus))
+        statusFlow.Controls.Add(CreateStatusButton("Çevrimdışı", "Şu anda uygulamada görünmek istemiyorum.", SohbetDurumServisi.Offline, Color.FromArgb(37, 99, 235), currentStatus))
+        statusFlow.Controls.Add(CreateStatusButton("Meşgul", "Odaklanıyorum; yalnızca önemli konular için ulaşın.", SohbetDurumServisi.Busy, Color.FromArgb(220, 38, 38), currentStatus))
+        statusFlow.Controls.Add(CreateStatusButton("Dışarıda", "Bilgisayar başında değilim, daha sonra döneceğim.", SohbetDurumServisi.Away, Color.FromArgb(234, 179, 8), currentStatus))
 
         Me.Controls.Add(statusFlow)
 

@@ -14,7 +14,7 @@ Partial Class FrmGiris
     Private txtSifre As DevExpress.XtraEditors.TextEdit
     Private buttongiris As DevExpress.XtraEditors.SimpleButton
     Private linkSifremiUnuttum As DevExpress.XtraEditors.HyperlinkLabelControl
-    Private pictureEdit1 As DevExpress.XtraEditors.PictureEdit
+    Private pictureLogo As DevExpress.XtraEditors.PictureEdit
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing AndAlso components IsNot Nothing Then
@@ -37,14 +37,14 @@ Partial Class FrmGiris
         Me.txtSifre = New DevExpress.XtraEditors.TextEdit()
         Me.buttongiris = New DevExpress.XtraEditors.SimpleButton()
         Me.linkSifremiUnuttum = New DevExpress.XtraEditors.HyperlinkLabelControl()
-        Me.pictureEdit1 = New DevExpress.XtraEditors.PictureEdit()
+        Me.pictureLogo = New DevExpress.XtraEditors.PictureEdit()
         Me.SuspendLayout()
         CType(Me.brandPanel, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.loginPanel, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.loginCard, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.txtKullanici.Properties, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.txtSifre.Properties, System.ComponentModel.ISupportInitialize).BeginInit()
-        CType(Me.pictureEdit1.Properties, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.pictureLogo.Properties, System.ComponentModel.ISupportInitialize).BeginInit()
         '
         'rootLayout
         '
@@ -62,16 +62,16 @@ Partial Class FrmGiris
         Me.brandPanel.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
         Me.brandPanel.BackColor = System.Drawing.Color.White
         '
-        'pictureEdit1
+        'pictureLogo
         '
-        Me.pictureEdit1.Parent = Me.brandPanel
-        Me.pictureEdit1.Location = New System.Drawing.Point(49, 58)
-        Me.pictureEdit1.Size = New System.Drawing.Size(330, 70)
-        Me.pictureEdit1.Anchor = System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Top
-        Me.pictureEdit1.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
-        Me.pictureEdit1.Properties.SizeMode = DevExpress.XtraEditors.Controls.PictureSizeMode.Squeeze
-        Me.pictureEdit1.Properties.Appearance.BackColor = System.Drawing.Color.Transparent
-        Me.pictureEdit1.Properties.Appearance.Options.UseBackColor = True
+        Me.pictureLogo.Parent = Me.brandPanel
+        Me.pictureLogo.Location = New System.Drawing.Point(49, 58)
+        Me.pictureLogo.Size = New System.Drawing.Size(330, 70)
+        Me.pictureLogo.Anchor = System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Top
+        Me.pictureLogo.Properties.BorderStyle = DevExpress.XtraEditors.Controls.BorderStyles.NoBorder
+        Me.pictureLogo.Properties.SizeMode = DevExpress.XtraEditors.Controls.PictureSizeMode.Squeeze
+        Me.pictureLogo.Properties.Appearance.BackColor = System.Drawing.Color.Transparent
+        Me.pictureLogo.Properties.Appearance.Options.UseBackColor = True
         '
         'brandContent
         '
@@ -168,15 +168,15 @@ Partial Class FrmGiris
         Me.buttongiris.Appearance.Options.UseFont = True
         Me.buttongiris.LookAndFeel.UseDefaultLookAndFeel = False
         Me.buttongiris.LookAndFeel.Style = DevExpress.LookAndFeel.LookAndFeelStyle.Flat
-        AddHandler Me.buttongiris.Click, AddressOf Me.buttongiris_Click_1
+        AddHandler Me.buttongiris.Click, AddressOf Me.buttongiris_Click
         '
         'loginPanel içine loginCard eklendi
         '
         Me.loginPanel.Controls.Add(Me.loginCard)
         '
-        'brandPanel içine pictureEdit1 ve brandContent eklendi
+        'brandPanel içine pictureLogo ve brandContent eklendi
         '
-        Me.brandPanel.Controls.Add(Me.pictureEdit1)
+        Me.brandPanel.Controls.Add(Me.pictureLogo)
         Me.brandPanel.Controls.Add(Me.brandContent)
         '
         'rootLayout column/row
@@ -208,7 +208,7 @@ Partial Class FrmGiris
         CType(Me.loginCard, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.txtKullanici.Properties, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.txtSifre.Properties, System.ComponentModel.ISupportInitialize).EndInit()
-        CType(Me.pictureEdit1.Properties, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.pictureLogo.Properties, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
 
     End Sub

@@ -10,7 +10,7 @@ Public Class FrmGiris
     End Sub
 
     Private Sub ConfigureRuntimeContent()
-        pictureEdit1.Image = ArayuzVarliklari.LoadLogo()
+        pictureLogo.Image = ArayuzVarliklari.LoadLogo()
 
         brandContent.DataContext = New With {
             .Title = "Obredex Tech Chat",
@@ -70,7 +70,7 @@ Public Class FrmGiris
                                      End Sub
     End Sub
 
-    Private Async Sub buttongiris_Click_1(sender As Object, e As EventArgs)
+    Private Async Sub buttongiris_Click(sender As Object, e As EventArgs)
         ' The user code must have a non-space character, but a password of only spaces is accepted
         ' and sent untrimmed.
         If String.IsNullOrWhiteSpace(txtKullanici.Text) OrElse String.IsNullOrEmpty(txtSifre.Text) Then
@@ -103,7 +103,7 @@ Public Class FrmGiris
         Catch ex As Exception
             ' Any exception from the call, not only network failures, is shown with this
             ' unreachable-service text.
-            XtraMessageBox.Show("Giriş servisine ulaşılamadı: " & ex.Message.ToString(), "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            XtraMessageBox.Show("Giriş servisine ulaşılamadı: " & ex.Message, "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             buttongiris.Enabled = True
             buttongiris.Text = "Giriş Yap"

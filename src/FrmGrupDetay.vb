@@ -73,12 +73,12 @@ Public Class FrmGrupDetay
         Me.listBoxUyeler.Appearance.Options.UseForeColor = True
 
         ' Colored status grouping — pastel highlight per online state
-        AddHandler Me.listBoxUyeler.DrawItem, AddressOf ListBoxUyeler_CustomDrawItem
+        AddHandler Me.listBoxUyeler.DrawItem, AddressOf ListBoxUyeler_DrawItem
         Me.searchControl1.Properties.NullValuePrompt = "Grup üyelerinde ara..."
         BuildPhotoArea()
     End Sub
 
-Private Sub ListBoxUyeler_CustomDrawItem(sender As Object, e As DevExpress.XtraEditors.ListBoxDrawItemEventArgs)
+Private Sub ListBoxUyeler_DrawItem(sender As Object, e As DevExpress.XtraEditors.ListBoxDrawItemEventArgs)
         Dim itemText As String = If(e.Item IsNot Nothing, e.Item.ToString(), String.Empty)
         Dim bg As Color? = Nothing
         Dim fg As Color = Color.FromArgb(30, 41, 59)
@@ -165,18 +165,17 @@ Private Sub ListBoxUyeler_CustomDrawItem(sender As Object, e As DevExpress.XtraE
 
         Me.labeltarih.Top = Me.labelkurucu.Bottom + 6
         Me.labeltarih.Text = "Oluşturulma tarihi: " & olusturulmatarihi _
-            .ToString("dd.MM.yyyy HH:mm").ToString
+            .ToString("dd.MM.yyyy HH:mm")
 
         Me.labeluyeler.Top = Me.labeltarih.Bottom + 6
         Dim memberNames = uyeler.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
         ' Heading entries (prefixed "#BASLIK#") are not members and are excluded from the count.
         ' For example, "#BASLIK#ÇEVRİMİÇİLER,ali,veli" gives 2.
         Dim memberCount = memberNames.Count(Function(x) Not x.StartsWith("#BASLIK#", StringComparison.Ordinal))
-        Me.labeluyeler.Text = "Üye sayısı: " & memberCount.ToString.ToString
+        Me.labeluyeler.Text = "Üye sayısı: " & memberCount.ToString
 
         ' Make group control tall enough to contain header labels and photo
-        Dim neededGroupHeight = Math.Max(220, Me.labeluyeler.Bottom + 12)
-        Me.groupBilgileri.Height = neededGroupHeight
+        Me.groupBilgileri.Height = Math.Max(220, Me.labeluyeler.Bottom + 12)
 
         ' --- Search + list area ---
         Me.searchControl1.Top = Me.groupBilgileri.Bottom + 18

@@ -93,10 +93,10 @@ Friend NotInheritable Class FrmIletimHedefiSecimi
             Select(Function(group) group.First()).
             OrderBy(Function(item) item.Value)
             ' Keys starting with GRP_, in any case, are shown with the group icon.
-            Dim ad = If(hedef.Key.StartsWith("GRP_", StringComparison.OrdinalIgnoreCase), "👥", "👤")
+            Dim simge = If(hedef.Key.StartsWith("GRP_", StringComparison.OrdinalIgnoreCase), "👥", "👤")
             ' A blank name is shown as "Sohbet". Sorting used the raw value, though, so a null or
             ' empty name still sorts at the top.
-            hedefListesi.Items.Add(New HedefSecenegi With {.Code = hedef.Key, .DisplayName = ad & "  " & If(String.IsNullOrWhiteSpace(hedef.Value), "Sohbet", hedef.Value)})
+            hedefListesi.Items.Add(New HedefSecenegi With {.Code = hedef.Key, .DisplayName = simge & "  " & If(String.IsNullOrWhiteSpace(hedef.Value), "Sohbet", hedef.Value)})
         Next
 
         Dim altPanel As New DevExpress.XtraEditors.PanelControl With {

@@ -48,7 +48,7 @@ Public Class FrmKullaniciProfili
 
         ' A blank display name falls back to the user code, which may itself be Nothing.
         labelAd.Text = If(String.IsNullOrWhiteSpace(profile.DisplayName), profile.Code, profile.DisplayName)
-        labelKod.Text = "Kullanıcı kodu  ·  " & (If(profile.Code, "-")).ToString()
+        labelKod.Text = "Kullanıcı kodu  ·  " & If(profile.Code, "-")
         labelGorev.Text = If(String.IsNullOrWhiteSpace(profile.Department), "Obredex Tech çalışanı", profile.Department)
         valueDepartman.Text = If(String.IsNullOrWhiteSpace(profile.Department), "Belirtilmemiş", profile.Department)
         valueEposta.Text = If(String.IsNullOrWhiteSpace(profile.Email), "Belirtilmemiş", profile.Email)

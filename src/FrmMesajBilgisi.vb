@@ -167,8 +167,7 @@ Partial Friend NotInheritable Class FrmMesajBilgisi
         row.Appearance.BackColor = Color.White
         row.Appearance.Options.UseBackColor = True
 
-        Dim initials = BasHarfler(name)
-        Dim lblAvatar = New LabelControl() With {.Text = initials, .AutoSizeMode = LabelAutoSizeMode.None, .Size = New Size(38, 38), .Location = New Point(12, 11)}
+        Dim lblAvatar = New LabelControl() With {.Text = BasHarfler(name), .AutoSizeMode = LabelAutoSizeMode.None, .Size = New Size(38, 38), .Location = New Point(12, 11)}
         lblAvatar.Appearance.Font = New Font("Segoe UI Semibold", 9.5F, FontStyle.Bold)
         ' A green avatar marks readers, and blue marks everyone else.
         lblAvatar.Appearance.BackColor = If(readSection, Color.FromArgb(220, 252, 231), Color.FromArgb(219, 234, 254))

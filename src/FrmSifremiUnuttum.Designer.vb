@@ -119,7 +119,7 @@ Partial Class FrmSifremiUnuttum
         Me.sifirlabutton.Size = New System.Drawing.Size(152, 74)
         Me.sifirlabutton.TabIndex = 12
         Me.sifirlabutton.Text = "Sıfırla"
-        AddHandler Me.sifirlabutton.Click, AddressOf Me.sifirlabutton_Click_1
+        AddHandler Me.sifirlabutton.Click, AddressOf Me.sifirlabutton_Click
         '
         'iptalbutton
         '

@@ -14,7 +14,7 @@ Public Class FrmSifremiUnuttum
     ''' <summary>
     ''' Only shows the notice and closes. The entered user name and passwords are not read.
     ''' </summary>
-    Private Sub sifirlabutton_Click_1(sender As Object, e As EventArgs)
+    Private Sub sifirlabutton_Click(sender As Object, e As EventArgs)
         XtraMessageBox.Show("Şifre değişikliği ETA kullanıcı yönetimi üzerinden yapılmalıdır.", "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Me.Close()
     End Sub

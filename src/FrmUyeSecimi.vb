@@ -8,7 +8,7 @@ Imports DevExpress.XtraEditors.Controls
 Public Class FrmUyeSecimi
     Inherits XtraForm
 
-    Private ReadOnly searchControl1 As New SearchControl()
+    Private ReadOnly aramaKutusu As New SearchControl()
     Private ReadOnly checkedUyeler As New CheckedListBoxControl()
     Private ReadOnly buttonIslem As New SimpleButton()
     Private ReadOnly islemMetni As String
@@ -42,10 +42,10 @@ Public Class FrmUyeSecimi
         lblTitle.Appearance.Font = New Font("Segoe UI", 18, FontStyle.Bold)
         lblTitle.Appearance.ForeColor = Color.FromArgb(15, 35, 65)
 
-        searchControl1.Location = New Point(30, 82)
-        searchControl1.Size = New Size(420, 38)
-        searchControl1.Client = checkedUyeler
-        searchControl1.Properties.NullValuePrompt = "Ad, kullanıcı kodu veya departman ara"
+        aramaKutusu.Location = New Point(30, 82)
+        aramaKutusu.Size = New Size(420, 38)
+        aramaKutusu.Client = checkedUyeler
+        aramaKutusu.Properties.NullValuePrompt = "Ad, kullanıcı kodu veya departman ara"
         checkedUyeler.Location = New Point(30, 132)
         checkedUyeler.Size = New Size(420, 330)
         checkedUyeler.CheckOnClick = True
@@ -81,7 +81,7 @@ Public Class FrmUyeSecimi
         buttonIslem.LookAndFeel.Style = DevExpress.LookAndFeel.LookAndFeelStyle.Flat
         AddHandler buttonIslem.Click, AddressOf ButtonIslem_Click
 
-        Me.Controls.AddRange(New Control() {lblTitle, searchControl1, checkedUyeler, btnVazgec, buttonIslem})
+        Me.Controls.AddRange(New Control() {lblTitle, aramaKutusu, checkedUyeler, btnVazgec, buttonIslem})
         Me.CancelButton = btnVazgec
         ArayuzTemasi.Apply(Me)
         Me.BackColor = Color.White

@@ -254,8 +254,7 @@ Friend NotInheritable Class GidenMesajKuyrukServisi
 
                 Dim restoredKeys As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 Dim restoredMessages As New List(Of BekleyenGidenMesaj)()
-                Dim lines = IO.File.ReadAllLines(statePath)
-                For Each line In lines
+                For Each line In IO.File.ReadAllLines(statePath)
                     Dim parts = line.Split("|"c)
                     ' The first line for a RequestId wins. Short lines and lines with a blank id
                     ' are skipped.

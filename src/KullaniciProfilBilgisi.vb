@@ -23,6 +23,6 @@ Friend NotInheritable Class KullaniciSecimOgesi
         ' Blank names fall back to Code; with Code "u01", no name and Department "IT" the label is
         ' "u01  ·  IT".
         Dim displayLabel As String = If(String.IsNullOrWhiteSpace(DisplayName), Code, DisplayName)
-        Return If(String.IsNullOrWhiteSpace(Department), displayLabel, displayLabel & "  ·  ".ToString() & Department)
+        Return If(String.IsNullOrWhiteSpace(Department), displayLabel, displayLabel & "  ·  " & Department)
     End Function
 End Class

@@ -11,13 +11,10 @@ Module SohbetKimlikDogrulamaServisi
     End Function
 
     Friend Async Function KimlikDogrulaAsync(kullaniciKodu As String, sifre As String) As Task(Of KimlikDogrulamaSonucu)
-        Dim tcpClient As TcpClient = Await SohbetSunucuBaglantisi.ConnectAsync(8000)
-        Using tcpClient
+        Using tcpClient As TcpClient = Await SohbetSunucuBaglantisi.ConnectAsync(8000)
             Using networkStream As NetworkStream = tcpClient.GetStream()
                 Using reader As StreamReader = New StreamReader(networkStream)
-                    Dim writer As StreamWriter
-                    writer = New StreamWriter(networkStream) With {.AutoFlush = True}
-                    Using writer
+                    Using writer As New StreamWriter(networkStream) With {.AutoFlush = True}
                         Await writer.WriteLineAsync("AUTH|" & kullaniciKodu & "|" & If(sifre, String.Empty))
                         Dim satirTask As Task(Of String) = reader.ReadLineAsync()
                         Dim zamanAsimiTask As Task = Task.Delay(8000)
@@ -33,9 +30,9 @@ Module SohbetKimlikDogrulamaServisi
 
                         Dim parcalar As String() = yanit.Split("|"c)
                         If parcalar.Length >= 4 AndAlso Equals(parcalar(0), "AUTH_OK") Then
-                            Dim rehberAnahtari As String = Await SatiriZamanAsimliOkuAsync(reader, 15000)
-                            Dim profilAnahtari As String = Await SatiriZamanAsimliOkuAsync(reader, 15000)
-                            Return KimlikDogrulamaYanitiniCoz(yanit, rehberAnahtari, profilAnahtari)
+                            Dim rehberYaniti As String = Await SatiriZamanAsimliOkuAsync(reader, 15000)
+                            Dim profilYaniti As String = Await SatiriZamanAsimliOkuAsync(reader, 15000)
+                            Return KimlikDogrulamaYanitiniCoz(yanit, rehberYaniti, profilYaniti)
                         End If
 
                         Return KimlikDogrulamaYanitiniCoz(yanit)

@@ -83,12 +83,12 @@ Module SohbetKullaniciRehberServisi
             Return
         End If
 
-        Dim profilkolu As List(Of KullaniciProfilBilgisi) = users.
+        Dim profiller As List(Of KullaniciProfilBilgisi) = users.
             Where(Function(user) user IsNot Nothing).
             ToList()
         ' A photo counts as a placeholder when two or more users in this list have the same
         ' SHA-256. Photos under 4096 bytes are skipped here because they are blanked anyway.
-        Dim duplicatePhotoSummaries As List(Of String) = profilkolu.
+        Dim duplicatePhotoSummaries As List(Of String) = profiller.
             Where(Function(user) user.HasPhoto AndAlso user.Photo.Length >= 4096).
             GroupBy(Function(user) FotografOzetiniHesapla(user.Photo), StringComparer.Ordinal).
             Where(Function(group) group.Count() > 1).
@@ -102,7 +102,7 @@ Module SohbetKullaniciRehberServisi
             For Each summary In duplicatePhotoSummaries
                 ortakYerTutucuFotografOzetleri.Add(summary)
             Next
-            For Each user In profilkolu
+            For Each user In profiller
                 user.Photo = ProfilFotografiniDuzeltKilitsiz(user.Photo)
             Next
         End SyncLock
@@ -191,13 +191,11 @@ Module SohbetKullaniciRehberServisi
     End Function
 
     Friend Async Function RehberiYukleAsync(token As String) As Task(Of List(Of KullaniciProfilBilgisi))
-        Dim response = Await IstekGonderAsync("DIRECTORY|" & token).ConfigureAwait(False)
-        Return RehberYanitiniCoz(response)
+        Return RehberYanitiniCoz(Await IstekGonderAsync("DIRECTORY|" & token).ConfigureAwait(False))
     End Function
 
     Friend Async Function ProfiliYukleAsync(token As String, userCode As String) As Task(Of KullaniciProfilBilgisi)
-        Dim response = Await IstekGonderAsync("PROFILE|" & token.ToString() & "|".ToString() & userCode).ConfigureAwait(False)
-        Return ProfilYanitiniCoz(response)
+        Return ProfilYanitiniCoz(Await IstekGonderAsync("PROFILE|" & token.ToString() & "|" & userCode).ConfigureAwait(False))
     End Function
 
     Friend Async Function ProfilFotografiYukleAsync(oturumAnahtari As String, fotograf As Byte()) As Task

@@ -83,7 +83,7 @@ Public Class FrmChatGorunumTests
         Dim kod = CStr(Alan("kullaniciAdim"))
         Satir(FrmChatDispatchTests.MesajSatiri(3, kod, "ali", "rapor.pdf", "file"), FrmChatDispatchTests.MesajSatiri(4, "ali", kod, "b"))
         SohbetiAc("ali")
-        Dim sil = CType(Alan("silToolStripMenuItem1"), DxMenuOgesi)
+        Dim sil = CType(Alan("silToolStripMenuItem"), DxMenuOgesi)
         Dim duzenle = CType(Alan("duzenleToolStripMenuItem"), DxMenuOgesi)
 
         Cagir("MessageContext_MouseUp", Balon(3), New MouseEventArgs(MouseButtons.Right, 1, 5, 5, 0))
