@@ -37,7 +37,7 @@ Partial Public Class FrmChat
         End Try
     End Function
 
-#Region "Kopyalar"
+#Region "Profil Fotoğrafı, Yeniden Bağlanma ve Dosya Ekleri"
 
 
     Private Async Function RefreshChangedUserPhotoAsync(userCode As String) As Task
