@@ -10,6 +10,7 @@ Friend Module DosyaOnizlemeServisi
     Private ReadOnly DocumentExtensions() As String = {".doc", ".docx", ".rtf", ".txt", ".html", ".htm", ".xml", ".json", ".log"}
     Private ReadOnly SpreadsheetExtensions() As String = {".xls", ".xlsx", ".xlsm", ".csv"}
     Private ReadOnly PresentationExtensions() As String = {".ppt", ".pptx", ".odp"}
+    Private ReadOnly ProgramAndScriptExtensions() As String = {".exe", ".com", ".bat", ".cmd", ".msi", ".scr", ".pif", ".cpl", ".lnk", ".ps1", ".vbs", ".vbe", ".js", ".jse", ".wsf", ".wsh", ".hta", ".jar", ".reg", ".sh"}
 
     Public Sub ShowPreview(ByVal owner As IWin32Window, ByVal filePath As String, ByVal displayName As String)
         Dim extension = Path.GetExtension(If(filePath, String.Empty)).ToLowerInvariant()
@@ -34,9 +35,11 @@ Friend Module DosyaOnizlemeServisi
             Else
                 OpenWithSystem(filePath)
             End If
+        ElseIf ProgramAndScriptExtensions.Contains(extension) Then
+            ' A program or script is not handed to the shell, which would run it.
+            XtraMessageBox.Show("Bu dosya türü güvenlik nedeniyle açılmaz.", "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Else
-            ' An unknown type is not handed to the shell, which would run a program or script.
-            XtraMessageBox.Show("Bu dosya türü için önizleme yok. Dosyayı indirerek kaydedebilirsiniz.", "Obredex Tech Chat", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            OpenWithSystem(filePath)
         End If
     End Sub
 
